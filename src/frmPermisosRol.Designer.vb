@@ -1,0 +1,5 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+Partial Class frmPermisosRol
+    Inherits System.Windows.Forms.Form
+
+End Class

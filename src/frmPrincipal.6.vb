@@ -1,0 +1,682 @@
+Partial Public Class frmPrincipal
+    Inherits Form
+
+    ' ----------------------------------------------------------------
+    '  Tab dinámico de grilla
+    ' ----------------------------------------------------------------
+
+    Private Sub AgregarTab(nombre As String, origen As String,
+                            entidad As String, Optional editable As Boolean = True)
+
+        ' Control de permisos: si el rol no puede ver la sección, no
+        ' se agrega el tab.
+        If Not Permisos.Puede("sec:" & nombre) Then Return
+
+        ' A section the role cannot see returns here, before anything is built. No tab, grid or
+        ' entry in grillas, entidades, txtBuscarGrilla or cboEstadoGrilla then exists under that
+        ' name, so lookups by nombre find no key.
+        Dim tab As New TabPage(nombre) With {.BackColor = Color.White}
+
+        ' En Productos y Proveedores la barra de acciones hace wrap (WrapContents=True)
+        Dim esTableroImagen As Boolean = (entidad = "Productos" OrElse entidad = "Proveedores")
+
+        ' Barra de acciones
+        Dim pnlBarra As New Panel With {
+            .Dock = DockStyle.Top, .Height = 46,
+            .BackColor = Color.FromArgb(245, 248, 250)
+        }
+        ' Fila superior extra (solo Productos y Proveedores)
+        Dim pnlGiftcardLabel As Panel = Nothing
+        ' Only Productos and Proveedores let buttons wrap onto more rows. The other sections keep
+        ' one row in the 46-pixel bar, and with AutoScroll off, buttons beyond its width cannot be
+        ' scrolled into view.
+        Dim flw As New FlowLayoutPanel With {
+            .Dock = DockStyle.Fill,
+            .BackColor = Color.FromArgb(245, 248, 250),
+            .Padding = New Padding(8, 0, 8, 0), .Margin = New Padding(0),
+            .WrapContents = esTableroImagen,   ' True para Productos y Proveedores
+            .AutoScroll = False
+        }
+
+        ' Refresh is added for every section and role, ahead of any permission-dependent button.
+        Dim btnAct As New Button With {.Text = "Actualizar"}
+        TemaPribera.EstiloBtnBarra(btnAct, "actualizar", Color.FromArgb(20, 85, 115), False)
+        AddHandler btnAct.Click, Sub() RecargarGrilla(origen, nombre)
+        flw.Controls.Add(btnAct)
+
+        ' Ver detalle does not depend on editable or on any button permission.
+        If entidad = "Ventas" Then
+            Dim nombreDetalle As String = nombre
+            Dim btnDet As New Button With {.Text = "Ver detalle"}
+            TemaPribera.EstiloBtnBarra(btnDet, "manual", Color.FromArgb(0, 120, 190), True)
+            AddHandler btnDet.Click, Sub() AbrirDetalleVenta(nombreDetalle)
+            flw.Controls.Add(btnDet)
+        End If
+
+        ' With editable False, none of the buttons from here through Comp. s/ ARCA are added,
+        ' whatever the role allows. Anular, the Productos price buttons, Excel and Imprimir sit
+        ' outside this block.
+        If editable Then
+            ' Botones Nuevo / Editar / Eliminar solo si el rol los tiene;
+            ' sin ellos la grilla queda en consulta.
+            If Permisos.Puede("btn:" & entidad & ":Nuevo") Then
+                Dim btnNuevo As New Button With {.Text = "Nuevo"}
+                TemaPribera.EstiloBtnBarra(btnNuevo, "servicios", Color.FromArgb(0, 150, 100), True)
+                AddHandler btnNuevo.Click, Sub() AbrirFormAbm(entidad)
+                flw.Controls.Add(btnNuevo)
+            End If
+            If Permisos.Puede("btn:" & entidad & ":Editar") Then
+                ' Sales go through the same edit handler, but the button reads Ver.
+                Dim btnEd As New Button With {.Text = If(entidad = "Ventas", "Ver", "Editar")}
+                TemaPribera.EstiloBtnBarra(btnEd, "manual", Color.FromArgb(20, 85, 115), False)
+                AddHandler btnEd.Click, Sub() EditarRegistro(nombre, entidad)
+                flw.Controls.Add(btnEd)
+            End If
+            ' Turnos and Recordatorios never get a delete button, even when the role holds their
+            ' Eliminar permission.
+            If entidad <> "Recordatorios" AndAlso entidad <> "Turnos" AndAlso
+               Permisos.Puede("btn:" & entidad & ":Eliminar") Then
+                Dim btnDel As New Button With {.Text = "Eliminar"}
+                TemaPribera.EstiloBtnBarra(btnDel, "salir", Color.FromArgb(170, 60, 60), False)
+                AddHandler btnDel.Click, Sub() EliminarRegistro(nombre, entidad)
+                flw.Controls.Add(btnDel)
+            End If
+
+            ' This button checks the Mascotas section permission, not a Clientes one.
+            If entidad = "Clientes" AndAlso Permisos.Puede("sec:Mascotas") Then
+                Dim btnM As New Button With {.Text = "Mascotas"}
+                TemaPribera.EstiloBtnBarra(btnM, "mascotas", Color.FromArgb(90, 110, 170), True)
+                AddHandler btnM.Click, Sub() VerMascotasCliente(nombre)
+                flw.Controls.Add(btnM)
+            End If
+
+            ' Grupos has no key of its own; it reuses the Clientes edit permission.
+            If entidad = "Clientes" AndAlso Permisos.Puede("btn:Clientes:Editar") Then
+                Dim btnGr As New Button With {.Text = "Grupos"}
+                TemaPribera.EstiloBtnBarra(btnGr, "clientes", Color.FromArgb(120, 70, 160), True)
+                AddHandler btnGr.Click, Sub() GestionarGruposMarketing(nombre)
+                flw.Controls.Add(btnGr)
+            End If
+
+            ' Mirror of the Mascotas button on Clientes: it needs the Clientes section permission.
+            If entidad = "Mascotas" AndAlso Permisos.Puede("sec:Clientes") Then
+                Dim btnCli As New Button With {.Text = "Cliente"}
+                TemaPribera.EstiloBtnBarra(btnCli, "clientes", Color.FromArgb(90, 110, 170), True)
+                AddHandler btnCli.Click, Sub() VerClienteDeMascota(nombre)
+                flw.Controls.Add(btnCli)
+            End If
+
+            ' Permisos depends only on editable and on the Roles section being visible; no btn:
+            ' key is checked for it.
+            If entidad = "Roles" Then
+                Dim btnPerm As New Button With {.Text = "Permisos"}
+                TemaPribera.EstiloBtnBarra(btnPerm, "usuarios", Color.FromArgb(120, 70, 160), True)
+                AddHandler btnPerm.Click, Sub() AbrirFormPermisos(nombre)
+                flw.Controls.Add(btnPerm)
+            End If
+
+            ' Aplicar una lista de precios al catálogo
+            If entidad = "ListasPrecios" Then
+                Dim btnAplicar As New Button With {.Text = "Aplicar lista"}
+                TemaPribera.EstiloBtnBarra(btnAplicar, "precios", Color.FromArgb(0, 140, 190), True)
+                AddHandler btnAplicar.Click, Sub() AplicarListaPrecios(nombre)
+                flw.Controls.Add(btnAplicar)
+            End If
+
+            ' Cambiar la forma de pago de una venta
+            If entidad = "Ventas" AndAlso Permisos.Puede("btn:Ventas:CambiarPago") Then
+                Dim btnCambiarPago As New Button With {.Text = "Forma de pago"}
+                TemaPribera.EstiloBtnBarra(btnCambiarPago, "precios", Color.FromArgb(0, 140, 190), True)
+                AddHandler btnCambiarPago.Click, Sub() CambiarFormaPagoVenta(nombre)
+                flw.Controls.Add(btnCambiarPago)
+            End If
+
+            If entidad = "Proveedores" Then
+                Dim btnImportarLista As New Button With {.Text = "Importar lista"}
+                TemaPribera.EstiloBtnBarra(btnImportarLista, "precios", Color.FromArgb(0, 140, 190), True)
+                AddHandler btnImportarLista.Click, Sub() ImportarPreciosProveedores()
+                flw.Controls.Add(btnImportarLista)
+            End If
+
+            If entidad = "Productos" Then
+                ' Botón "Eliminar sel." para productos (borrado masivo de seleccionados)
+                Dim nombreEliminarSel As String = nombre
+                Dim btnEliminarSel As New Button With {.Text = "Eliminar sel."}
+                TemaPribera.EstiloBtnBarra(btnEliminarSel, "salir", Color.FromArgb(180, 50, 50), True)
+                AddHandler btnEliminarSel.Click, Sub() EliminarProductosSeleccionados(nombreEliminarSel)
+                flw.Controls.Add(btnEliminarSel)
+
+                ' Botón "Marcar todos" para seleccionar todos los productos visibles (filtrados)
+                Dim nombreMarcarTodos As String = nombre
+                Dim btnMarcarTodos As New Button With {.Text = "Marcar todos"}
+                TemaPribera.EstiloBtnBarra(btnMarcarTodos, "servicios", Color.FromArgb(21, 101, 192), True)
+                AddHandler btnMarcarTodos.Click, Sub() SeleccionarTodosProductos(nombreMarcarTodos)
+                flw.Controls.Add(btnMarcarTodos)
+
+                ' Botón "Histórico" para productos
+                Dim nombreHistorico As String = nombre
+                Dim btnHistorico As New Button With {.Text = "Histórico"}
+                TemaPribera.EstiloBtnBarra(btnHistorico, "stock", Color.FromArgb(0, 120, 90), True)
+                AddHandler btnHistorico.Click, Sub() VerHistoricoProducto(nombreHistorico)
+                flw.Controls.Add(btnHistorico)
+            End If
+
+            ' Botón "Comp. s/ ARCA" para ventas
+            If entidad = "Ventas" Then
+                Dim btnCompS As New Button With {.Text = "Comp. s/ ARCA"}
+                TemaPribera.EstiloBtnBarra(btnCompS, "ventas", Color.FromArgb(0, 105, 120), True)
+                AddHandler btnCompS.Click, Sub() AbrirComprobantesSinFiscal(nombre)
+                flw.Controls.Add(btnCompS)
+            End If
+        End If
+
+        ' Botón "Anular" para facturas AFIP
+        If entidad = "FacturasAfip" Then
+            Dim btnAnular As New Button With {.Text = "Anular"}
+            TemaPribera.EstiloBtnBarra(btnAnular, "salir", Color.FromArgb(170, 70, 60), True)
+            ' Anular receives origen as well as nombre and is added even when editable is False.
+            AddHandler btnAnular.Click, Sub() AnularFacturasAfip(nombre, origen)
+            flw.Controls.Add(btnAnular)
+        End If
+
+        ' Botones específicos de Productos (recalcular precios y ajuste por porcentaje)
+        If entidad = "Productos" Then
+            ' Both price buttons are added even when editable is False. nombreRecalc and
+            ' origenRecalc feed both handlers.
+            Dim nombreRecalc As String = nombre
+            Dim origenRecalc As String = origen
+            Dim btnRecalcular As New Button With {.Text = "Recalcular precios"}
+            TemaPribera.EstiloBtnBarra(btnRecalcular, "stock", Color.FromArgb(21, 101, 192), True)
+            AddHandler btnRecalcular.Click, Sub() RecalcularPreciosProductos(nombreRecalc, origenRecalc)
+            flw.Controls.Add(btnRecalcular)
+
+            Dim btnAjusteMasivo As New Button With {.Text = "% por rubro / proveedor"}
+            TemaPribera.EstiloBtnBarra(btnAjusteMasivo, "stock", Color.FromArgb(123, 31, 162), True)
+            AddHandler btnAjusteMasivo.Click, Sub() AbrirAjusteMasivoProductos(nombreRecalc)
+            flw.Controls.Add(btnAjusteMasivo)
+        End If
+
+        Dim btnXls As New Button With {.Text = "Excel"}
+        TemaPribera.EstiloBtnBarra(btnXls, "backup", Color.FromArgb(88, 145, 70), True)
+        AddHandler btnXls.Click, Sub() ExportarExcel(nombre)
+        ' At this point Excel goes into flw for every section, Productos included; Imprimir is not
+        ' placed yet.
+        flw.Controls.Add(btnXls)
+
+        Dim btnPdf As New Button With {.Text = "Imprimir"}
+        TemaPribera.EstiloBtnBarra(btnPdf, "manual", Color.FromArgb(8, 37, 67), True)
+        AddHandler btnPdf.Click, Sub() ExportarPDF(nombre, origen)
+
+        ' En Productos no agregamos Excel y PDF a la barra; se agregan en una fila aparte
+        Dim esProductos As Boolean = (entidad = "Productos")
+
+        ' Si no es Productos, agregarlos normal a la barra
+        If Not esProductos Then
+            flw.Controls.Add(btnXls)
+            flw.Controls.Add(btnPdf)
+        End If
+
+        ' This runs after every conditional button is in flw, so it sees the full set for this
+        ' role and section. Buttons later moved out of flw or added to it do not pass through it
+        ' again.
+        TemaPribera.OrdenarBarraAcciones(flw)
+        pnlBarra.Controls.Add(flw)
+        ' Reacomodar la barra de acciones cuando cambia su tamaño
+        ' (el wrap de los botones depende del ancho del panel).
+        ' SizeChanged también dispara en el primer layout y en maximizar.
+        If esTableroImagen Then
+            ' HandleCreated is wired as well, so packing also runs once the panel's window exists,
+            ' not only on later size changes.
+            Dim ajustarBarra As EventHandler = Sub(s, ev) EmpaquetarBarraAcciones(pnlBarra, flw)
+            AddHandler pnlBarra.SizeChanged, ajustarBarra
+            AddHandler pnlBarra.HandleCreated, ajustarBarra
+        End If
+
+
+        ' ── Barra de búsqueda ────────────────────────────────────────────────
+        ' Buscador libre por palabras (BuscadorPalabras), alineado a la derecha
+        ' de la barra de acciones.
+        If entidad = "Clientes" OrElse entidad = "Mascotas" OrElse
+           entidad = "Ventas" OrElse entidad = "Servicios" OrElse
+           entidad = "Productos" OrElse entidad = "Proveedores" Then
+            Dim nombreBuscar As String = nombre
+            Dim pnlFiltros As New Panel With {
+            .Width = 340, .Dock = DockStyle.Right,
+            .BackColor = Color.FromArgb(245, 248, 250),
+            .Padding = New Padding(10, 0, 10, 0)
+        }
+            ' Column 0 sizes to the label and column 2 to the clear button. Column 1 takes the
+            ' remaining width, and the text box, anchored Left and Right, stretches with it.
+            Dim tlyB As New TableLayoutPanel With {
+            .Dock = DockStyle.Fill, .ColumnCount = 3, .RowCount = 1,
+            .BackColor = Color.FromArgb(245, 248, 250)
+        }
+            tlyB.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
+            tlyB.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+            tlyB.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
+
+            Dim lblB As New Label With {
+            .Text = "Buscar:", .AutoSize = True, .Anchor = AnchorStyles.Left,
+            .Margin = New Padding(0, 0, 8, 0),
+            .ForeColor = Color.FromArgb(100, 116, 139),
+            .Font = New Font("Segoe UI Semibold", 10)
+        }
+            Dim txt As New TextBox With {
+            .Anchor = AnchorStyles.Left Or AnchorStyles.Right,
+            .Font = New Font("Segoe UI", 11), .BorderStyle = BorderStyle.FixedSingle,
+            .Margin = New Padding(0, 0, 0, 0)
+        }
+            Dim btnX As New Button With {
+            .Text = ChrW(&H2715), .Anchor = AnchorStyles.None,
+            .Size = New Size(30, 28), .FlatStyle = FlatStyle.Flat,
+            .BackColor = Color.White, .ForeColor = Color.FromArgb(120, 130, 150),
+            .Font = New Font("Segoe UI", 9), .Margin = New Padding(6, 0, 0, 0)
+        }
+            btnX.FlatAppearance.BorderColor = Color.FromArgb(210, 218, 228)
+
+            ' Lógica multi-palabra: buscador reutilizable (BuscadorPalabras) bindeado
+            ' a esta grilla. FuenteTabla devuelve el DataTable de la grilla.
+            Dim bp As BuscadorPalabras = BuscadorPalabras.Activar(txt, Sub(t) BuscarEnGrilla(nombreBuscar, t))
+            ' The lambda reads _dtGr when a search runs, not now, so it sees tables loaded after
+            ' the tab is built. Before the first load, it returns Nothing.
+            bp.FuenteTabla = Function() If(_dtGr.ContainsKey(nombreBuscar), _dtGr(nombreBuscar), Nothing)
+            If entidad = "Productos" Then
+                ' Productos limits word matching to these two column names; other sections keep
+                ' the BuscadorPalabras default.
+                bp.ColumnasPalabras = New String() {"Descripcion producto", "Proveedor"}
+            End If
+
+            ' El botón ✕ deja el buscador vacío.
+            AddHandler btnX.Click, Sub() txt.Text = ""
+
+            tlyB.Controls.Add(lblB, 0, 0)
+            tlyB.Controls.Add(txt, 1, 0)
+            tlyB.Controls.Add(btnX, 2, 0)
+            pnlFiltros.Controls.Add(tlyB)
+            ' Keyed by tab name. Turnos stores its own box in the same dictionary further down;
+            ' the two never collide because Turnos is not in the list above.
+            txtBuscarGrilla(nombre) = txt
+
+            ' En Productos y Proveedores, el buscador va en un panel separado arriba de todo
+            If entidad = "Productos" OrElse entidad = "Proveedores" Then
+                ' pnlGiftcardLabel is created only here, so it is non-Nothing exactly for
+                ' Productos and Proveedores. The status combo, the Excel/PDF row and the counter
+                ' test it to choose between this row and the action bar.
+                pnlGiftcardLabel = New Panel With {
+                    .Dock = DockStyle.Top, .Height = 46,
+                    .BackColor = Color.FromArgb(245, 248, 250)
+                }
+                pnlFiltros.Dock = DockStyle.Right
+                pnlGiftcardLabel.Controls.Add(pnlFiltros)
+            Else
+                ' Para otras entidades, va en la barra de acciones
+                pnlBarra.Controls.Add(pnlFiltros)
+            End If
+        End If
+
+        ' ── Combo de filtro por estado (solo entidades con estado lógico) ───
+        ' Combo Activos / Inactivos / Todos. El valor vive por grilla en
+        ' cboEstadoGrilla y al cambiarlo se recarga la grilla.
+        If editable AndAlso EntidadTieneEstado(entidad) Then
+            Dim nombreEstado As String = nombre
+            Dim pnlEstado As New Panel With {
+            .Dock = DockStyle.Right, .Width = 180,
+            .BackColor = Color.FromArgb(245, 248, 250),
+            .Padding = New Padding(6, 9, 8, 9)
+        }
+            Dim lblEstado As New Label With {
+            .Dock = DockStyle.Left, .Width = 50, .Text = "Estado:",
+            .TextAlign = ContentAlignment.MiddleLeft,
+            .ForeColor = Color.FromArgb(100, 116, 139)
+        }
+            Dim cbo As New ComboBox With {
+            .Dock = DockStyle.Fill, .DropDownStyle = ComboBoxStyle.DropDownList,
+            .Font = New Font("Segoe UI", 9)
+        }
+            cbo.Items.AddRange(New String() {"Activos", "Inactivos", "Todos"})
+            cbo.SelectedIndex = If(entidad = "FormasPago", 2, 0)   ' default: FormasPago → Todos; el resto → Activos
+            AddHandler cbo.SelectedIndexChanged, Sub() RecargarGrilla(origen, nombreEstado)
+            pnlEstado.Controls.Add(cbo)
+            ' The Fill combo is added first and the Left label after it. Docked controls are laid
+            ' out from the last added to the first, so the label claims its 50 pixels and the
+            ' combo takes the rest.
+            pnlEstado.Controls.Add(lblEstado)
+            cboEstadoGrilla(nombre) = cbo
+            ' Para Productos y Proveedores, va en el panel de arriba
+            ' Para otras entidades, va en la barra de acciones
+            If pnlGiftcardLabel IsNot Nothing Then
+                pnlGiftcardLabel.Controls.Add(pnlEstado)
+            Else
+                ' In the action bar this panel is added after the search panel, and both dock
+                ' Right. The status combo therefore sits at the far right, with the search to its
+                ' left.
+                pnlBarra.Controls.Add(pnlEstado)
+            End If
+        End If
+
+
+        ' ── Fila con botones Excel/PDF para Productos ────────────────────────
+        If esProductos Then
+            Dim flwExcelPdf As New FlowLayoutPanel With {
+            .Dock = DockStyle.Left, .Width = 250, .WrapContents = False,
+            .BackColor = Color.FromArgb(245, 248, 250),
+            .Padding = New Padding(6, 0, 0, 0), .Margin = New Padding(0)
+        }
+            ' A control has only one parent, so adding btnXls here removes it from flw, where it
+            ' was placed earlier.
+            flwExcelPdf.Controls.Add(btnXls)
+            flwExcelPdf.Controls.Add(btnPdf)
+
+            ' Va en el panel de arriba; si no existe, los botones vuelven a la barra
+            If pnlGiftcardLabel IsNot Nothing Then
+                pnlGiftcardLabel.Controls.Add(flwExcelPdf)
+            Else
+                flw.Controls.Add(btnXls)
+                flw.Controls.Add(btnPdf)
+            End If
+        End If
+
+        ' ── Label de conteo para Productos y Proveedores ────────────────────
+        If entidad = "Productos" OrElse entidad = "Proveedores" Then
+            Dim lblConteo As New Label With {
+        .Dock = DockStyle.Left,
+        .AutoSize = False,
+        .Width = 150,
+        .TextAlign = ContentAlignment.MiddleLeft,
+        .Padding = New Padding(12, 0, 0, 0),
+        .Font = New Font("Segoe UI", 9),
+        .ForeColor = Color.FromArgb(71, 85, 105),
+        .Text = ""
+    }
+            ' Guardar el label para actualizarlo con el conteo real
+            lblConteoProductos(nombre) = lblConteo
+            ' Va en el panel de arriba; si no existe, en la barra de acciones
+            If pnlGiftcardLabel IsNot Nothing Then
+                pnlGiftcardLabel.Controls.Add(lblConteo)
+            Else
+                pnlBarra.Controls.Add(lblConteo)
+            End If
+        End If
+
+        ' ── Grilla ─────────────────────────────────────────────────────
+        Dim dgv As New DataGridView With {
+            .Dock = DockStyle.Fill, .ReadOnly = True,
+            .AllowUserToAddRows = False, .AllowUserToDeleteRows = False,
+            .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill,
+            .SelectionMode = DataGridViewSelectionMode.FullRowSelect,
+            .MultiSelect = False,
+            .BackgroundColor = Color.White,
+            .BorderStyle = BorderStyle.None
+        }
+        ' FormatearStock runs for every grid. Ventas adds ResaltarNotaCredito, and both handlers
+        ' run for each cell in the order they were attached.
+        AddHandler dgv.CellFormatting, AddressOf FormatearStock
+        If entidad = "Ventas" Then
+            AddHandler dgv.CellFormatting, AddressOf ResaltarNotaCredito
+        End If
+        AddHandler dgv.CellDoubleClick, Sub(s, ev) NavegarHijoDesdeGrilla(nombre, ev)
+        EstiloGrillaPetShop(dgv)
+
+        ' ── Turnos: buscador avanzado en la barra de acciones ──────────────
+        If entidad = "Turnos" Then
+            Dim nombreTurnos As String = nombre
+            Dim clrAmarillo = Color.FromArgb(59, 130, 246)
+
+            Dim pnlBuscadorTurnos As New Panel With {
+                .Width = 540, .Dock = DockStyle.Right,
+                .BackColor = Color.FromArgb(245, 248, 250)
+            }
+            Dim tlyBarraTurnos As New TableLayoutPanel With {
+                .Dock = DockStyle.Fill, .ColumnCount = 4, .RowCount = 1,
+                .BackColor = Color.FromArgb(245, 248, 250),
+                .Padding = New Padding(4, 8, 6, 8)
+            }
+            tlyBarraTurnos.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
+            tlyBarraTurnos.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 130))
+            tlyBarraTurnos.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+            tlyBarraTurnos.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 84))
+            tlyBarraTurnos.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 36))
+            Dim cboMotBuscarTurnos As New ComboBox With {
+                .Dock = DockStyle.Fill, .DropDownStyle = ComboBoxStyle.DropDownList,
+                .Font = New Font("Segoe UI", 8.5F), .Margin = New Padding(0, 0, 4, 0),
+                .FlatStyle = FlatStyle.Flat
+            }
+            cboMotBuscarTurnos.Items.AddRange(New String() {
+                "Todos los campos", "Cliente", "Mascota", "Servicio", "Estado", "Tipo",
+                "Especie", "Responsable", "Sucursal", "Telefono", "WhatsApp"})
+            ' The handlers pass the combo's Text, so these item strings are exactly what
+            ' EjecutarBusquedaAvanzada receives. Renaming an item changes that value.
+            cboMotBuscarTurnos.SelectedIndex = 0
+            Dim txtBusTurnos As New TextBox With {
+                .Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 9),
+                .BorderStyle = BorderStyle.FixedSingle, .Margin = New Padding(2, 0, 4, 0)
+            }
+            Dim btnBuscarTurnos As New Button With {
+                .Text = "Buscar", .Dock = DockStyle.Fill,
+                .BackColor = clrAmarillo, .ForeColor = Color.White,
+                .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 8.5F),
+                .Margin = New Padding(0)
+            }
+            btnBuscarTurnos.FlatAppearance.BorderSize = 0
+            AplicarIconoBoton(btnBuscarTurnos, "actualizar", Color.White)
+            AddHandler btnBuscarTurnos.Click, Sub() EjecutarBusquedaAvanzada(nombreTurnos, cboMotBuscarTurnos.Text, txtBusTurnos.Text)
+            AddHandler txtBusTurnos.KeyDown, Sub(s, ev)
+                                                 If ev.KeyCode = Keys.Enter Then
+                                                     ' Marks Enter as handled so the single-line TextBox
+                                                     ' does not process the key itself.
+                                                     ev.SuppressKeyPress = True
+                                                     EjecutarBusquedaAvanzada(nombreTurnos, cboMotBuscarTurnos.Text, txtBusTurnos.Text)
+                                                 End If
+                                             End Sub
+            Dim btnBuscarLimpTurnos As New Button With {
+                .Text = ChrW(&H2715), .Dock = DockStyle.Fill,
+                .FlatStyle = FlatStyle.Flat, .BackColor = Color.FromArgb(245, 248, 250),
+                .ForeColor = Color.FromArgb(120, 130, 150), .Font = New Font("Segoe UI", 9),
+                .Margin = New Padding(2, 0, 0, 0)
+            }
+            btnBuscarLimpTurnos.FlatAppearance.BorderSize = 0
+            ' A search runs only on the button or on Enter, so clearing the text alone would keep
+            ' the old result. The empty search is therefore run explicitly.
+            AddHandler btnBuscarLimpTurnos.Click, Sub()
+                                                      txtBusTurnos.Text = ""
+                                                      EjecutarBusquedaAvanzada(nombreTurnos, cboMotBuscarTurnos.Text, "")
+                                                  End Sub
+            tlyBarraTurnos.Controls.Add(cboMotBuscarTurnos, 0, 0)
+            tlyBarraTurnos.Controls.Add(txtBusTurnos, 1, 0)
+            tlyBarraTurnos.Controls.Add(btnBuscarTurnos, 2, 0)
+            tlyBarraTurnos.Controls.Add(btnBuscarLimpTurnos, 3, 0)
+            pnlBuscadorTurnos.Controls.Add(tlyBarraTurnos)
+            ' The Turnos box is stored under the tab name, like the simple search box.
+            ' Recordatorios and Pedidos do not store theirs.
+            txtBuscarGrilla(nombre) = txtBusTurnos
+            pnlBarra.Controls.Add(pnlBuscadorTurnos)
+
+            Dim dgvTurnos As DataGridView = dgv
+            ' The grid is hidden behind the calendar, but selection changes on it still drive
+            ' VerDetalleGenerico.
+            AddHandler dgv.SelectionChanged, Sub() VerDetalleGenerico(nombreTurnos, dgvTurnos)
+        End If
+
+        ' ── Recordatorios: buscador avanzado en la barra de acciones ────────
+        If entidad = "Recordatorios" Then
+            Dim nombreRec As String = nombre
+            Dim clrAmarillo = Color.FromArgb(59, 130, 246)
+            Dim pnlBuscadorRec As New Panel With {
+                .Width = 540, .Dock = DockStyle.Right,
+                .BackColor = Color.FromArgb(245, 248, 250)
+            }
+            Dim tlyBarraRec As New TableLayoutPanel With {
+                .Dock = DockStyle.Fill, .ColumnCount = 4, .RowCount = 1,
+                .BackColor = Color.FromArgb(245, 248, 250),
+                .Padding = New Padding(4, 8, 6, 8)
+            }
+            tlyBarraRec.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
+            tlyBarraRec.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 130))
+            tlyBarraRec.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+            tlyBarraRec.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 84))
+            tlyBarraRec.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 36))
+            Dim cboMotBuscarRec As New ComboBox With {
+                .Dock = DockStyle.Fill, .DropDownStyle = ComboBoxStyle.DropDownList,
+                .Font = New Font("Segoe UI", 8.5F), .Margin = New Padding(0, 0, 4, 0),
+                .FlatStyle = FlatStyle.Flat
+            }
+            cboMotBuscarRec.Items.AddRange(New String() {
+                "Todos los campos", "Cliente", "Mascota", "Tipo", "Estado", "Canal", "Mensaje"})
+            cboMotBuscarRec.SelectedIndex = 0
+            Dim txtBusRec As New TextBox With {
+                .Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 9),
+                .BorderStyle = BorderStyle.FixedSingle, .Margin = New Padding(2, 0, 4, 0)
+            }
+            Dim btnBuscarRec As New Button With {
+                .Text = "Buscar", .Dock = DockStyle.Fill,
+                .BackColor = clrAmarillo, .ForeColor = Color.White,
+                .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 8.5F),
+                .Margin = New Padding(0)
+            }
+            btnBuscarRec.FlatAppearance.BorderSize = 0
+            AplicarIconoBoton(btnBuscarRec, "actualizar", Color.White)
+            Dim btnLimpRec As New Button With {
+                .Text = ChrW(&H2715), .Dock = DockStyle.Fill,
+                .FlatStyle = FlatStyle.Flat, .BackColor = Color.FromArgb(245, 248, 250),
+                .ForeColor = Color.FromArgb(120, 130, 150), .Font = New Font("Segoe UI", 9),
+                .Margin = New Padding(2, 0, 0, 0)
+            }
+            btnLimpRec.FlatAppearance.BorderSize = 0
+            AddHandler btnBuscarRec.Click, Sub() EjecutarBusquedaAvanzada(nombreRec, cboMotBuscarRec.Text, txtBusRec.Text)
+            AddHandler txtBusRec.KeyDown, Sub(s, ev)
+                                              If ev.KeyCode = Keys.Enter Then
+                                                  ev.SuppressKeyPress = True
+                                                  EjecutarBusquedaAvanzada(nombreRec, cboMotBuscarRec.Text, txtBusRec.Text)
+                                              End If
+                                          End Sub
+            AddHandler btnLimpRec.Click, Sub()
+                                             txtBusRec.Text = ""
+                                             EjecutarBusquedaAvanzada(nombreRec, cboMotBuscarRec.Text, "")
+                                         End Sub
+            tlyBarraRec.Controls.Add(cboMotBuscarRec, 0, 0)
+            tlyBarraRec.Controls.Add(txtBusRec, 1, 0)
+            tlyBarraRec.Controls.Add(btnBuscarRec, 2, 0)
+            tlyBarraRec.Controls.Add(btnLimpRec, 3, 0)
+            pnlBuscadorRec.Controls.Add(tlyBarraRec)
+            pnlBarra.Controls.Add(pnlBuscadorRec)
+        End If
+
+        ' ── Pedidos: buscador avanzado en la barra de acciones ─────────────
+        If entidad = "Pedidos" Then
+            Dim nombrePed As String = nombre
+            Dim clrAmarillo = Color.FromArgb(59, 130, 246)
+            Dim pnlBuscadorPed As New Panel With {
+                .Width = 540, .Dock = DockStyle.Right,
+                .BackColor = Color.FromArgb(245, 248, 250)
+            }
+            Dim tlyBarraPed As New TableLayoutPanel With {
+                .Dock = DockStyle.Fill, .ColumnCount = 4, .RowCount = 1,
+                .BackColor = Color.FromArgb(245, 248, 250),
+                .Padding = New Padding(4, 8, 6, 8)
+            }
+            tlyBarraPed.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
+            tlyBarraPed.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 130))
+            tlyBarraPed.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+            tlyBarraPed.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 84))
+            tlyBarraPed.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 36))
+            Dim cboMotBuscarPed As New ComboBox With {
+                .Dock = DockStyle.Fill, .DropDownStyle = ComboBoxStyle.DropDownList,
+                .Font = New Font("Segoe UI", 8.5F), .Margin = New Padding(0, 0, 4, 0),
+                .FlatStyle = FlatStyle.Flat
+            }
+            cboMotBuscarPed.Items.AddRange(New String() {
+                "Todos los campos", "Cliente", "Producto", "Detalle pedido", "Estado", "Canal", "Telefono"})
+            cboMotBuscarPed.SelectedIndex = 0
+            Dim txtBusPed As New TextBox With {
+                .Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 9),
+                .BorderStyle = BorderStyle.FixedSingle, .Margin = New Padding(2, 0, 4, 0)
+            }
+            Dim btnBuscarPed As New Button With {
+                .Text = "Buscar", .Dock = DockStyle.Fill,
+                .BackColor = clrAmarillo, .ForeColor = Color.White,
+                .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 8.5F),
+                .Margin = New Padding(0)
+            }
+            btnBuscarPed.FlatAppearance.BorderSize = 0
+            AplicarIconoBoton(btnBuscarPed, "actualizar", Color.White)
+            Dim btnLimpPed As New Button With {
+                .Text = ChrW(&H2715), .Dock = DockStyle.Fill,
+                .FlatStyle = FlatStyle.Flat, .BackColor = Color.FromArgb(245, 248, 250),
+                .ForeColor = Color.FromArgb(120, 130, 150), .Font = New Font("Segoe UI", 9),
+                .Margin = New Padding(2, 0, 0, 0)
+            }
+            btnLimpPed.FlatAppearance.BorderSize = 0
+            AddHandler btnBuscarPed.Click, Sub() EjecutarBusquedaAvanzada(nombrePed, cboMotBuscarPed.Text, txtBusPed.Text)
+            AddHandler txtBusPed.KeyDown, Sub(s, ev)
+                                              If ev.KeyCode = Keys.Enter Then
+                                                  ev.SuppressKeyPress = True
+                                                  EjecutarBusquedaAvanzada(nombrePed, cboMotBuscarPed.Text, txtBusPed.Text)
+                                              End If
+                                          End Sub
+            AddHandler btnLimpPed.Click, Sub()
+                                             txtBusPed.Text = ""
+                                             EjecutarBusquedaAvanzada(nombrePed, cboMotBuscarPed.Text, "")
+                                         End Sub
+            tlyBarraPed.Controls.Add(cboMotBuscarPed, 0, 0)
+            tlyBarraPed.Controls.Add(txtBusPed, 1, 0)
+            tlyBarraPed.Controls.Add(btnBuscarPed, 2, 0)
+            tlyBarraPed.Controls.Add(btnLimpPed, 3, 0)
+            pnlBuscadorPed.Controls.Add(tlyBarraPed)
+            pnlBarra.Controls.Add(pnlBuscadorPed)
+        End If
+
+        ' ── Contenido del tab: calendario (grilla oculta) o grilla ─────────
+        If entidad = "Pedidos" Then
+            ' The grid stays in the tab, hidden, and is still stored in grillas below. The name
+            ' therefore maps to a live grid while the calendar is what the user sees.
+            dgv.Dock = DockStyle.Fill
+            dgv.Visible = False
+            Dim pnlCalPed = CrearCalendarioPedidos(nombre)
+            Dim pnlTabPed As New Panel With {.Dock = DockStyle.Fill}
+            pnlTabPed.Controls.Add(dgv)
+            pnlTabPed.Controls.Add(pnlCalPed)
+            panelCalendarioPedidos(nombre) = pnlCalPed
+            tab.Controls.Add(pnlTabPed)
+        ElseIf entidad = "Turnos" Then
+            dgv.Dock = DockStyle.Fill
+            dgv.Visible = False  ' Ocultamos la grilla, mostramos el calendario
+            Dim pnlCal = CrearCalendarioAgenda(nombre)
+            Dim pnlTabCal As New Panel With {.Dock = DockStyle.Fill}
+            pnlTabCal.Controls.Add(dgv)
+            pnlTabCal.Controls.Add(pnlCal)
+            panelCalendarioAgenda(nombre) = pnlCal
+            tab.Controls.Add(pnlTabCal)
+        ElseIf entidad = "Recordatorios" Then
+            dgv.Dock = DockStyle.Fill
+            dgv.Visible = False  ' Mostramos el calendario
+            Dim pnlCal = CrearCalendarioRecordatorios(nombre)
+            Dim pnlTabCal As New Panel With {.Dock = DockStyle.Fill}
+            pnlTabCal.Controls.Add(dgv)
+            pnlTabCal.Controls.Add(pnlCal)
+            panelCalendarioRecordatorios(nombre) = pnlCal
+            tab.Controls.Add(pnlTabCal)
+        Else
+            tab.Controls.Add(dgv)
+        End If
+
+        ' Agregar panel de KPIs si es Ventas
+        If entidad = "Ventas" Then tab.Controls.Add(CrearKpisVentas())
+
+        ' Agregar panel de filtros de Ventas (debe ir debajo del KPI panel)
+        If entidad = "Ventas" Then tab.Controls.Add(CrearBarraFiltrosVentas(nombre, origen))
+
+        ' This row is added before pnlBarra, and both dock Top. The last added is laid out first,
+        ' so the action bar sits above this row, and the grid, added earlier with Fill, takes the
+        ' space left over.
+        If pnlGiftcardLabel IsNot Nothing Then
+            tab.Controls.Add(pnlGiftcardLabel)
+        End If
+        tab.Controls.Add(pnlBarra)
+        tabs.TabPages.Add(tab)
+        ' The tab is already in the TabControl when these maps are filled. Anything that reacts to
+        ' the tab being added cannot yet find its grid or entity by name.
+        grillas(nombre) = dgv
+        entidades(nombre) = entidad
+        dgv.Tag = origen   ' tag para recargar
+    End Sub
+End Class
