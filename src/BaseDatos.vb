@@ -39,6 +39,15 @@ Public Class BaseDatos
         EjecutarSQLArray(sql, parametros)
     End Sub
 
+    Public Shared Sub Ejecutar(sql As String, ParamArray parametros() As SQLiteParameter)
+        EjecutarSQL(sql, parametros)
+    End Sub
+
+    ''' <summary>Ejecuta un INSERT y devuelve el Id nuevo, en la misma conexión.</summary>
+    Public Shared Function EjecutarInsertId(sql As String, ParamArray parametros() As SQLiteParameter) As Integer
+        Return Convert.ToInt32(ObtenerValorArray(sql & "; SELECT last_insert_rowid()", parametros))
+    End Function
+
     ''' <summary>
     ''' Each call opens and closes its own connection, so consecutive calls are separate
     ''' autocommitted statements. CommandTimeout is in seconds.
@@ -394,20 +403,6 @@ Public Class BaseDatos
         '============================================================
         EjecutarSQL("CREATE TABLE IF NOT EXISTS HistorialPrecioProducto (Id INTEGER PRIMARY KEY AUTOINCREMENT, ProductoId INTEGER NOT NULL, Fecha TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP, Costo REAL NOT NULL DEFAULT 0, CostoBien REAL NOT NULL DEFAULT 0, PrecioVenta REAL NOT NULL DEFAULT 0, Motivo TEXT)")
 
-        ' Punto de partida: el estado actual de cada producto que todavía no tenga historial
-        EjecutarSQL("INSERT INTO HistorialPrecioProducto (ProductoId, Fecha, Costo, CostoBien, PrecioVenta, Motivo) " &
-                    "SELECT p.Id, '2000-01-01', p.Costo, " &
-                    "CAST(CASE WHEN ISNULL(p.AplicarFormula,1)=1 THEN p.Costo*(1+ISNULL(pr.ResultadoFormulaPorcentaje,0)/100.0) ELSE p.Costo END AS DECIMAL(18,2)), " &
-                    "p.PrecioEfectivo, 'Snapshot inicial' " &
-                    "FROM Productos p LEFT JOIN Proveedores pr ON pr.Id=p.ProveedorId " &
-                    "WHERE NOT EXISTS (SELECT 1 FROM HistorialPrecioProducto h WHERE h.ProductoId=p.Id)")
-
-        ' Snapshots por cada reprecio de ingreso que aún no figuren
-        EjecutarSQL("INSERT INTO HistorialPrecioProducto (ProductoId, Fecha, Costo, CostoBien, PrecioVenta, Motivo) " &
-                    "SELECT idt.ProductoId, ig.Fecha, idt.CostoUnitario, idt.CostoBien, idt.PrecioVenta, 'Ingreso mercadería' " &
-                    "FROM IngresoDetalle idt INNER JOIN Ingresos ig ON ig.Id=idt.IngresoId " &
-                    "WHERE idt.ProductoId IS NOT NULL AND NOT EXISTS (SELECT 1 FROM HistorialPrecioProducto h WHERE h.ProductoId=idt.ProductoId AND h.Fecha=ig.Fecha AND h.Motivo='Ingreso mercadería')")
-
         ' Índices para que el Kardex responda instantáneamente, incluso con varios años de historial
         EjecutarSQL("CREATE INDEX IF NOT EXISTS IX_HistPrecio_Prod_Fecha ON HistorialPrecioProducto (ProductoId, Fecha)")
         EjecutarSQL("CREATE INDEX IF NOT EXISTS IX_MovStock_Prod_Fecha ON MovimientosStock (ProductoId, Fecha)")
@@ -490,6 +485,21 @@ Public Class BaseDatos
         ' Must follow the table creation above and come before CrearVistas, whose views read
         ' columns added there.
         MigrarEstructura()
+
+        ' Punto de partida: el estado actual de cada producto que todavía no tenga historial
+        EjecutarSQL("INSERT INTO HistorialPrecioProducto (ProductoId, Fecha, Costo, CostoBien, PrecioVenta, Motivo) " &
+                    "SELECT p.Id, '2000-01-01', p.Costo, " &
+                    "CAST(CASE WHEN ISNULL(p.AplicarFormula,1)=1 THEN p.Costo*(1+ISNULL(pr.ResultadoFormulaPorcentaje,0)/100.0) ELSE p.Costo END AS DECIMAL(18,2)), " &
+                    "p.PrecioEfectivo, 'Snapshot inicial' " &
+                    "FROM Productos p LEFT JOIN Proveedores pr ON pr.Id=p.ProveedorId " &
+                    "WHERE NOT EXISTS (SELECT 1 FROM HistorialPrecioProducto h WHERE h.ProductoId=p.Id)")
+
+        ' Snapshots por cada reprecio de ingreso que aún no figuren
+        EjecutarSQL("INSERT INTO HistorialPrecioProducto (ProductoId, Fecha, Costo, CostoBien, PrecioVenta, Motivo) " &
+                    "SELECT idt.ProductoId, ig.Fecha, idt.CostoUnitario, idt.CostoBien, idt.PrecioVenta, 'Ingreso mercadería' " &
+                    "FROM IngresoDetalle idt INNER JOIN Ingresos ig ON ig.Id=idt.IngresoId " &
+                    "WHERE idt.ProductoId IS NOT NULL AND NOT EXISTS (SELECT 1 FROM HistorialPrecioProducto h WHERE h.ProductoId=idt.ProductoId AND h.Fecha=ig.Fecha AND h.Motivo='Ingreso mercadería')")
+
         CrearVistas()
     End Sub
 
@@ -524,6 +534,7 @@ Public Class BaseDatos
         AsegurarColumna("Productos", "FraccionKg", "REAL")
         AsegurarColumna("Productos", "Fraccionable", "INTEGER NOT NULL DEFAULT 0")
         AsegurarColumna("Productos", "Favorito", "INTEGER NOT NULL DEFAULT 0")
+        AsegurarColumna("Productos", "CostoBien", "REAL NOT NULL DEFAULT 0")
         AsegurarColumna("Mascotas", "Foto", "BLOB")
         ' Porcentaje and PrecioVenta must exist before the stock seeding further down, which
         ' writes both.
@@ -614,6 +625,7 @@ Public Class BaseDatos
         AsegurarColumna("Clientes", "Grupo", "TEXT")
         EjecutarSQL("CREATE TABLE IF NOT EXISTS GruposClientes (Id INTEGER PRIMARY KEY AUTOINCREMENT, Nombre TEXT NOT NULL, Descripcion TEXT, Activo INTEGER NOT NULL DEFAULT 1)")
         AsegurarColumna("Clientes", "GrupoId", "INTEGER")
+        AsegurarColumna("GruposClientes", "BajaLogica", "INTEGER NOT NULL DEFAULT 0")
         ' Migrar el texto libre a grupos formales (carga nombres que ya usaban los clientes)
         EjecutarSQL("INSERT INTO GruposClientes (Nombre) SELECT DISTINCT TRIM(c.Grupo) FROM Clientes c WHERE c.Grupo IS NOT NULL AND TRIM(c.Grupo)<>'' AND NOT EXISTS (SELECT 1 FROM GruposClientes g WHERE g.Nombre=TRIM(c.Grupo))")
         ' Links each client with an empty GrupoId to the group whose name equals the trimmed text,
@@ -754,23 +766,23 @@ Public Class BaseDatos
 
     ''' <summary>
     ''' Rewrites a fixed set of SQL Server constructs into SQLite syntax. The plain replacements are
-    ''' case-sensitive and need the exact spacing shown, so a query written any other way passes
-    ''' through unchanged.
+    ''' case-sensitive, so a query written any other way passes through unchanged.
     ''' </summary>
     Private Shared Function ConvertirSql(sql As String) As String
         Dim convertido As Object = sql
 
         ' SQL Server usa "SELECT TOP n". SQLite usa LIMIT al final de la consulta.
+        ' "SELECT DISTINCT TOP n" keeps its DISTINCT.
         convertido = System.Text.RegularExpressions.Regex.Replace(
             convertido,
-            "SELECT\s+TOP\s+(\d+)\s+",
-            "SELECT ",
+            "SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+",
+            "SELECT $1",
             System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
         ' This match runs on the original text because convertido no longer contains TOP.
         Dim top = System.Text.RegularExpressions.Regex.Match(
             sql,
-            "SELECT\s+TOP\s+(\d+)\s+",
+            "SELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+",
             System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
         ' A statement that already ends in its own LIMIT keeps it and gets no second one.
@@ -779,23 +791,39 @@ Public Class BaseDatos
                convertido,
                "\sLIMIT\s+\d+\s*$",
                System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
-            convertido &= " LIMIT " & top.Groups(1).Value
+            convertido &= " LIMIT " & top.Groups(2).Value
         End If
 
-        convertido = convertido.Replace("GETDATE()", "CURRENT_TIMESTAMP")
+        ' "IF NOT EXISTS (SELECT ...) INSERT INTO T (cols) VALUES (...) | SELECT ..." becomes one INSERT ... SELECT
+        ' guarded by WHERE NOT EXISTS.
+        Dim siNoExiste = System.Text.RegularExpressions.Regex.Match(convertido,
+            "^\s*IF\s+NOT\s+EXISTS\s*(\((?>[^()]+|\((?<d>)|\)(?<-d>))*(?(d)(?!))\))\s*INSERT\s+INTO\s+(\S+)\s*(\([^)]*\))\s*(.*?)\s*$",
+            System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+        If siNoExiste.Success Then
+            Dim origen As String = siNoExiste.Groups(4).Value
+            Dim valores = System.Text.RegularExpressions.Regex.Match(origen, "^VALUES\s*\((.*)\)$", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            origen = If(valores.Success, "SELECT " & valores.Groups(1).Value, "SELECT * FROM (" & origen & ")")
+            convertido = "INSERT INTO " & siNoExiste.Groups(2).Value & " " & siNoExiste.Groups(3).Value & " " & origen & " WHERE NOT EXISTS " & siNoExiste.Groups(1).Value
+        End If
+        ' Text joined with + next to a string literal: "a + ', ' + b" becomes "a || ', ' || b".
+        convertido = System.Text.RegularExpressions.Regex.Replace(convertido, "\s\+\s*(?=')", " || ")
+        convertido = System.Text.RegularExpressions.Regex.Replace(convertido, "(?<=')\s*\+\s", " || ")
+        ' DATEADD(DAY, n, x) with any n and x (x may hold parentheses).
+        convertido = System.Text.RegularExpressions.Regex.Replace(convertido,
+            "DATEADD\(\s*DAY\s*,\s*([^,]+?)\s*,\s*((?>[^()]+|\((?<d>)|\)(?<-d>))*(?(d)(?!)))\)",
+            "datetime($2, ($1) || ' days')", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        ' CHARINDEX(buscado, texto) is instr(texto, buscado); LEN is length.
+        convertido = System.Text.RegularExpressions.Regex.Replace(convertido, "CHARINDEX\(\s*('[^']*'|[^,()]+?)\s*,\s*([^,()]+?)\s*\)", "instr($2, $1)", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        convertido = System.Text.RegularExpressions.Regex.Replace(convertido, "\bLEN\(", "length(", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        ' GETDATE() is the local clock, as every date the program stores through Param.
+        convertido = convertido.Replace("GETDATE()", "datetime('now','localtime')")
         convertido = convertido.Replace("SCOPE_IDENTITY()", "last_insert_rowid()")
         ' Every upper-case "ISNULL(" becomes IFNULL, including the one in _sqlHistPrecio.
         ' Lower-case isnull is left as written.
         convertido = convertido.Replace("ISNULL(", "IFNULL(")
-        convertido = convertido.Replace("c.Apellido + ', ' + c.Nombre", "c.Apellido || ', ' || c.Nombre")
-        convertido = convertido.Replace("Apellido + ', ' + Nombre", "Apellido || ', ' || Nombre")
-        convertido = convertido.Replace("Tipo + ' - ' + Nombre", "Tipo || ' - ' || Nombre")
-        ' Only this exact seven-day form is translated. Other DATEADD intervals pass through
-        ' unchanged.
-        convertido = System.Text.RegularExpressions.Regex.Replace(convertido, "DATEADD\(DAY,\s*7,\s*CURRENT_TIMESTAMP\)", "datetime(CURRENT_TIMESTAMP, '+7 days')", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-        ' The inner expression must not contain a closing parenthesis. "CAST(v.Fecha AS DATE)"
-        ' becomes "date(v.Fecha)", but a function call inside the CAST is not matched.
-        convertido = System.Text.RegularExpressions.Regex.Replace(convertido, "CAST\(([^)]+)\s+AS\s+DATE\)", "date($1)", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        ' "CAST(v.Fecha AS DATE)" becomes "date(v.Fecha)"; the inner expression may hold balanced
+        ' parentheses, as GETDATE's translation does.
+        convertido = System.Text.RegularExpressions.Regex.Replace(convertido, "CAST\(((?:[^()]|\((?<d>)|\)(?<-d>))+?(?(d)(?!)))\s+AS\s+DATE\)", "date($1)", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         ' Style 120 cut to seven characters is year and month. "CONVERT(char(7), v.Fecha, 120)"
         ' becomes "strftime('%Y-%m', v.Fecha)".
         convertido = System.Text.RegularExpressions.Regex.Replace(convertido, "CONVERT\(char\(7\),\s*([^,]+),\s*120\)", "strftime('%Y-%m', $1)", System.Text.RegularExpressions.RegexOptions.IgnoreCase)

@@ -42,3 +42,18 @@ Public Class CampoFormulario
         Me.Requerido = requerido
     End Sub
 End Class
+
+''' <summary>Clase de control que frmEdicion dibuja para cada campo.</summary>
+Public Enum TipoCampo
+    Texto
+    Multilinea
+    Entero
+    DecimalNumero
+    Password
+    Combo
+    FechaHora
+    Check
+    Imagen
+    Seccion
+    Ayuda
+End Enum

@@ -1505,7 +1505,7 @@ Public Class frmImportarListaProveedor
         sb.Append("</row>")
     End Sub
 
-    Private Sub AgregarZip(zip As ZipArchive, nombre As String, contenido As String)
+    Friend Shared Sub AgregarZip(zip As ZipArchive, nombre As String, contenido As String)
         Dim entry = zip.CreateEntry(nombre, CompressionLevel.Optimal)
         ' UTF8Encoding(False) writes no byte order mark.
         Using writer As New StreamWriter(entry.Open(), New UTF8Encoding(False))
@@ -1513,7 +1513,7 @@ Public Class frmImportarListaProveedor
         End Using
     End Sub
 
-    Private Function XmlTexto(contenido As String) As String
+    Friend Shared Function XmlTexto(contenido As String) As String
         If contenido Is Nothing Then Return ""
         ' & is escaped first so the entities added after it are not escaped again.
         Return contenido.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;").Replace("'", "&apos;")

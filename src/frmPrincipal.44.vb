@@ -317,6 +317,8 @@ Partial Public Class frmPrincipal
         ''' <summary>Cargando la lista de grupos (no disparar flujos).</summary>
         Public recargandoGrupos As Boolean
         Public formPrincipal As frmPrincipal
+        ''' <summary>Clientes activos con su grupo actual (los carga RecargarClientes).</summary>
+        Public todosClientes As New List(Of ItemClienteGrupo)
 
         ''' <summary>
         ''' seleccion is shared by reference with the source. formPrincipal is not copied.
@@ -711,5 +713,9 @@ Partial Public Class frmPrincipal
     End Class
 
 #End Region
+
+    ''' <summary>Contexto de SelectorLista (solo se guarda, no se lee).</summary>
+    Friend NotInheritable Class ContextoSelectorLista
+    End Class
 
 End Class

@@ -568,4 +568,19 @@ Partial Public Class frmPrincipal
         End Sub
     End Class
 
+    ''' <summary>Estado del diálogo "% por rubro / proveedor".</summary>
+    Friend NotInheritable Class fn
+        ' Cultura con que se escriben los porcentajes.
+        Public bkb As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+        ' Productos de la lista elegida.
+        Public bkc As DataTable
+        ' Clave de agrupación -> filas de productos.
+        Public bkd As New Dictionary(Of String, List(Of DataRow))
+        ' Clave -> % escrito y todavía no aplicado.
+        Public bke As New Dictionary(Of String, String)
+        ' Hubo cambios de precios: recargar la grilla al cerrar.
+        Public bkf As Boolean
+        Public bkg As frmPrincipal
+    End Class
+
 End Class

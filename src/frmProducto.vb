@@ -269,6 +269,7 @@ Public Class frmProducto
         fotoPanel.Controls.Add(chkFavorito)
         fotoPanel.Controls.Add(chkAplicarFormula)
         fotoPanel.Controls.Add(lblFormulaInfo)
+        fotoPanel.Controls.Add(grpListaPrecio)
 
         izquierda.Controls.Add(fotoPanel)
 

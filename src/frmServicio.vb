@@ -117,6 +117,7 @@ Public Class frmServicio
         AgregarCampo(g1, 1, 0, "Tipo", cboTipo)
         AgregarCampo(g1, 1, 1, "Duración (min)", nudDuracion)
         AgregarCampo(g1, 2, 0, "Costo", nudCosto)
+        AgregarCampo(g1, 2, 1, "Precio general", nudPrecioGeneral)
         gb1.Controls.Add(g1)
 
         ' Precio por sucursal + Margen de venta heredable + ganancia
