@@ -90,6 +90,9 @@ Public NotInheritable Class BuscadorPalabras
     ' Los cuadros de búsqueda activos, uno por cuadro.
     Private Shared ReadOnly _activos As New Dictionary(Of TextBox, BuscadorPalabras)
 
+    ' Cuadros que están mostrando su texto de ayuda (gris) en lugar de un texto escrito.
+    Private Shared ReadOnly _conAyuda As New HashSet(Of TextBox)
+
     ' Lo que cuenta como palabra: tres letras o más.
     Private Shared ReadOnly _rxPalabra As New System.Text.RegularExpressions.Regex("\p{L}{3,}")
 
@@ -150,7 +153,7 @@ Public NotInheritable Class BuscadorPalabras
     ''' cuadro tiene un buscador por palabras con una sugerencia activa; si no,
     ''' el texto tal cual. Sirve haya o no un buscador por palabras.</summary>
     Public Shared Function TextoBusqueda(ByVal tb As TextBox) As String
-        If tb Is Nothing Then Return ""
+        If tb Is Nothing OrElse _conAyuda.Contains(tb) Then Return ""
         Dim b As BuscadorPalabras = Nothing
         If _activos.TryGetValue(tb, b) AndAlso b.SugerenciaActiva Then
             ' The cut is within bounds because SugerenciaActiva has confirmed the text is the
@@ -347,6 +350,39 @@ Public NotInheritable Class BuscadorPalabras
         Loop
         Return False
     End Function
+
+    ''' <summary>Orden de un resultado para el filtro, de mejor a peor: 0 si el
+    ''' texto empieza con el filtro, 1 si lo hace alguna palabra, 2 si lo
+    ''' contiene y 3 si no.</summary>
+    Public Shared Function MejorScore(ByVal texto As String, ByVal f As String) As Integer
+        If String.IsNullOrEmpty(texto) OrElse String.IsNullOrEmpty(f) Then Return 3
+        If texto.StartsWith(f, StringComparison.OrdinalIgnoreCase) Then Return 0
+        If EmpiezaPalabra(texto, f) Then Return 1
+        If texto.IndexOf(f, StringComparison.OrdinalIgnoreCase) >= 0 Then Return 2
+        Return 3
+    End Function
+
+    ''' <summary>Texto de ayuda en gris mientras el cuadro está vacío: se borra
+    ''' al entrar y vuelve al salir si quedó vacío. Mientras se ve,
+    ''' TextoBusqueda devuelve "".</summary>
+    Public Shared Sub InstalarPlaceholder(ByVal tb As TextBox, ByVal texto As String)
+        Dim mostrar As Action = Sub()
+                                    _conAyuda.Add(tb)
+                                    tb.ForeColor = Color.Gray
+                                    tb.Text = texto
+                                End Sub
+        AddHandler tb.Enter, Sub(s, e)
+                                 If _conAyuda.Remove(tb) Then
+                                     tb.Text = ""
+                                     tb.ForeColor = SystemColors.WindowText
+                                 End If
+                             End Sub
+        AddHandler tb.Leave, Sub(s, e)
+                                 If tb.Text = "" Then mostrar()
+                             End Sub
+        AddHandler tb.Disposed, Sub(s, e) _conAyuda.Remove(tb)
+        If tb.Text = "" OrElse tb.Text = texto Then mostrar()
+    End Sub
 
     ''' <summary>Si el filtro coincide con el texto: con tres letras o más,
     ''' en cualquier parte; con menos, al principio de una palabra.</summary>

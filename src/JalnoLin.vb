@@ -38,6 +38,10 @@ Public Class ArcaConfig
     Public Property PuntoVenta As Integer = 1
     Public Property CertificadoPfx As String = ""
     Public Property CertificadoPassword As String = ""
+    ' Optional WSAA and WSFE addresses (keys UrlWsaa and UrlWsfe); empty keeps the ARCA ones of
+    ' Ambiente.
+    Public Property UrlWsaa As String = ""
+    Public Property UrlWsfe As String = ""
 
     Public ReadOnly Property EsProduccion As Boolean
         Get
@@ -75,6 +79,8 @@ Public Class ArcaConfig
                     ' another account, or if corrupt, it loads as an empty password without any
                     ' error.
                     cfg.CertificadoPassword = Desproteger(valor)
+                Case "URLWSAA" : cfg.UrlWsaa = valor
+                Case "URLWSFE" : cfg.UrlWsfe = valor
             End Select
         Next
         If cfg.PuntoVenta <= 0 Then cfg.PuntoVenta = 1
@@ -92,6 +98,8 @@ Public Class ArcaConfig
         ' The password is written encrypted for the current Windows user and Base64 encoded, never
         ' in plain text.
         lineas.Add("CertificadoPassword=" & Proteger(CertificadoPassword))
+        If Not String.IsNullOrWhiteSpace(UrlWsaa) Then lineas.Add("UrlWsaa=" & UrlWsaa.Trim())
+        If Not String.IsNullOrWhiteSpace(UrlWsfe) Then lineas.Add("UrlWsfe=" & UrlWsfe.Trim())
         File.WriteAllLines(RutaArchivo(), lineas.ToArray(), System.Text.Encoding.UTF8)
     End Sub
 
@@ -279,10 +287,12 @@ Public Class ArcaFacturacionService
     End Function
 
     Private Function UrlWsaa() As String
+        If Not String.IsNullOrWhiteSpace(_cfg.UrlWsaa) Then Return _cfg.UrlWsaa.Trim()
         Return If(_cfg.EsProduccion, "https://wsaa.afip.gov.ar/ws/services/LoginCms", "https://wsaahomo.afip.gov.ar/ws/services/LoginCms")
     End Function
 
     Private Function UrlWsfe() As String
+        If Not String.IsNullOrWhiteSpace(_cfg.UrlWsfe) Then Return _cfg.UrlWsfe.Trim()
         Return If(_cfg.EsProduccion, "https://servicios1.afip.gov.ar/wsfev1/service.asmx", "https://wswhomo.afip.gov.ar/wsfev1/service.asmx")
     End Function
 

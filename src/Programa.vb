@@ -20,7 +20,7 @@ Module Programa
         Using login As New frmLogin()
             If login.ShowDialog() <> DialogResult.OK Then Return
         End Using
-        ' Application.Run(New frmPrincipal()) se suma cuando frmPrincipal entra en la compilación.
+        Application.Run(New frmPrincipal())
     End Sub
 
 End Module

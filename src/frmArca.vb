@@ -1,5 +1,10 @@
 Public Class frmArca
 
+    ' The optional service addresses of arca.cfg have no field on screen; they are kept from the
+    ' loaded file so the actions use them and Guardar configuración does not drop them.
+    Private urlWsaaGuardada As String = ""
+    Private urlWsfeGuardada As String = ""
+
     Public Sub New()
         Text = "ARCA - Facturación Electrónica"
         ShowIcon = False
@@ -172,6 +177,8 @@ Public Class frmArca
         nudPuntoVenta.Value = Math.Max(1, config.PuntoVenta)
         txtCertificado.Text = config.CertificadoPfx
         txtPassword.Text = config.CertificadoPassword
+        urlWsaaGuardada = config.UrlWsaa
+        urlWsfeGuardada = config.UrlWsfe
         ' These indices depend on the item order in CrearComprobante. They select Factura B, "3 -
         ' Productos y servicios" and consumidor final, so reordering the items changes the
         ' defaults.
@@ -188,7 +195,9 @@ Public Class frmArca
             .Cuit = txtCuit.Text.Trim(),
             .PuntoVenta = Convert.ToInt32(nudPuntoVenta.Value),
             .CertificadoPfx = txtCertificado.Text.Trim(),
-            .CertificadoPassword = txtPassword.Text
+            .CertificadoPassword = txtPassword.Text,
+            .UrlWsaa = urlWsaaGuardada,
+            .UrlWsfe = urlWsfeGuardada
         }
     End Function
 

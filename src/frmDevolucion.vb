@@ -535,6 +535,9 @@ Public Class frmDevolucion
                 dgvVentas.Rows.Add(Convert.ToInt32(dr("Id")), Convert.ToDateTime(dr("Fecha")),
                                    Convert.ToDecimal(dr("Total")), Convert.ToString(dr("FormaPago")))
             Next
+            ' Under Mono the first row becomes current before its cells hold values, so its items
+            ' are loaded here; clicking that row again raises no SelectionChanged.
+            VentaSeleccionada(dgvVentas, EventArgs.Empty)
             If dgvVentas.Rows.Count = 0 Then
                 MessageBox.Show("El cliente no tiene ventas con productos para devolver.", Text,
                                 MessageBoxButtons.OK, MessageBoxIcon.Information)

@@ -300,6 +300,10 @@ Partial Public Class frmPrincipal
         ' columns and raise DataBindingComplete as soon as DataSource is set.
         grillaD.BindingContext = New BindingContext()
         grillaD.DataSource = dt
+        If Not verCostos Then
+            If grillaD.Columns.Contains("Costo") Then grillaD.Columns("Costo").Visible = False
+            If grillaD.Columns.Contains("Margen") Then grillaD.Columns("Margen").Visible = False
+        End If
         AddHandler grillaD.CellFormatting, AddressOf ResaltarNotaCredito
         If esVentas Then
             AddHandler grillaD.CellDoubleClick, Sub(s2, e2)
@@ -316,7 +320,7 @@ Partial Public Class frmPrincipal
                                                 End Sub
         End If
 
-        AddHandler btnImp.Click, Sub() ImprimirGrillaInforme(grillaD, titulo, rangoTxt)
+        AddHandler btnImp.Click, Sub() ImprimirDataGridView(grillaD, titulo, rangoTxt)
 
         ' Docking is laid out from the last added control back to the first. The Fill grid
         ' therefore goes in first, so the Top label and Bottom band keep their space. In the

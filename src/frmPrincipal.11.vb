@@ -279,4 +279,30 @@ Partial Public Class frmPrincipal
         frm.ShowDialog(Me)
     End Sub
 
+    ' Doble clic en una venta del detalle: VerDetalleVenta abre su propia ventana, así que frm
+    ' queda en Nothing. False si la fila no es de una venta.
+    Private Function AbrirDetalleVenta(g As DataGridView, fila As Integer, ByRef frm As Form, ByRef chk As CheckBox) As Boolean
+        If fila < 0 OrElse Not g.Columns.Contains("VentaId") Then Return False
+        Dim id As Integer
+        If Not Integer.TryParse(Convert.ToString(g.Rows(fila).Cells("VentaId").Value), id) Then Return False
+        VerDetalleVenta(id)
+        Return True
+    End Function
+
+    ' Imprimir de la ventana por forma de pago: la grilla de ventas, con el título de la ventana
+    ' y el encabezado (forma de pago · rango).
+    Private Sub ImprimirDetalleVentas(sender As Object, e As EventArgs)
+        Dim f As Form = DirectCast(sender, Control).FindForm()
+        Dim cabecera As String = DirectCast(sender, Control).Parent.Controls.OfType(Of Label)().First().Text.Trim()
+        ImprimirDataGridView(PrimeraGrilla(f), f.Text, cabecera)
+    End Sub
+
+    Private Shared Function PrimeraGrilla(c As Control) As DataGridView
+        For Each h As Control In c.Controls
+            Dim g As DataGridView = If(TryCast(h, DataGridView), PrimeraGrilla(h))
+            If g IsNot Nothing Then Return g
+        Next
+        Return Nothing
+    End Function
+
 End Class

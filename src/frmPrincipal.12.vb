@@ -1,5 +1,10 @@
 Partial Public Class frmPrincipal
 
+    ' Detalle de venta abierto por VerDetalleVenta y los textos de su impresión.
+    Private gridDetalleVenta As DataGridView
+    Private ventaImpresion As String
+    Private detalleImpresion As String
+
     ''' ============================================================
     '''  CUENTA DE LOS PERIODOS (Ventas / Retiros)
     ''' ============================================================
@@ -384,7 +389,7 @@ Partial Public Class frmPrincipal
         ' sale opened. The print text leaves out the user, which the header shows.
         ventaImpresion = "Venta N° " & ventaId & " — " & cliente
         detalleImpresion = fecha & "   ·   " & formaPago & If(sucursal <> "", "   ·   " & sucursal, "") & "   ·   Total $ " & total.ToString("N2")
-        AddHandler btnImprimirDetalle.Click, AddressOf btnImprimirDetalle_Click
+        AddHandler btnImprimirDetalle.Click, Sub() ImprimirDetalleVenta(gridDetalleVenta, ventaImpresion, detalleImpresion)
         panelPie.Controls.Add(btnImprimirDetalle)
 
         ' Same docking rule: the grid is added before the footer and the info panel so it takes

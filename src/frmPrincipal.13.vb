@@ -161,7 +161,7 @@ Partial Public Class frmPrincipal
         ' CargarTodo can run more than once. Without this guard, every call would attach another
         ' SelectedIndexChanged handler.
         If Not _tabsEnganchadas Then
-            AddHandler tabs.SelectedIndexChanged, Sub() AlCambiarPestana()
+            AddHandler tabs.SelectedIndexChanged, Sub() CargarTabSiPendiente()
             _tabsEnganchadas = True
         End If
 

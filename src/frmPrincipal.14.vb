@@ -66,7 +66,7 @@ Partial Public Class frmPrincipal
         btnLimpiar.Margin = New Padding(18, 4, 0, 0)
         pnl.Controls.Add(btnLimpiar)
         ' "¿Qué estoy viendo?": explica el filtro, el rango y el criterio de la grilla actual.
-        Dim btnQue = NuevoBotonFiltro("¿Qué estoy viendo?", 140, Sub() VtaExplicarCriterios())
+        Dim btnQue = NuevoBotonFiltro("¿Qué estoy viendo?", 140, Sub() ExplicarVentas(nombre))
         btnQue.Margin = New Padding(8, 4, 0, 0)
         btnQue.ForeColor = Color.FromArgb(0, 105, 160)
         pnl.Controls.Add(btnQue)
@@ -116,10 +116,43 @@ Partial Public Class frmPrincipal
         Return btn
     End Function
 
+    ' Modo del chip de rango marcado (-1 = ninguno); lo lee VtaFiltroCambio.
+    Private _vtaRangoMarcado As Integer = -1
+
+    ' Cualquier filtro de la barra recarga la grilla de Ventas (SqlGrillaVentas lee la barra).
+    ' Sin sender es un chip de rango: sus fechas pasan a los selectores.
+    Private Sub VtaFiltroCambio(sender As Object, e As EventArgs)
+        If _vtaCargandoFiltros Then Return
+        If sender Is Nothing Then
+            Dim desde, hasta As Date
+            RangoDeFechas(_vtaRangoMarcado, desde, hasta)
+            _vtaCargandoFiltros = True
+            dtpVtaDesde.Value = desde
+            dtpVtaHasta.Value = hasta
+            chkVtaFecha.Checked = True
+            _vtaCargandoFiltros = False
+        End If
+        CargarGrilla("Ventas", "Ventas")
+    End Sub
+
+    Private Sub VtaLimpiarFiltros()
+        _vtaCargandoFiltros = True
+        chkVtaFecha.Checked = True
+        dtpVtaDesde.Value = Date.Today.AddMonths(-1)
+        dtpVtaHasta.Value = Date.Today
+        For Each cbo In {cboVtaSucursal, cboVtaFormaPago, cboVtaRubro, cboVtaProveedor, cboVtaTipoServ}
+            cbo.SelectedIndex = 0
+        Next
+        _vtaCargandoFiltros = False
+        MarcarRangoVenta(-1)
+        CargarGrilla("Ventas", "Ventas")
+    End Sub
+
     ' Chip seleccionado = el que corresponde al RANGO de fechas de la grilla
     ' (0 Hoy · 1 Semana · 2 Mes · 3 Mes pasado · 4 Año; -1 = ningún chip,
     ' p.ej. al ajustar fechas a mano).
     Private Sub MarcarRangoVenta(modo As Integer)
+        _vtaRangoMarcado = modo
         For Each b In _chipsRangoVta
             ' Tag holds the chip's modo as a boxed Integer. With -1 no chip matches, so all are
             ' unmarked.

@@ -349,4 +349,29 @@ Partial Public Class frmPrincipal
         Return contenedor
     End Function
 
+    ' ◀ / ▶ of the Pedidos bar: the month moves and is redrawn with the grid's rows. The date stays
+    ' on day 1, because the renderer starts on the Monday before it.
+    Private Sub CambiarMesPedidos(nombre As String, delta As Integer)
+        fechaCalendarioPedidos = fechaCalendarioPedidos.AddMonths(delta)
+        RenderizarCalendarioPedidos(nombre, TablaDeGrilla(nombre))
+    End Sub
+
+    ' Hoy: back to the current month, and the day list shows today.
+    Private Sub VolverHoyPedidos(nombre As String)
+        fechaCalendarioPedidos = New Date(Date.Today.Year, Date.Today.Month, 1)
+        RenderizarCalendarioPedidos(nombre, TablaDeGrilla(nombre))
+        MostrarPedidosDelDia(Date.Today, TablaDeGrilla(nombre), nombre)
+    End Sub
+
+    Private Sub CambiarMesAgenda(nombre As String, delta As Integer)
+        fechaCalendarioAgenda = fechaCalendarioAgenda.AddMonths(delta)
+        RenderizarCalendarioAgenda(nombre, TablaDeGrilla(nombre))
+    End Sub
+
+    Private Sub VolverHoyAgenda(nombre As String)
+        fechaCalendarioAgenda = New Date(Date.Today.Year, Date.Today.Month, 1)
+        RenderizarCalendarioAgenda(nombre, TablaDeGrilla(nombre))
+        MostrarTurnosDelDia(Date.Today, TablaDeGrilla(nombre), nombre)
+    End Sub
+
 End Class

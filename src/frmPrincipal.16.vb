@@ -76,10 +76,10 @@ Partial Public Class frmPrincipal
         Dim boton As New Button() With {.Text = "+ Nuevo turno", .Dock = DockStyle.Top, .Height = 34, .BackColor = Color.FromArgb(0, 120, 190), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 8.5F), .Margin = New Padding(0, 0, 0, 8)}
         boton.FlatAppearance.BorderSize = 0
         AddHandler boton.Click, Sub()
-                                    ' Nothing as id opens the dialog for a new turno. A Nothing
-                                    ' result means nothing is registered.
-                                    Dim resultado = FrmTurno.MostrarDialogo(fechaDia, Nothing, nombre)
-                                    If resultado IsNot Nothing Then RegistrarTurno(resultado)
+                                    ' Nothing as id opens the dialog for a new turno, on that
+                                    ' day at the current time.
+                                    EditarTurno(Nothing, fechaDia.Date + Date.Now.TimeOfDay)
+                                    RecargarDiaAgenda(nombre, fechaDia)
                                 End Sub
         If filas.Count = 0 Then
             panel.Controls.Add(New Label() With {.Text = "Sin turnos para este día", .Dock = DockStyle.Top, .Height = 50, .TextAlign = ContentAlignment.MiddleCenter, .ForeColor = Color.FromArgb(150, 160, 175), .Font = New Font("Segoe UI", 9.5F), .BackColor = Color.Transparent})
@@ -120,21 +120,27 @@ Partial Public Class frmPrincipal
         fila.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 33.33F))
         fila.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 33.33F))
         ' This keeps the full start timestamp, or Date.MinValue when Inicio did not parse. It is
-        ' passed to the dialog and the status changes.
+        ' the day redrawn after the dialog and the status changes.
         Dim fechaDia = If(inicio <> Date.MinValue, inicio, Date.MinValue)
         Dim botonEditar As New Button() With {.Text = "Editar", .Dock = DockStyle.Fill, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 7.5F), .Margin = New Padding(0, 0, 2, 0), .BackColor = Color.White}
         botonEditar.FlatAppearance.BorderColor = Color.FromArgb(190, 205, 220)
         AddHandler botonEditar.Click, Sub()
-                                          Dim resultado = FrmTurno.MostrarDialogo(fechaDia, turnoId, nombre)
-                                          If resultado IsNot Nothing Then RegistrarTurno(resultado)
+                                          EditarTurno(turnoId)
+                                          RecargarDiaAgenda(nombre, fechaDia)
                                       End Sub
         Dim botonHecho As New Button() With {.Text = "Hecho", .Dock = DockStyle.Fill, .FlatStyle = FlatStyle.Flat, .BackColor = Color.FromArgb(232, 245, 233), .ForeColor = Color.FromArgb(30, 110, 60), .Font = New Font("Segoe UI", 7.5F), .Margin = New Padding(2, 0, 2, 0)}
         botonHecho.FlatAppearance.BorderColor = Color.FromArgb(160, 200, 170)
-        ' Status buttons send only Id, Fecha and Estado.
-        AddHandler botonHecho.Click, Sub() RegistrarTurno(New ModeloTurnos.DatosTurno() With {.Id = turnoId, .Fecha = fechaDia, .Estado = "Realizado"})
+        ' Status buttons change only Estado. "Atendido" is the done state of a turno.
+        AddHandler botonHecho.Click, Sub()
+                                         CambiarEstadoTurno(turnoId, "Atendido")
+                                         RecargarDiaAgenda(nombre, fechaDia)
+                                     End Sub
         Dim botonCancelar As New Button() With {.Text = "Cancelar", .Dock = DockStyle.Fill, .FlatStyle = FlatStyle.Flat, .BackColor = Color.FromArgb(255, 240, 240), .ForeColor = Color.FromArgb(140, 50, 50), .Font = New Font("Segoe UI", 7.5F), .Margin = New Padding(0)}
         botonCancelar.FlatAppearance.BorderColor = Color.FromArgb(220, 180, 180)
-        AddHandler botonCancelar.Click, Sub() RegistrarTurno(New ModeloTurnos.DatosTurno() With {.Id = turnoId, .Fecha = fechaDia, .Estado = "Cancelado"})
+        AddHandler botonCancelar.Click, Sub()
+                                            CambiarEstadoTurno(turnoId, "Cancelado")
+                                            RecargarDiaAgenda(nombre, fechaDia)
+                                        End Sub
         fila.Controls.Add(botonEditar, 0, 0) : fila.Controls.Add(botonHecho, 1, 0) : fila.Controls.Add(botonCancelar, 2, 0)
         tabla.Controls.Add(fila, 0, 4)
         ' Same dock order as the day cell: the Left badge added last claims its 4 px before tabla
@@ -142,5 +148,15 @@ Partial Public Class frmPrincipal
         tarjeta.Controls.Add(tabla) : tarjeta.Controls.Add(badge)
         Return tarjeta
     End Function
+
+    ' Reloads the grid (which redraws the month) and shows the day again with the new rows.
+    Private Sub RecargarDiaAgenda(nombre As String, fecha As Date)
+        CargarGrilla(nombre, "vw_AgendaTurnos")
+        MostrarTurnosDelDia(fecha.Date, TablaDeGrilla(nombre), nombre)
+    End Sub
+
+    Private Sub CambiarEstadoTurno(id As Integer, estado As String)
+        BaseDatos.EjecutarSQL("UPDATE Turnos SET Estado=@E WHERE Id=@Id", BaseDatos.Param("@E", estado), BaseDatos.Param("@Id", id))
+    End Sub
 
 End Class

@@ -87,24 +87,19 @@ Partial Public Class frmPrincipal
         Dim btnEditar As New Button() With {.Text = "Editar", .Dock = DockStyle.Fill}
         Dim btnCancelar As New Button() With {.Text = "Cancelar", .Dock = DockStyle.Fill}
         AddHandler btnEditar.Click, Sub()
-                                        ' The id is set before the dialog is created. ShowDialog
-                                        ' is modal, so the reload below runs only after the dialog
-                                        ' closes.
-                                        nroCitas = citaId
-                                        Dim frmAD As New frmAgregarModificarCita("Modificar")
-                                        frmAD.ShowDialog()
+                                        ' The dialog is modal, so the reload below runs only after
+                                        ' it closes.
+                                        EditarTurno(citaId)
                                         CargarCitasDia(frmDia, nombre)
                                         frmDia.Close()
                                     End Sub
         AddHandler btnCancelar.Click, Sub()
-                                          ClsCitas.CancelarCita(citaId)
+                                          CambiarEstadoTurno(citaId, "Cancelado")
                                           CargarCitasDia(frmDia, nombre)
                                           frmDia.Close()
                                       End Sub
         AddHandler tarjeta.DoubleClick, Sub()
-                                            nroCitas = citaId
-                                            Dim frmAD As New frmAgregarModificarCita("Modificar")
-                                            frmAD.ShowDialog()
+                                            EditarTurno(citaId)
                                             CargarCitasDia(frmDia, nombre)
                                             frmDia.Close()
                                         End Sub
@@ -116,6 +111,13 @@ Partial Public Class frmPrincipal
         Return tarjeta
 
     End Function
+
+    ' Reloads the Agenda grid and, when the day window is open, its list.
+    Private Sub CargarCitasDia(frmDia As Form, nombre As String)
+        CargarGrilla(nombre, "vw_AgendaTurnos")
+        Dim dia = TryCast(frmDia, frmEventosDia)
+        If dia IsNot Nothing AndAlso Not dia.IsDisposed Then LlenarEventosDia(dia)
+    End Sub
 
     Private Function CrearTarjetaAgenda(row As DataRow, nombre As String) As Control
 
@@ -164,15 +166,17 @@ Partial Public Class frmPrincipal
         .Padding = New Padding(4, 0, 0, 0)
     }
 
+        ' The clicked turno becomes the one the tab bar's Editar and Eliminar act on. It is set
+        ' after the reload, which rebinds the grid and moves its selection.
         Dim abrirEditar As EventHandler = Sub()
-                                               nroCitas = citaId
-                                               Dim frmAD As New frmAgregarModificarCita("Modificar")
-                                               frmAD.ShowDialog()
+                                               EditarTurno(citaId)
+                                               RecargarDiaAgenda(nombre, inicioDt)
+                                               SeleccionarTurnoEnGrilla(nombre, citaId) : turnoSeleccionadoId = citaId
                                            End Sub
         Dim editarCita As EventHandler = Sub()
-                                              nroCitas = citaId
-                                              Dim frmAD As New frmAgregarModificarCita("Modificar")
-                                              frmAD.ShowDialog()
+                                              EditarTurno(citaId)
+                                              RecargarDiaAgenda(nombre, inicioDt)
+                                              SeleccionarTurnoEnGrilla(nombre, citaId) : turnoSeleccionadoId = citaId
                                           End Sub
         AddHandler tarjeta.Click, abrirEditar
         AddHandler linea1.Click, abrirEditar
@@ -300,6 +304,7 @@ Partial Public Class frmPrincipal
 
     Private Sub MostrarPedidosDelDia(fechaDia As Date, datos As DataTable, nombre As String)
 
+        fechaActual = fechaDia
         If Not panelDiaPedidos.ContainsKey(nombre) Then Exit Sub
         Dim detalle = panelDiaPedidos(nombre)
         Dim filas = FilasPedidosDia(datos, fechaDia)
@@ -327,13 +332,9 @@ Partial Public Class frmPrincipal
     }
         nuevoPedido.FlatAppearance.BorderSize = 0
         AddHandler nuevoPedido.Click, Sub()
-                                          ' The shared date is overridden only while the modal
-                                          ' dialog is open, then restored to its previous value.
-                                          Dim fechaPrevia = fechaAgregarPedido
-                                          fechaAgregarPedido = fechaDia
-                                          Dim frmPedido As New frmAgregarModificarPedido("Agregar")
-                                          frmPedido.ShowDialog()
-                                          fechaAgregarPedido = fechaPrevia
+                                          ' The new order's promised date defaults to this day.
+                                          EditarPedido(Nothing, fechaDia)
+                                          RecargarDiaPedidos(nombre, fechaDia)
                                       End Sub
 
         If filas.Count = 0 Then

@@ -49,20 +49,13 @@ Partial Public Class frmPrincipal
 
         Dim btnEditar As New Button With {.Text = "Editar", .Dock = DockStyle.Fill, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 7.5!), .Margin = New Padding(0, 0, 2, 0), .BackColor = Color.White}
         btnEditar.FlatAppearance.BorderColor = Color.FromArgb(190, 205, 220)
-        AddHandler btnEditar.Click, Sub()
-                                        ' ModoAgenda is set on every click, right before the call,
-                                        ' so it is in place whichever card opens the events form.
-                                        frmEventosDia.ModoAgenda = True
-                                        AbrirEventosPedido(nombre, pedidoId, fechaDia, "Evento")
-                                    End Sub
+        AddHandler btnEditar.Click, Sub() AbrirPedido(nombre, pedidoId, fechaDia)
 
         Dim btnEnt As New Button With {.Text = "Entregado", .Dock = DockStyle.Fill, .FlatStyle = FlatStyle.Flat, .BackColor = Color.FromArgb(232, 245, 233), .ForeColor = Color.FromArgb(30, 110, 60), .Font = New Font("Segoe UI", 7.5!), .Margin = New Padding(2, 0, 2, 0)}
         btnEnt.FlatAppearance.BorderColor = Color.FromArgb(160, 200, 170)
         AddHandler btnEnt.Click, Sub()
-                                     ' ModoEntregado is set right before the order form opens from
-                                     ' this button.
-                                     frmModificarPedidos.ModoEntregado = True
-                                     AbrirPedido(nombre, pedidoId)
+                                     ' Same as Cancelar: the state changes and the list is reloaded.
+                                     CambiarEstadoPedido(nombre, pedidoId, "Entregado") : RecargarGrillaActual()
                                  End Sub
 
         Dim btnCan As New Button With {.Text = "Cancelar", .Dock = DockStyle.Fill, .FlatStyle = FlatStyle.Flat, .BackColor = Color.FromArgb(255, 240, 240), .ForeColor = Color.FromArgb(140, 50, 50), .Font = New Font("Segoe UI", 7.5!), .Margin = New Padding(0)}
@@ -161,6 +154,74 @@ Partial Public Class frmPrincipal
         Return lista
     End Function
 
+    ' The day shown by the Pedidos day list or by the day window.
+    Private fechaActual As Date = Date.Today
+
+    ' Opens the day window of the clicked order, on the order's own day (the month-cell card does
+    ' not know it, so fecha and modo are unused). Afterwards the Pedidos grid, month and day list
+    ' are redrawn.
+    Private Sub AbrirEventosPedido(nombre As String, pedidoId As Integer, fecha As Date, modo As String)
+        fechaActual = Convert.ToDateTime(BaseDatos.ObtenerValor("SELECT COALESCE(FechaPrometida, Fecha) FROM Pedidos WHERE Id=@Id", BaseDatos.Param("@Id", pedidoId))).Date
+        Using f As New frmEventosDia(fechaActual)
+            LlenarEventosDia(f)
+            f.ShowDialog(Me)
+        End Using
+        RecargarDiaPedidos(nombre, fechaActual)
+    End Sub
+
+    ' Fills the day window: the day's orders and, with ModoAgenda, its turnos.
+    Private Sub LlenarEventosDia(f As frmEventosDia)
+        f.Lista.Controls.Clear()
+        For Each row In FilasPedidosDia(TablaDeGrilla("Pedidos"), f.Fecha)
+            f.Lista.Controls.Add(CrearTarjetaPedidoDia(row, "Pedidos", f))
+        Next
+        If Not frmEventosDia.ModoAgenda Then Return
+        If _grillasPendientes.Contains("Agenda") AndAlso grillas.ContainsKey("Agenda") Then
+            _grillasPendientes.Remove("Agenda")
+            CargarGrilla("Agenda", "vw_AgendaTurnos")
+        End If
+        For Each row In FilasAgendaDia(TablaDeGrilla("Agenda"), f.Fecha)
+            f.Lista.Controls.Add(CrearTarjetaAgendaDia(row, "Agenda", f))
+        Next
+    End Sub
+
+    ' Edits an order. From the side list (no day window) the day is redrawn here; in the day window
+    ' the caller refreshes through RecargarGrillaPedidos.
+    Private Sub AbrirPedido(nombre As String, pedidoId As Integer, Optional fecha As Date = Nothing, Optional frmDia As Form = Nothing)
+        EditarPedido(pedidoId)
+        If frmDia Is Nothing AndAlso fecha <> Nothing Then RecargarDiaPedidos(nombre, fecha)
+    End Sub
+
+    ' "grillaEventosHoy" names the day window's list.
+    Private Sub RecargarGrillaPedidos(nombreLista As String)
+        CargarGrilla("Pedidos", "Pedidos")
+        For Each f In Application.OpenForms.OfType(Of frmEventosDia)().ToList()
+            If f.Lista.Name = nombreLista Then LlenarEventosDia(f)
+        Next
+    End Sub
+
+    Private Sub RecargarDiaPedidos(nombre As String, fecha As Date)
+        CargarGrilla(nombre, "Pedidos")
+        MostrarPedidosDelDia(fecha.Date, TablaDeGrilla(nombre), nombre)
+    End Sub
+
+    Private Sub CambiarEstadoPedido(nombre As String, pedidoId As Integer, estado As String)
+        BaseDatos.EjecutarSQL("UPDATE Pedidos SET Estado=@E, FechaActualizacion=GETDATE() WHERE Id=@Id", BaseDatos.Param("@E", estado), BaseDatos.Param("@Id", pedidoId))
+    End Sub
+
+    ' Reloads the selected tab's grid; on Pedidos also the side list, so it shows the new state.
+    Private Sub RecargarGrillaActual()
+        Dim t = tabs.SelectedTab.Text
+        If Not grillas.ContainsKey(t) Then Return
+        CargarGrilla(t, CStr(grillas(t).Tag))
+        If entidades(t) = "Pedidos" Then MostrarPedidosDelDia(fechaActual, TablaDeGrilla(t), t)
+    End Sub
+
+    Private Sub EliminarPedido(nombre As String, pedidoId As Integer)
+        If MessageBox.Show("¿Confirmás eliminar este pedido?", "Pedidos", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
+        EliminarEntidad("Pedidos", pedidoId)
+    End Sub
+
     Private Function CrearTarjetaPedido(row As DataRow, nombre As String) As Control
         Dim pedidoId = Convert.ToInt32(row("Id"))
         Dim estado = ValorFila(row, "Estado", "")
@@ -179,11 +240,15 @@ Partial Public Class frmPrincipal
 
         ' Child labels receive their own mouse events, so the same handlers are attached to the
         ' panel and to both labels to make the whole card respond.
+        ' The clicked order becomes the one the tab bar's Editar and Eliminar act on. ModoAgenda is
+        ' set on every click, right before the call, so it is in place when the events form opens.
         Dim clickHandler As EventHandler = Sub()
+                                               pedidoSeleccionadoId = pedidoId : SeleccionarPedidoEnGrilla(nombre, pedidoId)
                                                frmEventosDia.ModoAgenda = True
                                                AbrirEventosPedido(nombre, pedidoId, fechaActual, "Evento")
                                            End Sub
         Dim dobleHandler As EventHandler = Sub()
+                                               pedidoSeleccionadoId = pedidoId : SeleccionarPedidoEnGrilla(nombre, pedidoId)
                                                frmEventosDia.ModoAgenda = True
                                                AbrirEventosPedido(nombre, pedidoId, fechaActual, "Evento")
                                            End Sub

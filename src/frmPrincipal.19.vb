@@ -151,7 +151,11 @@ Partial Public Class frmPrincipal
             .Text = "Buscar producto…", .Location = New Point(122, 8), .Size = New Size(150, 30),
             .BackColor = Color.FromArgb(0, 120, 190), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat
         }
-        AddHandler btnBuscarProd.Click, New EventHandler(Sub(a, b) BuscarProdClick("StockLista"))
+        ' The stock grid has no Id column: the chosen product filters it by description.
+        AddHandler btnBuscarProd.Click, New EventHandler(Sub(a, b)
+                                                             Dim d As String = ElegirProductoDialogo()
+                                                             If d <> "" Then txtStockListaBuscar.Text = d
+                                                         End Sub)
         pnlSuperior.Controls.Add(btnBuscarProd)
         Dim btnExp As New Button() With {.Text = "Excel", .Location = New Point(280, 8), .Size = New Size(86, 30), .BackColor = Color.FromArgb(88, 145, 70), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat}
         AplicarIconoBoton(btnExp, "backup", Color.White)
@@ -183,6 +187,17 @@ Partial Public Class frmPrincipal
         ' reloaded.
         AddHandler btnHoy.Click, Sub(a0, a1) dtpStockFecha.Value = Date.Today
         pnlSuperior.Controls.Add(btnHoy)
+        If Permisos.Puede("btn:Stock:Mover") Then
+            Dim btnMover As New Button With {.Text = "Mover stock", .Location = New Point(628, 8), .Size = New Size(124, 30),
+                                             .BackColor = Color.FromArgb(0, 140, 190), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat}
+            AplicarIconoBoton(btnMover, "stock", Color.White)
+            AddHandler btnMover.Click, Sub() AbrirMoverStock()
+            pnlSuperior.Controls.Add(btnMover)
+        End If
+        Dim btnHist As New Button With {.Text = "Histórico", .Location = New Point(760, 8), .Size = New Size(98, 30), .BackColor = Color.FromArgb(0, 120, 90), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat}
+        AplicarIconoBoton(btnHist, "stock", Color.White)
+        AddHandler btnHist.Click, Sub() VerHistoricoProductoDesdeStock()
+        pnlSuperior.Controls.Add(btnHist)
 
         ' Buscador
         Dim pnlBuscar As New Panel() With {.Dock = DockStyle.Right, .Width = 260, .Padding = New Padding(0, 8, 10, 8)}
@@ -216,6 +231,10 @@ Partial Public Class frmPrincipal
         tabs.TabPages.Add(tp)
 
         CargarStockExistencias()
+    End Sub
+
+    Private Sub ExportarGrillaAExcel(grilla As DataGridView, titulo As String)
+        ExportarDataGridView(grilla, titulo)
     End Sub
 
     Private Sub CargarStockExistencias()

@@ -23,19 +23,19 @@ Partial Public Class frmPrincipal
                     ' because the render reads this field. The day list then shows the exact event
                     ' date.
                     fechaCalendarioAgenda = New DateTime(fechaObjetivoNotif.Year, fechaObjetivoNotif.Month, 1)
-                    Dim dtAg As DataTable = TryCast(grillas("Agenda").DataSource, DataTable)
+                    Dim dtAg As DataTable = TablaDeGrilla("Agenda")
                     RenderizarCalendarioAgenda("Agenda", dtAg)
                     MostrarTurnosDelDia(fechaObjetivoNotif, dtAg, "Agenda")
                 Case "Pedidos"
                     If Not grillas.ContainsKey("Pedidos") Then Return
                     fechaCalendarioPedidos = New DateTime(fechaObjetivoNotif.Year, fechaObjetivoNotif.Month, 1)
-                    Dim dtPd As DataTable = TryCast(grillas("Pedidos").DataSource, DataTable)
+                    Dim dtPd As DataTable = TablaDeGrilla("Pedidos")
                     RenderizarCalendarioPedidos("Pedidos", dtPd)
                     MostrarPedidosDelDia(fechaObjetivoNotif, dtPd, "Pedidos")
                 Case "Recordatorios"
                     If Not grillas.ContainsKey("Recordatorios") Then Return
                     fechaCalendarioRecordatorios = New DateTime(fechaObjetivoNotif.Year, fechaObjetivoNotif.Month, 1)
-                    Dim dtRc As DataTable = TryCast(grillas("Recordatorios").DataSource, DataTable)
+                    Dim dtRc As DataTable = TablaDeGrilla("Recordatorios")
                     RenderizarCalendarioRecordatorios("Recordatorios", dtRc)
                     MostrarRecordatoriosDelDia(fechaObjetivoNotif, dtRc, "Recordatorios")
             End Select

@@ -63,7 +63,7 @@ Partial Public Class frmPrincipal
         Dim btnXls As New Button With {.Text = "Excel", .Location = New Point(256, 8), .Size = New Size(86, 30),
                                          .BackColor = Color.FromArgb(88, 145, 70), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat}
         AplicarIconoBoton(btnXls, "backup", Color.White)
-        AddHandler btnXls.Click, Sub() ExportarGridXlsx(dgvStock, "Exportar stock")
+        AddHandler btnXls.Click, Sub() ExportarDataGridView(dgvStock, "Exportar stock")
         top.Controls.Add(btnXls)
 
 
@@ -310,8 +310,10 @@ Partial Public Class frmPrincipal
         ' The product is found again by its description, so if two products share a description,
         ' TOP 1 picks one of them. Summary rows with no product give an empty name and are
         ' skipped.
-        If dgvStock IsNot Nothing AndAlso dgvStock.CurrentRow IsNot Nothing AndAlso dgvStock.Columns.Contains("Producto") Then
-            nom = Convert.ToString(dgvStock.CurrentRow.Cells("Producto").Value).Trim()
+        ' The movements grid when its tab is built; otherwise the stock tab's grid.
+        Dim g As DataGridView = If(dgvStock, dgvStockLista)
+        If g IsNot Nothing AndAlso g.CurrentRow IsNot Nothing AndAlso g.Columns.Contains("Producto") Then
+            nom = Convert.ToString(g.CurrentRow.Cells("Producto").Value).Trim()
             If nom <> "" Then
                 Try
                     Dim o = BaseDatos.ObtenerValor("SELECT TOP 1 Id FROM Productos WHERE Descripcion=@d", BaseDatos.Param("@d", nom))
@@ -338,6 +340,7 @@ Partial Public Class frmPrincipal
             ' The stock views are reloaded only when the dialog ends with OK.
             If dlg.ShowDialog(Me) = DialogResult.OK Then
                 CargarMovimientosStock()
+                CargarStockExistencias()
                 CargarTodo()
             End If
         End Using

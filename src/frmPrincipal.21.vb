@@ -170,6 +170,9 @@ Partial Public Class frmPrincipal
             panelABM.Controls.Add(brNuevo)
             panelABM.Controls.Add(brModificar)
             panelABM.Controls.Add(brEliminar)
+            estado.BtnNuevo = brNuevo
+            estado.BtnModificar = brModificar
+            estado.BtnEliminar = brEliminar
 
             ' Docking is applied in reverse order of adding, so the Fill grid goes in first and
             ' only gets the space left by the bottom buttons and the top title.
@@ -218,6 +221,7 @@ Partial Public Class frmPrincipal
             Dim bCerrar As New Button() With {.Text = "Cerrar", .Dock = DockStyle.Right, .Width = 100, .BackColor = Color.White, .ForeColor = colorGris, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
             bCerrar.FlatAppearance.BorderColor = Color.FromArgb(203, 213, 225)
             piePrincipal.Controls.Add(bCerrar)
+            estado.BtnCerrar = bCerrar
 
             ' The body is added first so the footer and header dock before it fills the middle.
             frm.Controls.Add(cuerpo)
@@ -254,6 +258,76 @@ Partial Public Class frmPrincipal
         ' Negative ids are turned into 0, so no group is preselected for them.
         AdministrarGruposClientes(If(cid > 0, cid, 0))
     End Sub
+
+    ' Bitácora: una fila de Auditoria por acción del usuario de la sesión.
+    Private Sub RegistrarAccion(tabla As String, registroId As Integer, texto As String)
+        BaseDatos.EjecutarSQL("INSERT INTO Auditoria (UsuarioId, Tabla, RegistroId, Accion, Detalle) VALUES (@UsuarioId, @Tabla, @Id, @Accion, @Detalle)",
+            BaseDatos.Param("@UsuarioId", Sesion.UsuarioId), BaseDatos.Param("@Tabla", tabla), BaseDatos.Param("@Id", registroId),
+            BaseDatos.Param("@Accion", texto), BaseDatos.Param("@Detalle", texto))
+    End Sub
+
+    ' Controles de la ventana de grupos y el estado del editor que los usa.
+    Private NotInheritable Class EstadoGrupos
+        Public GrillaGrupos As DataGridView
+        Public LblTituloClientes As Label
+        Public TxtBuscar As TextBox
+        Public ChkSoloGrupo As CheckBox
+        Public ListaClientes As CheckedListBox
+        Public LblResumen As Label
+        Public BtnGuardarClientes As Button
+        Public BtnNuevo As Button
+        Public BtnModificar As Button
+        Public BtnEliminar As Button
+        Public BtnCerrar As Button
+        Public Datos As New EstadoGruposClientes(Nothing) With {.seleccion = New Dictionary(Of Integer, Boolean)}
+
+        ' Clientes activos con su grupo (los carga GuiGruposClientes al construirse).
+        Public ReadOnly Property Clientes As List(Of ItemClienteGrupo)
+            Get
+                Return Datos.todosClientes
+            End Get
+        End Property
+    End Class
+
+    ' Une el editor de grupos (EditorGruposClientes) a los controles de la ventana.
+    Private NotInheritable Class GuiGruposClientes
+        ' Carga los grupos y deja elegido el del Id dado (0 = ninguno).
+        Public SeleccionarGrupo As Action(Of Integer)
+
+        Public Sub New(estado As EstadoGrupos, owner As frmPrincipal)
+            Dim ed As New EditorGruposClientes() With {
+                .dgvGrupos = estado.GrillaGrupos, .clbClientes = estado.ListaClientes, .txtFiltro = estado.TxtBuscar,
+                .chkSoloTildados = estado.ChkSoloGrupo, .lblContador = estado.LblResumen,
+                .lblClientesTitulo = estado.LblTituloClientes, .btnGuardarClientes = estado.BtnGuardarClientes}
+            Dim datos As EstadoGruposClientes = estado.Datos
+            datos.formPrincipal = owner
+            ed.ventana = New VentanaGruposClientes(Nothing) With {.dialogo = estado.GrillaGrupos.FindForm(), .estado = datos}
+            ed.refrescarContador = AddressOf ed.MostrarContador
+            ed.refrescarClientes = AddressOf ed.MostrarClientes
+            ed.cambiarGrupo = AddressOf ed.SeleccionarGrupo
+            ed.recargarClientes = AddressOf datos.RecargarClientes
+            ed.recargarGrupos = AddressOf ed.CargarGrupos
+            ed.guardarCambios = AddressOf datos.GuardarClientes
+            ed.confirmarSalida = AddressOf ed.ConfirmarCambios
+            ed.modificar = AddressOf ed.ModificarGrupo
+            ed.grupoSeleccionadoId = Function() If(estado.GrillaGrupos.CurrentRow Is Nothing, 0, Convert.ToInt32(estado.GrillaGrupos.CurrentRow.Cells("Id").Value))
+
+            AddHandler estado.ListaClientes.ItemCheck, AddressOf ed.ClbClientes_ItemCheck
+            AddHandler estado.TxtBuscar.TextChanged, AddressOf ed.TxtFiltro_TextChanged
+            AddHandler estado.ChkSoloGrupo.CheckedChanged, AddressOf ed.ChkSoloTildados_CheckedChanged
+            AddHandler estado.GrillaGrupos.SelectionChanged, AddressOf ed.DgvGrupos_SelectionChanged
+            AddHandler estado.GrillaGrupos.CellDoubleClick, AddressOf ed.DgvGrupos_CellDoubleClick
+            AddHandler estado.BtnGuardarClientes.Click, AddressOf ed.BtnGuardarClientes_Click
+            AddHandler estado.BtnNuevo.Click, AddressOf ed.BtnNuevoGrupo_Click
+            AddHandler estado.BtnModificar.Click, AddressOf ed.BtnModificarGrupo_Click
+            AddHandler estado.BtnEliminar.Click, AddressOf ed.BtnEliminarGrupo_Click
+            AddHandler estado.BtnCerrar.Click, AddressOf ed.ventana.BtnCerrar_Click
+            AddHandler ed.ventana.dialogo.FormClosing, AddressOf ed.Dialogo_FormClosing
+
+            datos.RecargarClientes()
+            SeleccionarGrupo = AddressOf ed.CargarGrupos
+        End Sub
+    End Class
 
 #End Region
 

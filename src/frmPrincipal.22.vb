@@ -47,7 +47,7 @@ Partial Public Class frmPrincipal
         btnCcVerCuenta = BotonBarraCc("Ver cuenta", "comprobante", False)
         AddHandler btnCcVerCuenta.Click, Sub() VerCuentaDelSeleccionado()
         Dim btnCcExcel As Button = BotonBarraCc("Excel", "excel", False)
-        AddHandler btnCcExcel.Click, Sub() ExportarCuentaCorriente()
+        AddHandler btnCcExcel.Click, Sub() ExportarDataGridView(dgvCc, "Cuenta corriente")
         Dim btnCcImprimir As Button = BotonBarraCc("Imprimir", "imprimir", False)
         AddHandler btnCcImprimir.Click, Sub() ImprimirCuentaCorriente()
         ' Volver y Actualizar van primero, separados de las acciones sobre la
@@ -208,6 +208,16 @@ Partial Public Class frmPrincipal
         _ccClienteNombre = NombreClienteCc(clienteId)
         AjustarModoCc()
         CargarCuentaCorriente()
+    End Sub
+
+    Private Sub RegistrarPagoCta()
+        Dim id As Integer = ClienteElegidoCc()
+        If id > 0 Then RegistrarPagoCc(id)
+    End Sub
+
+    Private Sub VerCuentaDelSeleccionado()
+        Dim id As Integer = ClienteElegidoCc()
+        If id > 0 Then MostrarCuentaCliente(id)
     End Sub
 
     ' Cliente al que se le va a cobrar / abrir la cuenta: el que está abierto,

@@ -211,23 +211,23 @@ Partial Public Class frmPrincipal
         Dim bNuevo As New Button With {.Text = "＋ Registrar gasto", .Location = New Point(12, 46), .Width = 150, .Height = 30,
             .BackColor = Color.FromArgb(185, 45, 45), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 9.0F, FontStyle.Bold), .Cursor = Cursors.Hand}
         bNuevo.FlatAppearance.BorderSize = 0
-        AddHandler bNuevo.Click, Sub() RegistrarGasto()
+        AddHandler bNuevo.Click, Sub() RegistrarMovimientoCaja(False)
         fil.Controls.Add(bNuevo)
         ' Buzón: efectivo que la dueña suma a la caja para que NO cuente como gasto
         Dim bBuzon As New Button With {.Text = "📥 Buzón (guardar efectivo)", .Location = New Point(168, 46), .Width = 200, .Height = 30,
             .BackColor = Color.FromArgb(21, 101, 192), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 9.0F, FontStyle.Bold), .Cursor = Cursors.Hand}
         bBuzon.FlatAppearance.BorderSize = 0
-        AddHandler bBuzon.Click, Sub() RegistrarBuzon()
+        AddHandler bBuzon.Click, Sub() RegistrarMovimientoCaja(True)
         fil.Controls.Add(bBuzon)
         Dim bElim As New Button With {.Text = "Eliminar", .Location = New Point(374, 46), .Width = 90, .Height = 30, .BackColor = Color.White,
             .ForeColor = Color.FromArgb(100, 116, 139), .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 9.0F), .Cursor = Cursors.Hand}
         bElim.FlatAppearance.BorderColor = Color.FromArgb(203, 213, 225)
-        AddHandler bElim.Click, Sub() EliminarGastoSeleccionado()
+        AddHandler bElim.Click, Sub() EliminarGastoSel()
         fil.Controls.Add(bElim)
         Dim bExcel As New Button With {.Text = "Excel", .Location = New Point(470, 46), .Width = 80, .Height = 30,
             .BackColor = Color.FromArgb(88, 145, 70), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 9.0F), .Cursor = Cursors.Hand}
         bExcel.FlatAppearance.BorderSize = 0
-        AddHandler bExcel.Click, Sub() ExportarGastosExcel()
+        AddHandler bExcel.Click, Sub() ExportarDataGridView(dgvGastos, "Caja - Gastos")
         fil.Controls.Add(bExcel)
 
         Dim resumen As New Panel With {.Dock = DockStyle.Top, .Height = 34, .BackColor = Color.FromArgb(238, 244, 250)}

@@ -155,7 +155,7 @@ Partial Public Class frmPrincipal
         Dim top As New System.Windows.Forms.Panel() With {.Dock = System.Windows.Forms.DockStyle.Top, .Height = 46, .BackColor = System.Drawing.Color.FromArgb(245, 248, 250)}
         Dim b As New System.Windows.Forms.Button() With {.Text = "Actualizar", .Location = New System.Drawing.Point(12, 8), .Size = New System.Drawing.Size(100, 30)}
         AplicarIconoBoton(b, "actualizar", System.Drawing.Color.FromArgb(20, 85, 115))
-        AddHandler b.Click, Sub() ActualizarVencimientos()
+        AddHandler b.Click, Sub() CargarVencimientos()
         top.Controls.Add(b)
         top.Controls.Add(New System.Windows.Forms.Label() With {.Text = "Vencidos en rojo · por vencer (≤30 días) en naranja", .Location = New System.Drawing.Point(124, 14), .AutoSize = True, .ForeColor = System.Drawing.Color.FromArgb(100, 116, 139)})
         dgvVenc = New System.Windows.Forms.DataGridView() With {.Dock = System.Windows.Forms.DockStyle.Fill, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .ReadOnly = True,

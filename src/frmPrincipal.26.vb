@@ -44,7 +44,7 @@ Partial Public Class frmPrincipal
         AplicarIconoBoton(btnExcel, "backup", Color.White)
         ' The lambda reads dgvIngresos when clicked, so it always exports the grid that is bound
         ' at that moment.
-        AddHandler btnExcel.Click, Sub() ExportarGrillaAExcel(dgvIngresos, "Ingresos")
+        AddHandler btnExcel.Click, Sub() ExportarDataGridView(dgvIngresos, "Ingresos")
 
         Dim btnPrint As New Button() With {
             .Text = "Imprimir",
@@ -55,7 +55,7 @@ Partial Public Class frmPrincipal
             .FlatStyle = FlatStyle.Flat
         }
         AplicarIconoBoton(btnPrint, "manual", Color.White)
-        AddHandler btnPrint.Click, Sub() ImprimirGrilla(dgvIngresos, "Histórico de ingresos")
+        AddHandler btnPrint.Click, Sub() ImprimirDataGridView(dgvIngresos, "Histórico de ingresos")
 
         ' Separador entre botones
         derecha.Controls.Add(btnExcel)
@@ -308,10 +308,10 @@ Partial Public Class frmPrincipal
         Dim panBotones As New Panel() With {.Dock = DockStyle.Right, .Width = 210, .BackColor = Color.FromArgb(245, 248, 250)}
         Dim btnImprimir As New Button() With {.Text = "Imprimir", .Dock = DockStyle.Right, .Width = 110, .BackColor = Color.FromArgb(8, 37, 67), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat}
         AplicarIconoBoton(btnImprimir, "manual", Color.White)
-        AddHandler btnImprimir.Click, Sub() ImprimirGrilla(grilla, "Ingreso #" & ingId)
+        AddHandler btnImprimir.Click, Sub() ImprimirDataGridView(grilla, "Ingreso #" & ingId)
         Dim btnExcel As New Button() With {.Text = "Excel", .Dock = DockStyle.Right, .Width = 86, .BackColor = Color.FromArgb(88, 145, 70), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat}
         AplicarIconoBoton(btnExcel, "backup", Color.White)
-        AddHandler btnExcel.Click, Sub() ExportarGrillaAExcel(grilla, "Ingreso " & ingId)
+        AddHandler btnExcel.Click, Sub() ExportarDataGridView(grilla, "Ingreso " & ingId)
         ' As in the list toolbar, the last button added ends up at the right edge.
         panBotones.Controls.Add(btnImprimir)
         panBotones.Controls.Add(New Panel() With {.Dock = DockStyle.Right, .Width = 8})

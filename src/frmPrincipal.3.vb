@@ -40,6 +40,8 @@ Partial Public Class frmPrincipal
         controlesMenu.Add(BotonMenuNav("Cuenta corriente", "clientes", "Cuenta corriente"))
         controlesMenu.Add(BotonMenuNav("Caja / Gastos", "precios", "Caja / Gastos"))
         controlesMenu.Add(BotonMenuNav("Formas de pago", "precios", "Formas de pago"))
+        controlesMenu.Add(BotonMenuNav("Pedidos", "agenda", "Pedidos"))
+        controlesMenu.Add(BotonMenuNav("Listas de precios", "precios", "Listas de precios"))
         controlesMenu.Add(BotonMenuNav("Sucursales", "empresa", "Sucursales"))
         controlesMenu.Add(BotonMenuNav("Proveedores", "clientes", "Proveedores"))
         controlesMenu.Add(BotonMenuNav("Rubros", "stock", "Rubros"))
@@ -60,7 +62,7 @@ Partial Public Class frmPrincipal
         controlesMenu.Add(CrearBotonMenu("Actualizar", "actualizar", Sub() CargarTodo()))
         If Permisos.Puede("tool:Backup") Then controlesMenu.Add(CrearBotonMenu("Backup", "backup", Sub() EjecutarBackup()))
         If Permisos.Puede("tool:ARCA") Then controlesMenu.Add(CrearBotonMenu("ARCA", "arca", Sub() MostrarDialogo(New frmArca()), False, True, Color.FromArgb(0, 140, 110)))
-        ' The shown text differs from the key. CambiarTab and menuBtns use "Informes".
+        ' The shown text differs from the key. SeleccionarTab and menuBtns use "Informes".
         If Permisos.PuedeAlgunInforme() Then controlesMenu.Add(BotonMenuNav("INFORMES", "backup", "Informes"))
 
         controlesMenu.Add(CrearSeparadorMenu())
@@ -155,7 +157,7 @@ Partial Public Class frmPrincipal
         ' Permisos.PuedeAlgunInforme() is true. Any other tab needs "sec:" plus the tab name, or
         ' no button is made.
         If tabName <> "Informes" AndAlso Not Permisos.Puede("sec:" & tabName) Then Return Nothing
-        Dim btn = CrearBotonMenu(texto, icono, Sub() CambiarTab(tabName))
+        Dim btn = CrearBotonMenu(texto, icono, Sub() SeleccionarTab(tabName))
         btn.Tag = icono
         ' Keyed by tab name, so a second button for the same tab replaces the first in the
         ' dictionary.

@@ -42,9 +42,9 @@ Partial Public Class frmPrincipal
             End If
             ' Helper local: agrega una condición si el combo tiene valor
             Dim A = Sub(cbo As ComboBox, prefijo As String)
-                        ' A combo with no SelectedValue counts as no filter, whatever its Text
-                        ' says.
-                        If cbo IsNot Nothing AndAlso cbo.SelectedValue IsNot Nothing Then
+                        ' A combo with no SelectedValue, or on its "Todos" row (DBNull), counts as
+                        ' no filter.
+                        If cbo IsNot Nothing AndAlso cbo.SelectedValue IsNot Nothing AndAlso Not IsDBNull(cbo.SelectedValue) Then
                             Cond.Add(prefijo & ": " & cbo.Text)
                         End If
                     End Sub

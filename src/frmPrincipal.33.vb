@@ -300,9 +300,9 @@ Partial Public Class frmPrincipal
                   End Sub
 
         add(titulo & vbLf, fTitulo, Color.FromArgb(8, 37, 67))
-        For Each seccion In secciones
-            add(vbLf & seccion.Key & vbLf, fSeccion, Color.FromArgb(0, 105, 160))
-            For Each renglon In seccion.Value
+        For Each sec As KeyValuePair(Of String, List(Of String)) In secciones
+            add(vbLf & sec.Key & vbLf, fSeccion, Color.FromArgb(0, 105, 160))
+            For Each renglon In sec.Value
                 add("   •  " & renglon & vbLf, fCuerpo, Color.FromArgb(30, 41, 59))
             Next
         Next

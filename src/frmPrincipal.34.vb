@@ -342,17 +342,13 @@ Partial Public Class frmPrincipal
                 End If
             End If
 
-            ' An empty search clears the filter, shows the calendar panel if this tab has one,
-            ' hides the grid and resets the tab caption.
+            ' An empty search clears the filter, shows the calendar panel if this tab has one
+            ' and hides the grid. The tab keeps its caption either way: SeleccionarTab, CargarTodo
+            ' and CargarTabSiPendiente find it by that name.
             If t = "" Then
                 If dv IsNot Nothing Then dv.RowFilter = ""
                 If calEnRowItem Then panelCalendarioRecordatorios(nombre).Visible = True
                 grilla.Visible = False
-                For Each tp As TabPage In tabs.TabPages
-                    ' StartsWith is used because the caption may already carry a "(n)" or "(sin
-                    ' resultados)" suffix. Only the first matching tab is changed.
-                    If tp.Text.StartsWith("Recordatorios") Then tp.Text = "Recordatorios" : Exit For
-                Next
             Else
                 If dv IsNot Nothing Then
                     If calEnRowItem Then panelCalendarioRecordatorios(nombre).Visible = False
@@ -373,14 +369,6 @@ Partial Public Class frmPrincipal
                         Next
                     End If
                     dv.RowFilter = If(exprs.Count > 0, String.Join(" OR ", exprs), "")
-
-                    Dim cantidad As Integer = dv.Count
-                    For Each tp As TabPage In tabs.TabPages
-                        If tp.Text.StartsWith("Recordatorios") Then
-                            tp.Text = If(cantidad = 0, "Recordatorios (sin resultados)", $"Recordatorios ({cantidad})")
-                            Exit For
-                        End If
-                    Next
                 End If
             End If
         End If
@@ -402,14 +390,12 @@ Partial Public Class frmPrincipal
                 End If
             End If
 
-            ' With no text the calendar view returns and the grid is hidden.
+            ' With no text the calendar view returns and the grid is hidden. As for reminders,
+            ' the tab keeps its caption.
             If t = "" Then
                 If dv IsNot Nothing Then dv.RowFilter = ""
                 If calEnRowItem Then panelCalendarioPedidos(nombre).Visible = True
                 grilla.Visible = False
-                For Each tp As TabPage In tabs.TabPages
-                    If tp.Text.StartsWith("Pedidos") Then tp.Text = "Pedidos" : Exit For
-                Next
             Else
                 If dv IsNot Nothing Then
                     If calEnRowItem Then panelCalendarioPedidos(nombre).Visible = False
@@ -429,14 +415,6 @@ Partial Public Class frmPrincipal
                         Next
                     End If
                     dv.RowFilter = If(exprs.Count > 0, String.Join(" OR ", exprs), "")
-
-                    Dim cantidad As Integer = dv.Count
-                    For Each tp As TabPage In tabs.TabPages
-                        If tp.Text.StartsWith("Pedidos") Then
-                            tp.Text = If(cantidad = 0, "Pedidos (sin resultados)", $"Pedidos ({cantidad})")
-                            Exit For
-                        End If
-                    Next
                 End If
             End If
         End If

@@ -68,12 +68,12 @@ Partial Public Class frmPrincipal
             .Margin = New Padding(0, 0, 2, 0)
         }
         btnEditar.FlatAppearance.BorderColor = Color.FromArgb(200, 210, 220)
-        ' Each handler captures this reminder's id and closes the day form after acting, so the
-        ' day list is not left showing the old state.
+        ' Each handler captures this reminder's id. The action redraws the day, and a day form,
+        ' when there is one, is closed after it.
         AddHandler btnEditar.Click, Sub()
                                         Dim form As Form = frmDia
                                         EditarRecordatorioAgenda(nombre, idR)
-                                        form.Close()
+                                        If form IsNot Nothing Then form.Close()
                                     End Sub
 
         Dim btnHecho As New Button() With {
@@ -86,7 +86,7 @@ Partial Public Class frmPrincipal
         AddHandler btnHecho.Click, Sub()
                                        Dim form As Form = frmDia
                                        MarcarRecordatorioHecho(nombre, idR)
-                                       form.Close()
+                                       If form IsNot Nothing Then form.Close()
                                    End Sub
 
         Dim btnCancelar As New Button() With {
@@ -99,7 +99,7 @@ Partial Public Class frmPrincipal
         AddHandler btnCancelar.Click, Sub()
                                           Dim form As Form = frmDia
                                           CancelarRecordatorio(nombre, idR)
-                                          form.Close()
+                                          If form IsNot Nothing Then form.Close()
                                       End Sub
 
         pieTabla.Controls.Add(btnEditar, 0, 0)
@@ -116,6 +116,25 @@ Partial Public Class frmPrincipal
 
         Return card
     End Function
+
+    Private Sub EditarRecordatorioAgenda(nombre As String, idR As Integer)
+        ' The day is read before the dialog, which can also delete the reminder.
+        Dim fechaDia = FechaRecordatorio(idR)
+        EditarRecordatorio(idR)
+        RecargarDiaRecordatorios(nombre, fechaDia)
+    End Sub
+
+    ' "Enviado" is the only done state of a reminder (green in the calendar).
+    Private Sub MarcarRecordatorioHecho(nombre As String, idR As Integer)
+        BaseDatos.EjecutarSQL("UPDATE Recordatorios SET Estado='Enviado' WHERE Id=@Id", BaseDatos.Param("@Id", idR))
+        RecargarDiaRecordatorios(nombre, FechaRecordatorio(idR))
+    End Sub
+
+    Private Sub CancelarRecordatorio(nombre As String, idR As Integer)
+        If MessageBox.Show("¿Confirmás cancelar este recordatorio?", "Recordatorios", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
+        BaseDatos.EjecutarSQL("UPDATE Recordatorios SET Estado='Cancelado' WHERE Id=@Id", BaseDatos.Param("@Id", idR))
+        RecargarDiaRecordatorios(nombre, FechaRecordatorio(idR))
+    End Sub
 
     Private Sub BuscarHistorialAgenda(nombre As String, texto As String, Optional campo As String = "")
         If Not grillas.ContainsKey(nombre) Then Exit Sub
@@ -140,12 +159,6 @@ Partial Public Class frmPrincipal
             If dv IsNot Nothing Then dv.RowFilter = ""
             If hastaAgenda Then panelCalendarioAgenda(nombre).Visible = True
             grilla.Visible = False
-            For Each tp As TabPage In tabs.TabPages
-                If tp.Text.StartsWith("Agenda") Then
-                    tp.Text = "Agenda"
-                    Exit For
-                End If
-            Next
             Return
         End If
 
@@ -185,19 +198,9 @@ Partial Public Class frmPrincipal
             Next
         End If
 
-        ' If none of the columns exist, the filter stays empty and all rows show.
+        ' If none of the columns exist, the filter stays empty and all rows show. The tab keeps its
+        ' caption: SeleccionarTab, CargarTodo and CargarTabSiPendiente find it by that name.
         dv.RowFilter = If(partes.Count > 0, String.Join(" OR ", partes), "")
-
-        Dim cantidad = dv.Count
-        For Each tabPg As TabPage In tabs.TabPages
-            If tabPg.Text.StartsWith("Agenda") Then
-                ' The first tab whose title starts with "Agenda" shows the count, for example 3
-                ' matches give "Agenda (3 turnos)". The empty-search branch above restores it to
-                ' plain "Agenda".
-                tabPg.Text = If(cantidad = 0, "Agenda (sin resultados)", String.Format("Agenda ({0} turnos)", cantidad))
-                Exit For
-            End If
-        Next
     End Sub
 
     Private Sub ImportarListaProveedor()

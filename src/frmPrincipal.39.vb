@@ -368,7 +368,8 @@ Partial Public Class frmPrincipal
     End Function
 
     ' RECORDATORIOS
-    Private Sub EditarRecordatorio(id As Integer?)
+    ' "fechaDefault" precarga la fecha programada de un recordatorio nuevo.
+    Private Sub EditarRecordatorio(id As Integer?, Optional fechaDefault As DateTime? = Nothing)
         Dim campos As New List(Of CampoFormulario) From {
             Combo("ClienteId", "Cliente", "SELECT Id, Apellido + ', ' + Nombre AS Texto FROM Clientes WHERE Activo=1 ORDER BY Apellido, Nombre", False, True),
             Combo("MascotaId", "Mascota", "SELECT Id, Nombre AS Texto FROM Mascotas WHERE Activa=1 ORDER BY Nombre", False, True),
@@ -378,7 +379,9 @@ Partial Public Class frmPrincipal
             Lista("Canal", "Canal", {"WhatsApp", "Teléfono", "Email", "Mostrador"}),
             Lista("Estado", "Estado", {"Pendiente", "Enviado", "Cancelado", "Vencido"})
         }
-        EjecutarEdicion("Recordatorio", "Recordatorios", id, campos, "ClienteId,MascotaId,Tipo,Mensaje,FechaProgramada,Canal,Estado", Nothing, Nothing, Nothing, True, False)
+        Dim valoresDefault As Dictionary(Of String, Object) = Nothing
+        If Not id.HasValue Then valoresDefault = New Dictionary(Of String, Object) From {{"FechaProgramada", If(fechaDefault, DateTime.Now)}, {"Estado", "Pendiente"}}
+        EjecutarEdicion("Recordatorio", "Recordatorios", id, campos, "ClienteId,MascotaId,Tipo,Mensaje,FechaProgramada,Canal,Estado", Nothing, Nothing, valoresDefault, True, False)
     End Sub
 
     ' USUARIOS

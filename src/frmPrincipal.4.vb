@@ -26,7 +26,7 @@ Partial Public Class frmPrincipal
         ' block that still reacts to the mouse.
         boton.FlatAppearance.BorderSize = 0
         boton.FlatAppearance.MouseOverBackColor = colorVentaHover
-        AddHandler boton.Click, Sub() AbrirNuevaVenta()
+        AddHandler boton.Click, Sub() EditarVenta(Nothing)
         Return boton
     End Function
 

@@ -312,7 +312,7 @@ Partial Public Class frmPrincipal
 
                         ' Guarda el Costo Bien en el producto (es el costo "bien" al que
                         ' se le aplica el margen); el costo de factura se mantiene.
-                        BaseDatos.EjecutarSQL("UPDATE Productos SET CostoBien=@CB WHERE Id=@P",
+                        BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE Productos SET CostoBien=@CB WHERE Id=@P",
                                         BaseDatos.Param("@CB", costoBase),
                                         BaseDatos.Param("@P", productoId))
 
@@ -336,7 +336,7 @@ Partial Public Class frmPrincipal
                                 precio = precioRespaldo
                             End If
 
-                            BaseDatos.EjecutarSQL("UPDATE ProductoStockSucursal SET PrecioVenta=@Pr, FechaActualizacion=GETDATE() " &
+                            BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE ProductoStockSucursal SET PrecioVenta=@Pr, FechaActualizacion=GETDATE() " &
                                                   "WHERE ProductoId=@P AND SucursalId=@S",
                                                   BaseDatos.Param("@Pr", precio),
                                                   BaseDatos.Param("@P", productoId),

@@ -5,6 +5,64 @@ Partial Public Class frmPrincipal
     '  Tab dinámico de grilla
     ' ----------------------------------------------------------------
 
+    ' Actualizar y combo Activos / Inactivos / Todos: recarga la grilla del tab.
+    Private Sub RecargarGrilla(origen As String, nombre As String)
+        _grillasPendientes.Remove(nombre)
+        Try
+            CargarGrilla(nombre, origen)
+        Catch ex As Exception
+            MessageBox.Show("No se pudo cargar " & nombre & ": " & ex.Message & vbCrLf & "Tocá Actualizar para reintentar.", "PRIBERA", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End Try
+    End Sub
+
+    ' La barra de acciones crece para mostrar las filas de botones que envuelve.
+    Private Sub EmpaquetarBarraAcciones(pnl As Panel, flw As FlowLayoutPanel)
+        pnl.Height = Math.Max(46, flw.GetPreferredSize(New Size(flw.Width, 0)).Height)
+    End Sub
+
+    ' Doble clic en una fila: abre su edición (AFIP / ARCA no tiene editor).
+    Private Sub NavegarHijoDesdeGrilla(nombre As String, e As DataGridViewCellEventArgs)
+        If e.RowIndex < 0 OrElse entidades(nombre) = "FacturasAfip" Then Return
+        AbrirAbmSeleccionado(nombre)
+    End Sub
+
+    Private Sub AbrirDetalleVenta(nombreTab As String)
+        Dim id As Integer = IdSeleccionado(nombreTab)
+        If id <= 0 Then
+            MessageBox.Show("Seleccioná una venta.", "Ver detalle", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
+        VerDetalleVenta(id)
+    End Sub
+
+    ' "Marcar todos": tilda todas las filas visibles (filtradas) de Productos.
+    Private Sub SeleccionarTodosProductos(nombre As String)
+        Dim grilla = grillas(nombre)
+        If Not grilla.Columns.Contains("_Sel") Then Return
+        For Each row As DataGridViewRow In grilla.Rows
+            row.Cells("_Sel").Value = True
+        Next
+        grilla.Invalidate()
+    End Sub
+
+    ' Buscador avanzado de Agenda, Recordatorios y Pedidos (texto vacío vuelve al calendario).
+    Private Sub EjecutarBusquedaAvanzada(nombre As String, campo As String, texto As String)
+        Select Case entidades(nombre)
+            Case "Turnos" : BuscarHistorialAgenda(nombre, texto, campo)
+            Case "Recordatorios" : BuscarHistorialRecordatorios(nombre, texto, campo)
+            Case "Pedidos" : BuscarHistorialPedidos(nombre, texto, campo)
+        End Select
+    End Sub
+
+    ' La fila elegida en la grilla de Agenda es el turno sobre el que actúan Editar y Eliminar.
+    Private Sub VerDetalleGenerico(nombre As String, dgv As DataGridView)
+        If dgv.CurrentRow Is Nothing OrElse Not dgv.Columns.Contains("Id") OrElse IsDBNull(dgv.CurrentRow.Cells("Id").Value) Then
+            turnoSeleccionadoId = 0
+        Else
+            turnoSeleccionadoId = Convert.ToInt32(dgv.CurrentRow.Cells("Id").Value)
+        End If
+    End Sub
+
     Private Sub AgregarTab(nombre As String, origen As String,
                             entidad As String, Optional editable As Boolean = True)
 
@@ -17,9 +75,6 @@ Partial Public Class frmPrincipal
         ' name, so lookups by nombre find no key.
         Dim tab As New TabPage(nombre) With {.BackColor = Color.White}
 
-        ' En Productos y Proveedores la barra de acciones hace wrap (WrapContents=True)
-        Dim esTableroImagen As Boolean = (entidad = "Productos" OrElse entidad = "Proveedores")
-
         ' Barra de acciones
         Dim pnlBarra As New Panel With {
             .Dock = DockStyle.Top, .Height = 46,
@@ -27,14 +82,13 @@ Partial Public Class frmPrincipal
         }
         ' Fila superior extra (solo Productos y Proveedores)
         Dim pnlGiftcardLabel As Panel = Nothing
-        ' Only Productos and Proveedores let buttons wrap onto more rows. The other sections keep
-        ' one row in the 46-pixel bar, and with AutoScroll off, buttons beyond its width cannot be
-        ' scrolled into view.
+        ' Buttons wrap onto more rows when the bar is narrower than they are, so none is left out
+        ' of view (AutoScroll is off).
         Dim flw As New FlowLayoutPanel With {
             .Dock = DockStyle.Fill,
             .BackColor = Color.FromArgb(245, 248, 250),
             .Padding = New Padding(8, 0, 8, 0), .Margin = New Padding(0),
-            .WrapContents = esTableroImagen,   ' True para Productos y Proveedores
+            .WrapContents = True,
             .AutoScroll = False
         }
 
@@ -62,14 +116,14 @@ Partial Public Class frmPrincipal
             If Permisos.Puede("btn:" & entidad & ":Nuevo") Then
                 Dim btnNuevo As New Button With {.Text = "Nuevo"}
                 TemaPribera.EstiloBtnBarra(btnNuevo, "servicios", Color.FromArgb(0, 150, 100), True)
-                AddHandler btnNuevo.Click, Sub() AbrirFormAbm(entidad)
+                AddHandler btnNuevo.Click, Sub() AbrirAbm(entidad)
                 flw.Controls.Add(btnNuevo)
             End If
             If Permisos.Puede("btn:" & entidad & ":Editar") Then
                 ' Sales go through the same edit handler, but the button reads Ver.
                 Dim btnEd As New Button With {.Text = If(entidad = "Ventas", "Ver", "Editar")}
                 TemaPribera.EstiloBtnBarra(btnEd, "manual", Color.FromArgb(20, 85, 115), False)
-                AddHandler btnEd.Click, Sub() EditarRegistro(nombre, entidad)
+                AddHandler btnEd.Click, Sub() AbrirAbmSeleccionado(nombre)
                 flw.Controls.Add(btnEd)
             End If
             ' Turnos and Recordatorios never get a delete button, even when the role holds their
@@ -78,7 +132,7 @@ Partial Public Class frmPrincipal
                Permisos.Puede("btn:" & entidad & ":Eliminar") Then
                 Dim btnDel As New Button With {.Text = "Eliminar"}
                 TemaPribera.EstiloBtnBarra(btnDel, "salir", Color.FromArgb(170, 60, 60), False)
-                AddHandler btnDel.Click, Sub() EliminarRegistro(nombre, entidad)
+                AddHandler btnDel.Click, Sub() EliminarSeleccionado(nombre)
                 flw.Controls.Add(btnDel)
             End If
 
@@ -86,7 +140,7 @@ Partial Public Class frmPrincipal
             If entidad = "Clientes" AndAlso Permisos.Puede("sec:Mascotas") Then
                 Dim btnM As New Button With {.Text = "Mascotas"}
                 TemaPribera.EstiloBtnBarra(btnM, "mascotas", Color.FromArgb(90, 110, 170), True)
-                AddHandler btnM.Click, Sub() VerMascotasCliente(nombre)
+                AddHandler btnM.Click, Sub() IrAMascotasDeCliente(nombre)
                 flw.Controls.Add(btnM)
             End If
 
@@ -94,7 +148,7 @@ Partial Public Class frmPrincipal
             If entidad = "Clientes" AndAlso Permisos.Puede("btn:Clientes:Editar") Then
                 Dim btnGr As New Button With {.Text = "Grupos"}
                 TemaPribera.EstiloBtnBarra(btnGr, "clientes", Color.FromArgb(120, 70, 160), True)
-                AddHandler btnGr.Click, Sub() GestionarGruposMarketing(nombre)
+                AddHandler btnGr.Click, Sub() AbrirGruposDesdeClientes(nombre)
                 flw.Controls.Add(btnGr)
             End If
 
@@ -102,7 +156,7 @@ Partial Public Class frmPrincipal
             If entidad = "Mascotas" AndAlso Permisos.Puede("sec:Clientes") Then
                 Dim btnCli As New Button With {.Text = "Cliente"}
                 TemaPribera.EstiloBtnBarra(btnCli, "clientes", Color.FromArgb(90, 110, 170), True)
-                AddHandler btnCli.Click, Sub() VerClienteDeMascota(nombre)
+                AddHandler btnCli.Click, Sub() IrAClienteDeMascota(nombre)
                 flw.Controls.Add(btnCli)
             End If
 
@@ -111,7 +165,7 @@ Partial Public Class frmPrincipal
             If entidad = "Roles" Then
                 Dim btnPerm As New Button With {.Text = "Permisos"}
                 TemaPribera.EstiloBtnBarra(btnPerm, "usuarios", Color.FromArgb(120, 70, 160), True)
-                AddHandler btnPerm.Click, Sub() AbrirFormPermisos(nombre)
+                AddHandler btnPerm.Click, Sub() AbrirPermisosRol(nombre)
                 flw.Controls.Add(btnPerm)
             End If
 
@@ -119,7 +173,7 @@ Partial Public Class frmPrincipal
             If entidad = "ListasPrecios" Then
                 Dim btnAplicar As New Button With {.Text = "Aplicar lista"}
                 TemaPribera.EstiloBtnBarra(btnAplicar, "precios", Color.FromArgb(0, 140, 190), True)
-                AddHandler btnAplicar.Click, Sub() AplicarListaPrecios(nombre)
+                AddHandler btnAplicar.Click, Sub() AplicarListaPrecioSeleccionada(nombre)
                 flw.Controls.Add(btnAplicar)
             End If
 
@@ -127,14 +181,14 @@ Partial Public Class frmPrincipal
             If entidad = "Ventas" AndAlso Permisos.Puede("btn:Ventas:CambiarPago") Then
                 Dim btnCambiarPago As New Button With {.Text = "Forma de pago"}
                 TemaPribera.EstiloBtnBarra(btnCambiarPago, "precios", Color.FromArgb(0, 140, 190), True)
-                AddHandler btnCambiarPago.Click, Sub() CambiarFormaPagoVenta(nombre)
+                AddHandler btnCambiarPago.Click, Sub() CambiarPagoVenta(nombre)
                 flw.Controls.Add(btnCambiarPago)
             End If
 
             If entidad = "Proveedores" Then
                 Dim btnImportarLista As New Button With {.Text = "Importar lista"}
                 TemaPribera.EstiloBtnBarra(btnImportarLista, "precios", Color.FromArgb(0, 140, 190), True)
-                AddHandler btnImportarLista.Click, Sub() ImportarPreciosProveedores()
+                AddHandler btnImportarLista.Click, Sub() ImportarListaProveedor()
                 flw.Controls.Add(btnImportarLista)
             End If
 
@@ -157,7 +211,7 @@ Partial Public Class frmPrincipal
                 Dim nombreHistorico As String = nombre
                 Dim btnHistorico As New Button With {.Text = "Histórico"}
                 TemaPribera.EstiloBtnBarra(btnHistorico, "stock", Color.FromArgb(0, 120, 90), True)
-                AddHandler btnHistorico.Click, Sub() VerHistoricoProducto(nombreHistorico)
+                AddHandler btnHistorico.Click, Sub() VerHistoricoProductoSeleccionado(nombreHistorico)
                 flw.Controls.Add(btnHistorico)
             End If
 
@@ -165,8 +219,20 @@ Partial Public Class frmPrincipal
             If entidad = "Ventas" Then
                 Dim btnCompS As New Button With {.Text = "Comp. s/ ARCA"}
                 TemaPribera.EstiloBtnBarra(btnCompS, "ventas", Color.FromArgb(0, 105, 120), True)
-                AddHandler btnCompS.Click, Sub() AbrirComprobantesSinFiscal(nombre)
+                AddHandler btnCompS.Click, Sub() VerComprobanteVentaSinArca(nombre)
                 flw.Controls.Add(btnCompS)
+
+                ' Factura de la venta seleccionada: verla e imprimirla (manual, sección Ventas).
+                If Permisos.Puede("btn:Ventas:Editar") Then
+                    Dim btnVerFac As New Button With {.Text = "Ver factura"}
+                    TemaPribera.EstiloBtnBarra(btnVerFac, "ventas", Color.FromArgb(0, 105, 120), True)
+                    AddHandler btnVerFac.Click, Sub() VerFacturaSeleccionada(nombre)
+                    flw.Controls.Add(btnVerFac)
+                    Dim btnImpFac As New Button With {.Text = "Imprimir factura"}
+                    TemaPribera.EstiloBtnBarra(btnImpFac, "manual", Color.FromArgb(8, 37, 67), True)
+                    AddHandler btnImpFac.Click, Sub() ImprimirFacturaSeleccionada(nombre)
+                    flw.Controls.Add(btnImpFac)
+                End If
             End If
         End If
 
@@ -174,8 +240,8 @@ Partial Public Class frmPrincipal
         If entidad = "FacturasAfip" Then
             Dim btnAnular As New Button With {.Text = "Anular"}
             TemaPribera.EstiloBtnBarra(btnAnular, "salir", Color.FromArgb(170, 70, 60), True)
-            ' Anular receives origen as well as nombre and is added even when editable is False.
-            AddHandler btnAnular.Click, Sub() AnularFacturasAfip(nombre, origen)
+            ' Anular is added even when editable is False.
+            AddHandler btnAnular.Click, Sub() AnularFacturaSeleccionada(nombre)
             flw.Controls.Add(btnAnular)
         End If
 
@@ -187,7 +253,7 @@ Partial Public Class frmPrincipal
             Dim origenRecalc As String = origen
             Dim btnRecalcular As New Button With {.Text = "Recalcular precios"}
             TemaPribera.EstiloBtnBarra(btnRecalcular, "stock", Color.FromArgb(21, 101, 192), True)
-            AddHandler btnRecalcular.Click, Sub() RecalcularPreciosProductos(nombreRecalc, origenRecalc)
+            AddHandler btnRecalcular.Click, Sub() RecalcularPreciosTodos(nombreRecalc, origenRecalc)
             flw.Controls.Add(btnRecalcular)
 
             Dim btnAjusteMasivo As New Button With {.Text = "% por rubro / proveedor"}
@@ -198,14 +264,14 @@ Partial Public Class frmPrincipal
 
         Dim btnXls As New Button With {.Text = "Excel"}
         TemaPribera.EstiloBtnBarra(btnXls, "backup", Color.FromArgb(88, 145, 70), True)
-        AddHandler btnXls.Click, Sub() ExportarExcel(nombre)
+        AddHandler btnXls.Click, Sub() ExportarGrilla(nombre)
         ' At this point Excel goes into flw for every section, Productos included; Imprimir is not
         ' placed yet.
         flw.Controls.Add(btnXls)
 
         Dim btnPdf As New Button With {.Text = "Imprimir"}
         TemaPribera.EstiloBtnBarra(btnPdf, "manual", Color.FromArgb(8, 37, 67), True)
-        AddHandler btnPdf.Click, Sub() ExportarPDF(nombre, origen)
+        AddHandler btnPdf.Click, Sub() ImprimirGrilla(nombre)
 
         ' En Productos no agregamos Excel y PDF a la barra; se agregan en una fila aparte
         Dim esProductos As Boolean = (entidad = "Productos")
@@ -224,13 +290,11 @@ Partial Public Class frmPrincipal
         ' Reacomodar la barra de acciones cuando cambia su tamaño
         ' (el wrap de los botones depende del ancho del panel).
         ' SizeChanged también dispara en el primer layout y en maximizar.
-        If esTableroImagen Then
-            ' HandleCreated is wired as well, so packing also runs once the panel's window exists,
-            ' not only on later size changes.
-            Dim ajustarBarra As EventHandler = Sub(s, ev) EmpaquetarBarraAcciones(pnlBarra, flw)
-            AddHandler pnlBarra.SizeChanged, ajustarBarra
-            AddHandler pnlBarra.HandleCreated, ajustarBarra
-        End If
+        ' HandleCreated is wired as well, so packing also runs once the panel's window exists,
+        ' not only on later size changes.
+        Dim ajustarBarra As EventHandler = Sub(s, ev) EmpaquetarBarraAcciones(pnlBarra, flw)
+        AddHandler pnlBarra.SizeChanged, ajustarBarra
+        AddHandler pnlBarra.HandleCreated, ajustarBarra
 
 
         ' ── Barra de búsqueda ────────────────────────────────────────────────
@@ -276,10 +340,10 @@ Partial Public Class frmPrincipal
 
             ' Lógica multi-palabra: buscador reutilizable (BuscadorPalabras) bindeado
             ' a esta grilla. FuenteTabla devuelve el DataTable de la grilla.
-            Dim bp As BuscadorPalabras = BuscadorPalabras.Activar(txt, Sub(t) BuscarEnGrilla(nombreBuscar, t))
-            ' The lambda reads _dtGr when a search runs, not now, so it sees tables loaded after
-            ' the tab is built. Before the first load, it returns Nothing.
-            bp.FuenteTabla = Function() If(_dtGr.ContainsKey(nombreBuscar), _dtGr(nombreBuscar), Nothing)
+            Dim bp As BuscadorPalabras = BuscadorPalabras.Activar(txt, Sub(t) FiltrarGrillaTexto(nombreBuscar, t))
+            ' The lambda reads the grid's table when a search runs, not now, so it sees tables
+            ' loaded after the tab is built. Before the first load, it returns Nothing.
+            bp.FuenteTabla = Function() TablaDeGrilla(nombreBuscar)
             If entidad = "Productos" Then
                 ' Productos limits word matching to these two column names; other sections keep
                 ' the BuscadorPalabras default.
@@ -678,5 +742,104 @@ Partial Public Class frmPrincipal
         grillas(nombre) = dgv
         entidades(nombre) = entidad
         dgv.Tag = origen   ' tag para recargar
+    End Sub
+
+    ' "% por rubro / proveedor": se escribe un % nuevo por rubro, proveedor, ambos o producto, se ve
+    ' el precio que resulta y se graba en la lista (sucursal) elegida. El estado y los manejadores
+    ' están en fo / fr / fn (frmPrincipal.45.vb).
+    Private Sub AbrirAjusteMasivoProductos(nombreGrilla As String)
+        Using dlg As New Form() With {.Text = "% por rubro / proveedor", .ShowIcon = False, .StartPosition = FormStartPosition.CenterParent, .Size = New Size(1000, 620), .MinimizeBox = False, .MaximizeBox = False, .FormBorderStyle = FormBorderStyle.Sizable, .BackColor = Color.White}
+            Controles.AdaptarPantalla(dlg)
+            Dim c As New fo With {.blg = New fr(Nothing) With {.bma = dlg, .bmb = New fn With {.bkg = Me}}}
+            Dim gris As Color = Color.FromArgb(100, 116, 139)
+            Dim lb As Func(Of String, Label) = Function(t) New Label() With {.Text = t, .AutoSize = True, .ForeColor = gris, .Margin = New Padding(0, 8, 4, 0)}
+
+            ' ── Lista, agrupación y búsqueda ──
+            Dim filtros As New FlowLayoutPanel() With {.Dock = DockStyle.Top, .Height = 44, .BackColor = Color.White, .WrapContents = False, .Padding = New Padding(8, 8, 8, 4)}
+            c.bky = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 180, .Margin = New Padding(0, 4, 12, 0), .DisplayMember = "Nombre", .ValueMember = "Id"}
+            c.bky.DataSource = BaseDatos.ObtenerTabla("SELECT Id, Nombre FROM Sucursales WHERE Activa=1 ORDER BY Nombre")
+            c.bkq = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 150, .Margin = New Padding(0, 4, 12, 0)}
+            c.bkq.Items.AddRange(New Object() {"Rubro", "Proveedor", "Rubro y proveedor"})
+            c.bkq.SelectedIndex = 0
+            c.bkp = New TextBox() With {.Width = 200, .Margin = New Padding(0, 4, 0, 0), .Font = New Font("Segoe UI", 10.0!), .BorderStyle = BorderStyle.FixedSingle}
+            Dim btnLimpiar As New Button() With {.Text = "✕", .Size = New Size(28, 26), .Margin = New Padding(2, 4, 0, 0), .FlatStyle = FlatStyle.Flat}
+            filtros.Controls.AddRange(New Control() {lb("Lista:"), c.bky, lb("Agrupar por:"), c.bkq, lb("Buscar producto:"), c.bkp, btnLimpiar})
+
+            ' ── Grilla: una fila por clave; solo "Nuevo" se edita ──
+            c.bko = New DataGridView() With {.Dock = DockStyle.Fill, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill, .SelectionMode = DataGridViewSelectionMode.CellSelect, .EditMode = DataGridViewEditMode.EditOnEnter}
+            EstiloGrillaPetShop(c.bko)
+            c.bkr = New DataGridViewTextBoxColumn() With {.Name = "Rubro", .HeaderText = "Rubro", .ReadOnly = True}
+            c.bks = New DataGridViewTextBoxColumn() With {.Name = "Proveedor", .HeaderText = "Proveedor", .ReadOnly = True}
+            c.bkt = New DataGridViewTextBoxColumn() With {.Name = "Producto", .HeaderText = "Producto", .ReadOnly = True, .FillWeight = 200}
+            c.bku = New DataGridViewTextBoxColumn() With {.Name = "Productos", .HeaderText = "Productos", .ReadOnly = True, .FillWeight = 60}
+            c.bko.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Clave", .Visible = False})
+            c.bko.Columns.AddRange(c.bkr, c.bks, c.bkt, c.bku)
+            c.bko.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Actual", .HeaderText = "% actual", .ReadOnly = True})
+            c.bko.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Nuevo", .HeaderText = "Nuevo %", .FillWeight = 70})
+            c.bko.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Precio", .HeaderText = "Precio nuevo", .ReadOnly = True})
+
+            ' ── Pie: % para todas, borrar, aplicar y estado ──
+            Dim pie As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .Height = 48, .BackColor = Color.FromArgb(245, 248, 250), .WrapContents = False, .Padding = New Padding(8, 8, 8, 4)}
+            c.bld = New TextBox() With {.Width = 70, .Margin = New Padding(0, 4, 4, 0), .Font = New Font("Segoe UI", 10.0!), .BorderStyle = BorderStyle.FixedSingle}
+            Dim btnTodas As New Button() With {.Text = "Aplicar a todas las filas", .AutoSize = True, .FlatStyle = FlatStyle.Flat}
+            Dim btnBorrar As New Button() With {.Text = "Borrar lo escrito", .AutoSize = True, .FlatStyle = FlatStyle.Flat}
+            Dim btnAplicar As New Button() With {.Text = "Aplicar todo a la base", .AutoSize = True, .FlatStyle = FlatStyle.Flat, .BackColor = Color.FromArgb(123, 31, 162), .ForeColor = Color.White, .Margin = New Padding(12, 3, 3, 3)}
+            c.bkx = New Label() With {.AutoSize = True, .ForeColor = gris, .Margin = New Padding(12, 8, 0, 0)}
+            pie.Controls.AddRange(New Control() {lb("% para todas:"), c.bld, btnTodas, btnBorrar, btnAplicar, c.bkx})
+
+            c.bkz = AddressOf c.blj
+            c.blc = AddressOf c.blk
+            c.bkv = Function(d) d.ToString("0.##", c.blg.bmb.bkb) & " %"
+            c.ble = Function(clave) If(clave.StartsWith("I"), 3, If(clave.Contains("|"), 2, If(clave.StartsWith("P"), 1, 0)))
+            ' Filas de bkc de una clave de cualquier agrupación (armada como en fo.blj).
+            c.blf = Function(clave)
+                        If c.blg.bmb.bkd.ContainsKey(clave) Then Return c.blg.bmb.bkd(clave)
+                        Dim filas As New List(Of DataRow)
+                        For Each r As DataRow In c.blg.bmb.bkc.Rows
+                            Dim cat As String = "C" & Convert.ToString(r("Cat")), prov As String = "P" & Convert.ToString(r("Prov"))
+                            If clave = {cat, prov, cat & "|" & prov, "I" & Convert.ToString(r("Id"))}(c.ble(clave)) Then filas.Add(r)
+                        Next
+                        Return filas
+                    End Function
+            ' Guarda (o quita, si quedó vacío) el % escrito en la fila, bajo su clave.
+            c.bla = Sub(fila)
+                        Dim clave As String = Convert.ToString(fila.Cells("Clave").Value)
+                        Dim texto As String = Convert.ToString(fila.Cells("Nuevo").Value).Trim()
+                        If texto = "" Then c.blg.bmb.bke.Remove(clave) Else c.blg.bmb.bke(clave) = texto
+                    End Sub
+            ' Vista previa: Costo Bien × (1 + % escrito) de los productos de la fila (mínimo a máximo).
+            c.bkw = Sub(fila)
+                        Dim pct As Decimal
+                        If Not LeerPorcentajeCelda(fila.Cells("Nuevo").Value, pct) Then
+                            fila.Cells("Precio").Value = If(Convert.ToString(fila.Cells("Nuevo").Value).Trim() = "", "", "% no válido")
+                            Return
+                        End If
+                        Dim precios As List(Of Decimal) = c.blf(Convert.ToString(fila.Cells("Clave").Value)).Select(Function(r) CostoBienDeFila(r)).Where(Function(x) x > 0).Select(Function(x) Math.Round(x * (1 + pct / 100D), 2)).ToList()
+                        If precios.Count = 0 Then
+                            fila.Cells("Precio").Value = "sin costo"
+                        ElseIf precios.Min() = precios.Max() Then
+                            fila.Cells("Precio").Value = "$ " & precios.Min().ToString("N2")
+                        Else
+                            fila.Cells("Precio").Value = "$ " & precios.Min().ToString("N2") & " a $ " & precios.Max().ToString("N2")
+                        End If
+                    End Sub
+
+            AddHandler c.bky.SelectedIndexChanged, AddressOf c.blm
+            AddHandler c.bkq.SelectedIndexChanged, AddressOf c.bln
+            BuscadorPalabras.Activar(c.bkp, AddressOf c.blo)
+            AddHandler btnLimpiar.Click, AddressOf c.blp
+            AddHandler c.bko.CellEndEdit, AddressOf c.bll
+            AddHandler btnTodas.Click, AddressOf c.blq
+            AddHandler btnBorrar.Click, AddressOf c.blr
+            AddHandler btnAplicar.Click, AddressOf c.bls
+            AddHandler dlg.Shown, AddressOf c.blu
+
+            ' The grid is added first so it fills what the bars leave.
+            dlg.Controls.Add(c.bko)
+            dlg.Controls.Add(pie)
+            dlg.Controls.Add(filtros)
+            dlg.ShowDialog(Me)
+            If c.blg.bmb.bkf Then CargarGrilla(nombreGrilla, "Productos")
+        End Using
     End Sub
 End Class

@@ -31,6 +31,7 @@ Partial Public Class frmPrincipal
         Dim mainTbl As New TableLayoutPanel With {
             .Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 7, .BackColor = cFondo
         }
+        _tblInformes = mainTbl
         ' Filas: barra superior · barra de tabs · KPIs · filtros · estado · grilla · totales
         mainTbl.RowStyles.Add(New RowStyle(SizeType.Absolute, 36))
         ' This 3 px row is the blue strip under the top bar.
@@ -81,6 +82,7 @@ Partial Public Class frmPrincipal
 
         ' The KPI strip is drawn by the Paint handler on this panel, not by docked labels.
         Dim pnlResumen As New PanelResumen With {.Dock = DockStyle.Fill, .BackColor = Color.White, .Margin = New Padding(0)}
+        _pnlKpisInforme = pnlResumen
 
         Dim etsKpi() As String = {"VENTAS DEL PERÍODO", "TOTAL FACTURADO", "COSTO", "GANANCIAS"}
         Dim lblsKpi() As Label = {lblKpiVentas, lblKpiTotal, lblKpiCosto, lblKpiGanancia}
@@ -170,7 +172,7 @@ Partial Public Class frmPrincipal
         lst(grpArmado, txtInformeProducto, 6)
         Dim btnBuscarProd As New Button() : btnBuscarProd.Text = "Buscar producto…"
         TemaPribera.EstiloBtnBarra(btnBuscarProd, "manual", cAzulO, False)
-        AddHandler btnBuscarProd.Click, AddressOf btnBuscarProductoInforme_Click
+        AddHandler btnBuscarProd.Click, Sub() ElegirProductoParaInforme()
         lst(grpArmado, btnBuscarProd, 6)
         cerrarFila(grpArmado)
 
@@ -189,17 +191,17 @@ Partial Public Class frmPrincipal
 
         Dim btnExportar As New Button() : btnExportar.Text = "Excel"
         TemaPribera.EstiloBtnBarra(btnExportar, "backup", cAzulO, False)
-        AddHandler btnExportar.Click, AddressOf btnInformeExportar_Click
+        AddHandler btnExportar.Click, Sub() ExportarGrilla("Informes")
         lst(tBtnsInf, btnExportar, 12)
 
         Dim btnImprimirI As New Button() : btnImprimirI.Text = "Imprimir"
         TemaPribera.EstiloBtnBarra(btnImprimirI, "manual", cAzulO, False)
-        AddHandler btnImprimirI.Click, AddressOf btnInformeImprimir_Click
+        AddHandler btnImprimirI.Click, Sub() ImprimirGrilla("Informes")
         lst(tBtnsInf, btnImprimirI, 6)
 
         Dim btnAyudaI As New Button() : btnAyudaI.Text = "¿Qué estoy viendo?"
         TemaPribera.EstiloBtnBarra(btnAyudaI, "manual", cAzulO, False)
-        AddHandler btnAyudaI.Click, AddressOf btnInformeAyuda_Click
+        AddHandler btnAyudaI.Click, Sub() MostrarConsultaInforme()
         lst(tBtnsInf, btnAyudaI, 6)
         ' grpArmado is added first, so the right-docked group is laid out before it and the Fill
         ' row keeps only the space that is left.
@@ -340,6 +342,7 @@ Partial Public Class frmPrincipal
             .ColumnHeadersHeight = 32
             .DefaultCellStyle.Font = New Font("Segoe UI", 9.5F)
             Dim fuenteFila As New Font("Segoe UI", 9.5F, FontStyle.Bold Or FontStyle.Italic)
+            _fuenteFilaMarcada = fuenteFila
             AddHandler .CellFormatting, AddressOf ResaltarFilaMarcada
             .AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(248, 250, 252)
             .DefaultCellStyle.SelectionBackColor = Color.FromArgb(219, 234, 254)
@@ -348,6 +351,7 @@ Partial Public Class frmPrincipal
         End With
 
         Dim pnlResultadoInforme As New PanelResumen With {.Dock = DockStyle.Fill, .BackColor = Color.White, .Padding = New Padding(16, 0, 16, 0), .Margin = New Padding(0)}
+        _pnlResultadoInforme = pnlResultadoInforme
         AddHandler pnlResultadoInforme.Paint, AddressOf PintarResumenInforme
         ' The starting text and colour are set before the handlers below are attached, so they do
         ' not trigger them.
@@ -378,6 +382,94 @@ Partial Public Class frmPrincipal
         entidades("Informes") = "InformesVentas"
         dgvInformes.Tag = "InformesVentas"
 
+    End Sub
+
+    ' Controles locales de AgregarTabInformes que usan los manejadores de abajo.
+    Private _tblInformes As TableLayoutPanel
+    Private _pnlKpisInforme As Control
+    Private _pnlResultadoInforme As Control
+    Private _fuenteFilaMarcada As Font
+
+    Private Sub btnInformeBuscar_Click(sender As Object, e As EventArgs)
+        CargarInformeVentas()
+        MarcarReporteActivo()
+    End Sub
+
+    Private Sub btnInformeLimpiar_Click(sender As Object, e As EventArgs)
+        LimpiarFiltrosInforme()
+        ' LimpiarFiltrosInforme vuelve al primer tipo: la ficha marcada sigue al informe cargado.
+        MarcarReporteActivo()
+    End Sub
+
+    Private Sub txtInformeProducto_KeyDown(sender As Object, e As KeyEventArgs)
+        If e.KeyCode <> Keys.Enter Then Return
+        e.SuppressKeyPress = True
+        CargarInformeVentas()
+        MarcarReporteActivo()
+    End Sub
+
+    ' Fichas de reporte: el Tag es el tipo de informe.
+    Private Sub btnInformeAccion_Click(sender As Object, e As EventArgs)
+        Dim tag As String = CStr(DirectCast(sender, Button).Tag)
+        If tag = "KilosCompras" Then
+            CargarInformeComprasKilos()
+        ElseIf Permisos.PuedeInforme(tag) Then
+            cboInformeTipo.SelectedValue = tag
+            CargarInformeVentas()
+        End If
+        MarcarReporteActivo()
+    End Sub
+
+    ' Fecha o tilde tocadas a mano: los selectores siguen a la tilde y ninguna ficha de rango
+    ' queda marcada. Mientras AplicarRangoInforme escribe los controles la ficha la marca él.
+    Private Sub ActualizarPeriodoInforme(sender As Object, e As EventArgs)
+        dtpInformeDesde.Enabled = chkInformeFecha.Checked
+        dtpInformeHasta.Enabled = chkInformeFecha.Checked
+        If _aplicandoRango Then Return
+        MarcarRango(-1)
+    End Sub
+
+    Private Sub ToggleFiltros(sender As Object, e As EventArgs)
+        Dim visibles As Boolean = _tblInformes.RowStyles(3).Height > 0
+        _tblInformes.RowStyles(3).Height = If(visibles, 0, 152)
+        DirectCast(sender, Label).Text = If(visibles, "▼ Mostrar filtros", "▲ Ocultar filtros")
+    End Sub
+
+    ' Rubro y proveedor sólo filtran los tipos que los leen (los mismos que nombra el aviso de
+    ' filtros); el proveedor queda también para el informe de kilos comprados.
+    Private Sub ActualizarVisibilidadReporte(sender As Object, e As EventArgs)
+        Dim tipo As String = Convert.ToString(cboInformeTipo.SelectedValue)
+        cboInformeRubro.Enabled = tipo = "Items" OrElse tipo = "Producto" OrElse tipo = "Proveedor"
+        cboInformeProveedor.Enabled = tipo = "Items" OrElse tipo = "Producto" OrElse tipo = "Rubro" OrElse Permisos.PuedeInforme("KilosCompras")
+    End Sub
+
+    Private Sub ActualizarEstilosReporteInforme(sender As Object, e As EventArgs)
+        MarcarReporteActivo()
+    End Sub
+
+    Private Sub RecolorKPI(sender As Object, e As EventArgs)
+        _pnlKpisInforme.Invalidate()
+    End Sub
+
+    Private Sub ResultadoInforme_CambioTexto(sender As Object, e As EventArgs)
+        _pnlResultadoInforme.Invalidate()
+    End Sub
+
+    Private Sub ResultadoInforme_CambioColor(sender As Object, e As EventArgs)
+        _pnlResultadoInforme.Invalidate()
+    End Sub
+
+    ' Fila "Cuenta corriente pagada" del informe por forma de pago, en negrita cursiva.
+    Private Sub ResaltarFilaMarcada(sender As Object, e As DataGridViewCellFormattingEventArgs)
+        Dim g As DataGridView = DirectCast(sender, DataGridView)
+        If e.RowIndex < 0 OrElse Not g.Columns.Contains("Forma de pago") Then Return
+        If String.Equals(Convert.ToString(g.Rows(e.RowIndex).Cells("Forma de pago").Value), EtiquetaCtaCtePagada, StringComparison.Ordinal) Then
+            e.CellStyle.Font = _fuenteFilaMarcada
+        End If
+    End Sub
+
+    Private Sub AbrirVentaDesdeInforme(sender As Object, e As DataGridViewCellEventArgs)
+        If e.RowIndex >= 0 Then VerDetalleVentaInforme()
     End Sub
 
 End Class

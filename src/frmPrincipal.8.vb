@@ -282,6 +282,16 @@ Partial Public Class frmPrincipal
         Return cardInterior
     End Function
 
+    ' Borde gris de 1 px y barra de acento de 4 px a la izquierda de una tarjeta KPI.
+    Private Sub PintarCardConAcento(card As Control, e As PaintEventArgs, acento As Color)
+        Using pBorde As New Pen(Color.FromArgb(226, 232, 240))
+            e.Graphics.DrawRectangle(pBorde, 0, 0, card.Width - 1, card.Height - 1)
+        End Using
+        Using brAcento As New SolidBrush(acento)
+            e.Graphics.FillRectangle(brAcento, 0, 0, 4, card.Height)
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Rejillas de transacciones e informes"

@@ -326,4 +326,20 @@ Partial Public Class frmPrincipal
         pnlChips.Controls.Add(btnNuevo)
     End Sub
 
+    ' "+ Nuevo recordatorio": the new reminder starts on the chosen day, at the current time.
+    Private Sub AbrirFormularioRecordatorio(id As Integer?, fecha As Date)
+        EditarRecordatorio(id, fecha.Date + Date.Now.TimeOfDay)
+        RecargarDiaRecordatorios("Recordatorios", fecha)
+    End Sub
+
+    ' Reloads the grid (which redraws the month) and shows the day again with the new rows.
+    Private Sub RecargarDiaRecordatorios(nombre As String, fechaDia As Date)
+        CargarGrilla(nombre, "vw_RecordatoriosPendientes")
+        MostrarRecordatoriosDelDia(fechaDia.Date, TablaDeGrilla(nombre), nombre)
+    End Sub
+
+    Private Function FechaRecordatorio(idR As Integer) As Date
+        Return Convert.ToDateTime(BaseDatos.ObtenerValor("SELECT FechaProgramada FROM Recordatorios WHERE Id=@Id", BaseDatos.Param("@Id", idR))).Date
+    End Function
+
 End Class

@@ -158,7 +158,7 @@ Partial Public Class frmPrincipal
         ConstruirEncabezado()
         ' The clock refreshes every 30 seconds.
         reloj.Interval = 30000
-        AddHandler reloj.Tick, Sub() ActualizarReloj()
+        AddHandler reloj.Tick, Sub() ActualizarFecha()
         reloj.Start()
         CargarTodo()
         ' The tray and its timer are set up last, after CargarTodo has loaded the data.
@@ -179,13 +179,15 @@ Partial Public Class frmPrincipal
         menu.Items.Add("Abrir", Nothing, Sub() RestaurarVentana())
         menu.Items.Add("Configurar notificaciones...", Nothing, Sub() AbrirConfigNotificaciones())
         menu.Items.Add(New ToolStripSeparator())
-        menu.Items.Add("Salir", Nothing, Sub() SalirDelPrograma())
+        menu.Items.Add("Salir", Nothing, Sub() Salir())
         trayIcon.ContextMenuStrip = menu
         AddHandler trayIcon.DoubleClick, Sub() RestaurarVentana()
         AddHandler trayIcon.BalloonTipClicked, Sub() AbrirDesdeAviso()
 
         ' El timer arranca recién al abrir la app; el primer repaso lo hace OnShown
         AddHandler timerNotif.Tick, Sub() RevisarNotificaciones()
+        ' El aviso de "minutos antes" de la agenda se repasa en el mismo timer.
+        AddHandler timerNotif.Tick, Sub() RevisarVencimientos()
         ' The timer only sets how often the check runs. How often each type is announced comes
         ' from IntervaloMinutos in RevisarNotificaciones.
         timerNotif.Interval = 60000

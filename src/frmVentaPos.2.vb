@@ -37,28 +37,28 @@ Partial Public Class frmVentaPos
                                         .BackColor = cAzul, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat,
                                         .Cursor = Cursors.Hand, .Font = New Font("Segoe UI Semibold", 9), .TextAlign = ContentAlignment.MiddleLeft, .Padding = New Padding(8, 0, 0, 0)}
         btnCliMasc.FlatAppearance.BorderSize = 0
-        AddHandler btnCliMasc.Click, Sub() AccionBuscarCliente()
+        AddHandler btnCliMasc.Click, Sub() BuscarCliente()
         topBar.Controls.Add(btnCliMasc)
         ' Hidden at start, to match the default "Consumidor Final" text on btnCliMasc.
         btnQuitarCli = New Button() With {.Text = "✕", .Location = New Point(392, 48), .Width = 32, .Height = 32,
                                           .BackColor = Color.White, .ForeColor = Color.FromArgb(185, 45, 45), .FlatStyle = FlatStyle.Flat,
                                           .Cursor = Cursors.Hand, .Font = New Font("Segoe UI Semibold", 10, FontStyle.Bold), .Visible = False}
         btnQuitarCli.FlatAppearance.BorderColor = cBorde
-        AddHandler btnQuitarCli.Click, Sub() AccionQuitarCliente()
+        AddHandler btnQuitarCli.Click, Sub() LimpiarClienteMascota()
         topBar.Controls.Add(btnQuitarCli)
         topBar.Controls.Add(New Label() With {.Text = "Mascota:", .AutoSize = True, .Location = New Point(438, 54), .ForeColor = cSec, .Font = New Font("Segoe UI Semibold", 9)})
         Dim btnSuelen As New Button() With {.Text = "🛒  Suele comprar", .Location = New Point(738, 8), .Width = 170, .Height = 28,
                                             .BackColor = Color.FromArgb(34, 150, 90), .ForeColor = Color.White,
                                             .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand, .Font = New Font("Segoe UI Semibold", 9)}
         btnSuelen.FlatAppearance.BorderSize = 0
-        AddHandler btnSuelen.Click, Sub() AccionSuelenLlevar()
+        AddHandler btnSuelen.Click, Sub() MostrarHistorialCompras()
         topBar.Controls.Add(btnSuelen)
         ' Botón de cambio/devolución (visible si el usuario tiene el permiso)
         Dim btnDevol As New Button() With {.Text = "↩  Devolución / N. Crédito", .Location = New Point(915, 8), .Width = 210, .Height = 28,
                                            .BackColor = Color.FromArgb(185, 45, 45), .ForeColor = Color.White,
                                            .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand, .Font = New Font("Segoe UI Semibold", 9)}
         btnDevol.FlatAppearance.BorderSize = 0
-        AddHandler btnDevol.Click, Sub() AccionDevolucion()
+        AddHandler btnDevol.Click, Sub() AbrirDevolucion()
         ' Only visibility depends on the permission; the Click handler is attached either way.
         btnDevol.Visible = Permisos.Puede("btn:Ventas:Devolucion")
         topBar.Controls.Add(btnDevol)
@@ -69,7 +69,7 @@ Partial Public Class frmVentaPos
                                            .BackColor = Color.FromArgb(100, 116, 139), .ForeColor = Color.White,
                                            .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand, .Font = New Font("Segoe UI Semibold", 9)}
         btnActualizar.FlatAppearance.BorderSize = 0
-        AddHandler btnActualizar.Click, Sub() AccionActualizarPanel()
+        AddHandler btnActualizar.Click, Sub() ActualizarDesdeBase()
         topBar.Controls.Add(btnActualizar)
         ' Detector de cambios de otras terminales: cada 15s revisa si hay cambios.
         _tmrCambios = New Timer() With {.Interval = 15000}
@@ -152,14 +152,14 @@ Partial Public Class frmVentaPos
             .Font = New Font("Segoe UI Semibold", 9), .Cursor = Cursors.Hand, .Margin = New Padding(0, 4, 0, 0)
         }
         btnCambio.FlatAppearance.BorderColor = Color.FromArgb(185, 45, 45)
-        AddHandler btnCambio.Click, Sub() AbrirDevolucionVentaActual()
+        AddHandler btnCambio.Click, Sub() AgregarCambio()
         Dim btnVarios As New Button() With {
             .Text = "+ Varios (monto manual)", .Dock = DockStyle.Top, .Height = 30,
             .BackColor = Color.White, .ForeColor = cAzul, .FlatStyle = FlatStyle.Flat,
             .Font = New Font("Segoe UI Semibold", 9), .Cursor = Cursors.Hand, .Margin = New Padding(0, 4, 0, 0)
         }
         btnVarios.FlatAppearance.BorderColor = cAzul
-        AddHandler btnVarios.Click, Sub() AgregarVarios()
+        AddHandler btnVarios.Click, Sub() AgregarManual("Varios", _prodVariosId, "Varios")
         ' Baño y peluquería se cargan con monto MANUAL.
         Dim btnBano As New Button() With {
             .Text = "+ Baño y peluquería (monto manual)", .Dock = DockStyle.Top, .Height = 30,
@@ -167,21 +167,21 @@ Partial Public Class frmVentaPos
             .Font = New Font("Segoe UI Semibold", 9), .Cursor = Cursors.Hand, .Margin = New Padding(0, 4, 0, 0)
         }
         btnBano.FlatAppearance.BorderColor = Color.FromArgb(210, 170, 90)
-        AddHandler btnBano.Click, Sub() AgregarBanoPeluqueria()
+        AddHandler btnBano.Click, Sub() AgregarManual("Baño y peluquería", _prodBanoId, "Baño y peluquería")
         Dim btnServ As New Button() With {
             .Text = "+ Servicio", .Dock = DockStyle.Top, .Height = 30,
             .BackColor = Color.White, .ForeColor = cVerde, .FlatStyle = FlatStyle.Flat,
             .Font = New Font("Segoe UI Semibold", 9), .Cursor = Cursors.Hand, .Margin = New Padding(0, 4, 0, 0)
         }
         btnServ.FlatAppearance.BorderColor = cVerde
-        AddHandler btnServ.Click, Sub() AccionAgregaServicio()
+        AddHandler btnServ.Click, Sub() SeleccionarServicio()
         Dim btnFarm As New Button() With {
             .Text = "+ Farmacia", .Dock = DockStyle.Top, .Height = 30,
             .BackColor = Color.White, .ForeColor = Color.FromArgb(21, 101, 192), .FlatStyle = FlatStyle.Flat,
             .Font = New Font("Segoe UI Semibold", 9), .Cursor = Cursors.Hand, .Margin = New Padding(0, 4, 0, 0)
         }
         btnFarm.FlatAppearance.BorderColor = Color.FromArgb(21, 101, 192)
-        AddHandler btnFarm.Click, Sub() AgregarFarmacia()
+        AddHandler btnFarm.Click, Sub() SeleccionarFarmacia()
         ' Collares / Correas / Pretales
         Dim btnColl As New Button() With {
             .Text = "+ Collares / Correas / Pretales", .Dock = DockStyle.Top, .Height = 30,
@@ -189,7 +189,7 @@ Partial Public Class frmVentaPos
             .Font = New Font("Segoe UI Semibold", 9), .Cursor = Cursors.Hand, .Margin = New Padding(0, 4, 0, 0)
         }
         btnColl.FlatAppearance.BorderColor = Color.FromArgb(124, 45, 18)
-        AddHandler btnColl.Click, Sub() AgregarCollarCorreaPretal()
+        AddHandler btnColl.Click, Sub() SeleccionarCollares()
         ' Juguete
         Dim btnJuguete As New Button() With {
             .Text = "+ Juguete", .Dock = DockStyle.Top, .Height = 30,
@@ -197,7 +197,7 @@ Partial Public Class frmVentaPos
             .Font = New Font("Segoe UI Semibold", 9), .Cursor = Cursors.Hand, .Margin = New Padding(0, 4, 0, 0)
         }
         btnJuguete.FlatAppearance.BorderColor = Color.FromArgb(168, 40, 140)
-        AddHandler btnJuguete.Click, Sub() AgregarJuguete()
+        AddHandler btnJuguete.Click, Sub() SeleccionarJuguete()
         ' Favoritos: selector de proveedor y panel de accesos.
         Dim lblFav As New Label() With {.Text = "Favoritos (clic para agregar)", .Font = New Font("Segoe UI", 9), .ForeColor = cSec, .Dock = DockStyle.Top, .Height = 26, .Padding = New Padding(0, 8, 0, 0)}
         pnlGrupos = New Panel() With {.Dock = DockStyle.Top, .Height = 40, .BackColor = Color.White, .Padding = New Padding(0, 6, 0, 4)}
@@ -207,7 +207,7 @@ Partial Public Class frmVentaPos
         cboGrupo = New ComboBox() With {.Dock = DockStyle.Fill, .DropDownStyle = ComboBoxStyle.DropDown,
                                         .Font = New Font("Segoe UI", 10), .FlatStyle = FlatStyle.Flat,
                                         .AutoCompleteMode = AutoCompleteMode.SuggestAppend, .AutoCompleteSource = AutoCompleteSource.ListItems}
-        AddHandler cboGrupo.SelectedIndexChanged, Sub() CargarGrupo()
+        AddHandler cboGrupo.SelectedIndexChanged, Sub() SeleccionarGrupo(Convert.ToString(cboGrupo.SelectedItem))
         ' SuppressKeyPress keeps the Enter from reaching the combo. SeleccionarGrupo receives the
         ' raw typed text, while picking from the list goes through SelectedIndexChanged instead.
         AddHandler cboGrupo.KeyDown, Sub(s, e)
@@ -328,7 +328,7 @@ Partial Public Class frmVentaPos
         pnlDesc.Controls.Add(New Label() With {.Text = "Recargo:", .AutoSize = True, .Location = New Point(244, 11), .ForeColor = cSec, .Font = New Font("Segoe UI", 10)})
         ' The minimum is 0, so unlike the discount this value is never negative.
         numRecargoManual = New NumericUpDown() With {.Location = New Point(308, 8), .Width = 82, .DecimalPlaces = 2, .Minimum = 0, .Maximum = 100000000, .Value = 0, .Font = New Font("Segoe UI", 10)}
-        AddHandler numRecargoManual.ValueChanged, Sub() FijarRecargoManual()
+        AddHandler numRecargoManual.ValueChanged, Sub() ActualizarLuegoDescuento()
         pnlDesc.Controls.Add(numRecargoManual)
         cboTipoRecargo = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(394, 8), .Width = 52, .Font = New Font("Segoe UI", 10)}
         ' This combo lists "$" before "%", the reverse of the discount combo. Index 0 here means a
@@ -354,10 +354,10 @@ Partial Public Class frmVentaPos
         cboMixtoB = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(6, 52), .Width = 150, .Font = New Font("Segoe UI", 9.5)}
         numMixtoB = New NumericUpDown() With {.Location = New Point(162, 52), .Width = 110, .DecimalPlaces = 2, .Minimum = 0, .Maximum = 100000000, .Font = New Font("Segoe UI", 9.5, FontStyle.Bold)}
         lblMixtoResto = New Label() With {.Text = "", .AutoSize = False, .Location = New Point(6, 80), .Width = 380, .Height = 20, .ForeColor = Color.FromArgb(22, 101, 52), .Font = New Font("Segoe UI", 9, FontStyle.Bold)}
-        AddHandler cboMixtoA.SelectedIndexChanged, Sub() ActualizarPagoMixto()
-        AddHandler cboMixtoB.SelectedIndexChanged, Sub() ActualizarPagoMixto()
-        AddHandler numMixtoA.ValueChanged, Sub() ActualizarPagoMixto()
-        AddHandler numMixtoB.ValueChanged, Sub() ActualizarPagoMixto()
+        AddHandler cboMixtoA.SelectedIndexChanged, Sub() ActualizarMixto()
+        AddHandler cboMixtoB.SelectedIndexChanged, Sub() ActualizarMixto()
+        AddHandler numMixtoA.ValueChanged, Sub() ActualizarMixto()
+        AddHandler numMixtoB.ValueChanged, Sub() ActualizarMixto()
         pnlMixto.Controls.Add(cboMixtoA) : pnlMixto.Controls.Add(numMixtoA)
         pnlMixto.Controls.Add(cboMixtoB) : pnlMixto.Controls.Add(numMixtoB)
         pnlMixto.Controls.Add(lblMixtoResto)
@@ -401,7 +401,7 @@ Partial Public Class frmVentaPos
             .Font = New Font("Segoe UI", 13, FontStyle.Bold)
         }
         btnConfirmar.FlatAppearance.BorderSize = 0
-        AddHandler btnConfirmar.Click, Sub() AccionConfirmar()
+        AddHandler btnConfirmar.Click, Sub() Cobrar(False)
 
         ' Botón Registrar + Imprimir: a la derecha del de confirmar
         Dim btnConfirmarImprimir As New Button() With {
@@ -411,7 +411,7 @@ Partial Public Class frmVentaPos
             .Font = New Font("Segoe UI Semibold", 9.5, FontStyle.Bold)
         }
         btnConfirmarImprimir.FlatAppearance.BorderSize = 0
-        AddHandler btnConfirmarImprimir.Click, Sub() AccionConfirmarImprimir()
+        AddHandler btnConfirmarImprimir.Click, Sub() Cobrar(True)
         ' btnConfirmar (Fill) is added before the side buttons, so Cancelar takes 100 px on the
         ' left, Imprimir takes 190 px on the right and Registrar fills the middle.
         pnlBtnRow.Controls.Add(btnConfirmar)
@@ -458,6 +458,26 @@ Partial Public Class frmVentaPos
         Me.ActiveControl = txtBuscar
         ' This runs last, when every footer child already exists.
         AjustarAltoPie()
+    End Sub
+
+    ' El temporizador de la foto se detiene para que cargue una sola vez.
+    Private Sub MostrarFotoSeleccionada()
+        _tmrFoto.Stop()
+        MostrarFotoProducto()
+    End Sub
+
+    ' El resto del pago dividido depende del descuento y del recargo manual.
+    Private Sub ActualizarLuegoDescuento()
+        If _mixto Then ActualizarMixto() Else ActualizarTotal()
+    End Sub
+
+    Private Sub ToggleMixto()
+        If _mixto Then DeseleccionarFormaPago() Else ActivarMixto()
+    End Sub
+
+    Private Sub AccionCancelar()
+        If _carrito.Count > 0 AndAlso MessageBox.Show("¿Descartar la venta en curso?", Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
+        Close()
     End Sub
 
 End Class

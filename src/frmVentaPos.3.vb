@@ -24,8 +24,8 @@ Partial Public Class frmVentaPos
         cboSucursal.DataSource    = dtSuc
         If dtSuc.Rows.Count > 0 Then cboSucursal.SelectedIndex = 0
         ' The handler is attached after DataSource and SelectedIndex are set, so the initial
-        ' binding does not trigger pf().
-        AddHandler cboSucursal.SelectedIndexChanged, Sub() pf()
+        ' binding does not trigger CargarProductosSucursal().
+        AddHandler cboSucursal.SelectedIndexChanged, Sub() CargarProductosSucursal()
 
         ' ── Cargar clientes para autocompletado ───────────────────────────────
         _clientesLookup.Clear()
@@ -120,6 +120,7 @@ Partial Public Class frmVentaPos
                 "ISNULL(p.Favorito,0) AS Favorito, " &
                 "ISNULL(p.CodigoJuguete,'') AS CodigoJuguete, " &
                 "CASE WHEN p.Foto IS NULL THEN 0 ELSE 1 END AS TieneFoto, " &
+                "CASE WHEN LOWER(ISNULL(p.Unidad,''))='kg' THEN 1 ELSE 0 END AS Granel, " &
                 "ISNULL(p.StockActual,0) AS Stock " &
                 "FROM Productos p " &
                 "INNER JOIN ProductoStockSucursal pss ON pss.ProductoId = p.Id AND pss.SucursalId = @Suc " &
@@ -142,6 +143,7 @@ Partial Public Class frmVentaPos
                     .CodigoJuguete    = Convert.ToString(rw("CodigoJuguete")),
                     .EsJuguete        = (Not String.IsNullOrEmpty(rubroP)) AndAlso rubroP.ToLowerInvariant().Contains("juguete"),
                     .TieneFoto        = Convert.ToInt32(rw("TieneFoto")) = 1,
+                    .EsGranel         = Convert.ToInt32(rw("Granel")) = 1,
                     .Stock            = If(IsDBNull(rw("Stock")), 0, Convert.ToInt32(rw("Stock")))})
             Next
         End If

@@ -94,9 +94,9 @@ Partial Public Class frmVentaPos
             ' Sección aparte: los productos marcados como juguete.
             lista = _productos.Where(Function(p) p.EsJuguete)
         Else
-            ' El resto de los grupos no muestra los servicios.
+            ' El resto de los grupos muestra solo los favoritos, sin los servicios.
             lista = _productos.Where(
-                                        Function(p) p.EsServicio = False)
+                                        Function(p) p.EsServicio = False AndAlso p.Favorito)
             ' Where is lazy and reads _grupoActivo only when the loop below enumerates it. Nothing
             ' changes the field in between.
             If _grupoActivo <> "Todos" Then lista = lista.Where(Function(p) p.Grupo = _grupoActivo)
@@ -212,8 +212,9 @@ Partial Public Class frmVentaPos
     ' marcada "DEVUELVE: …" en la grilla.
     Private Sub AgregarCambio()
         ' El producto que se devuelve sale de la lista COMPLETA de productos del
-        ' POS (no solo la visible del grupo activo). Se excluyen los ítems a granel.
-        Dim prods As List(Of ProdPos) = _productos.Where(Function(p) Not p.EsGranel).OrderBy(Function(p) p.Descripcion).ToList()
+        ' POS (no solo la visible del grupo activo). Se excluyen los servicios, que no vuelven
+        ' al stock como producto, y los ítems a granel.
+        Dim prods As List(Of ProdPos) = _productos.Where(Function(p) Not p.EsServicio AndAlso Not p.EsGranel).OrderBy(Function(p) p.Descripcion).ToList()
         ' Bulk items are excluded from the list above. An empty list ends here before any dialog
         ' opens.
         If prods.Count = 0 Then MessageBox.Show("No hay productos cargados en esta sucursal.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information) : Return
@@ -335,7 +336,7 @@ Partial Public Class frmVentaPos
         Dim n As New ItemPos With {
             .RefId = seleccionado.Id, .EsServicio = False, .EsDevolucion = True,
             .ClaveOverride = "D" & _manualSeq, .Descripcion = desc,
-            .Precio = -formularioPasoPrecio, .Costo = -seleccionado.Costo, .Cantidad = cant}
+            .Precio = formularioPasoPrecio, .Costo = seleccionado.Costo, .Cantidad = -cant}
         _carrito.Add(n)
         Dim i As Integer = dgv.Rows.Add()
         With dgv.Rows(i)

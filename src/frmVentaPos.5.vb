@@ -197,7 +197,7 @@ Partial Public Class frmVentaPos
         ' lines. The key is also stored in the Producto cell's Tag so the grid row can be found
         ' again.
         Dim key As String = (If(p.EsServicio, "S", "P")) & p.Id.ToString()
-        Dim ex = _carrito.FirstOrDefault(Function(x) x.Key = key)
+        Dim ex = _carrito.FirstOrDefault(Function(x) x.Clave = key)
         ' Adding the same item again raises its quantity by one instead of adding a second row.
         ' The grid row is found by the Tag key, not by its position.
         If ex IsNot Nothing Then
@@ -253,11 +253,12 @@ Partial Public Class frmVentaPos
         If e.RowIndex < 0 OrElse e.ColumnIndex <> dgv.Columns("Cantidad").Index Then Return
         Dim q As Integer
         ' Text that is not a number, or a number of zero or less, is rejected and the previous
-        ' quantity is written back into the cell.
+        ' quantity is written back into the cell. A returned ("Cambio") line shows its quantity
+        ' as positive and keeps it negative in the cart.
         If Integer.TryParse(Convert.ToString(dgv.Rows(e.RowIndex).Cells("Cantidad").Value), q) AndAlso q > 0 Then
-            _carrito(e.RowIndex).Cantidad = q
+            _carrito(e.RowIndex).Cantidad = If(_carrito(e.RowIndex).EsDevolucion, -q, q)
         Else
-            q = _carrito(e.RowIndex).Cantidad
+            q = Math.Abs(_carrito(e.RowIndex).Cantidad)
             dgv.Rows(e.RowIndex).Cells("Cantidad").Value = q
         End If
         dgv.Rows(e.RowIndex).Cells("Subtotal").Value = "$" & _carrito(e.RowIndex).Subtotal.ToString("N2")

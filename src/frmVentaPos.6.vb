@@ -256,6 +256,16 @@ Partial Public Class frmVentaPos
         End Using
     End Sub
 
+    ' Suma a la venta un producto de "Suele comprar", si se vende en esta sucursal.
+    Private Sub AgregarProductoPorId(id As Integer)
+        Dim p As ProdPos = _productos.FirstOrDefault(Function(x) Not x.EsServicio AndAlso x.Id = id)
+        If p Is Nothing Then
+            MessageBox.Show("Ese producto no se vende en esta sucursal.", "Suele comprar", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
+        AgregarProducto(p)
+    End Sub
+
     Private Sub ActualizarDisplayCliMasc()
         If btnCliMasc Is Nothing Then Return
         Dim nombre As String = If(txtCliente Is Nothing, "", txtCliente.Text.Trim())

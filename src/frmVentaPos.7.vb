@@ -21,6 +21,8 @@ Partial Public Class frmVentaPos
         Public Property TieneFoto As Boolean
         Public Property Stock As Integer
         Public Property ControlaStock As Boolean
+        ' Producto que se vende por peso (Unidad "kg").
+        Public Property EsGranel As Boolean
         Public Overrides Function ToString() As String
             ' The price uses N2 with the current culture's separators.
             Return Descripcion & "    $" & Precio.ToString("N2")
@@ -164,7 +166,58 @@ Partial Public Class frmVentaPos
             ' moment of charging.
             fechaSnapshot = Date.Now
             ventaId = 0
+            ' The sale, its lines and the stock are written together or not at all.
             BaseDatos.EnTransaccion(Sub(cn, tx)
+                                        BaseDatos.EjecutarSQLTx(cn, tx,
+                                            "INSERT INTO Ventas (ClienteId,ClienteManual,MascotaId,UsuarioId,SucursalId,FormaPago,Subtotal,Descuento,Impuesto,IIBB,Total,MontoCtaCte,PagoEnDomicilio,Estado,Fecha) " &
+                                            "VALUES (@Cli,@Man,@Mas,@U,@S,@FP,@Sub,@Desc,@Rec,0,@Tot,@Cc,@Dom,'Confirmada',@Fecha)",
+                                            BaseDatos.Param("@Cli", clienteIdParam), BaseDatos.Param("@Man", clienteTextParam),
+                                            BaseDatos.Param("@Mas", mascotaIdParam), BaseDatos.Param("@U", Sesion.UsuarioId),
+                                            BaseDatos.Param("@S", sucursalId), BaseDatos.Param("@FP", formaPago),
+                                            BaseDatos.Param("@Sub", sub_), BaseDatos.Param("@Desc", desc),
+                                            BaseDatos.Param("@Rec", recargo), BaseDatos.Param("@Tot", total),
+                                            BaseDatos.Param("@Cc", pagadoCC), BaseDatos.Param("@Dom", chkDomicilio.Checked),
+                                            BaseDatos.Param("@Fecha", fechaSnapshot))
+                                        ventaId = BaseDatos.UltimoIdTx(cn, tx)
+                                        For Each it In _carrito
+                                            ' Manual lines (Varios, Baño y peluquería) point at their
+                                            ' placeholder product and move no stock. A returned line has a
+                                            ' negative quantity, so its stock comes back in.
+                                            BaseDatos.EjecutarSQLTx(cn, tx,
+                                                "INSERT INTO DetalleVentas (VentaId,ProductoId,ServicioId,Descripcion,Cantidad,PrecioUnitario,CostoUnitario,Subtotal) VALUES (@V,@P,@Sv,@D,@Cant,@PU,@CU,@Sub)",
+                                                BaseDatos.Param("@V", ventaId),
+                                                BaseDatos.Param("@P", If(Not it.EsServicio AndAlso it.RefId > 0, CObj(it.RefId), DBNull.Value)),
+                                                BaseDatos.Param("@Sv", If(it.EsServicio, CObj(it.RefId), DBNull.Value)),
+                                                BaseDatos.Param("@D", it.Descripcion), BaseDatos.Param("@Cant", it.Cantidad),
+                                                BaseDatos.Param("@PU", it.Precio), BaseDatos.Param("@CU", it.Costo),
+                                                BaseDatos.Param("@Sub", it.Subtotal))
+                                            If it.EsServicio Then
+                                                BaseDatos.EjecutarSQLTx(cn, tx, "UPDATE Servicios SET StockActual=ISNULL(StockActual,0)-@Cant WHERE Id=@Sv AND ISNULL(ControlaStock,0)=1",
+                                                    BaseDatos.Param("@Cant", it.Cantidad), BaseDatos.Param("@Sv", it.RefId))
+                                                BaseDatos.EjecutarSQLTx(cn, tx,
+                                                    "INSERT INTO MovimientosServicio (ServicioId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId,VentaId,CostoUnitario,Fecha) " &
+                                                    "SELECT Id,'Salida',@Cant,StockActual+@Cant,StockActual,'Venta',@U,@V,@CU,GETDATE() FROM Servicios WHERE Id=@Sv AND ISNULL(ControlaStock,0)=1",
+                                                    BaseDatos.Param("@Cant", it.Cantidad), BaseDatos.Param("@U", Sesion.UsuarioId), BaseDatos.Param("@V", ventaId),
+                                                    BaseDatos.Param("@CU", it.Costo), BaseDatos.Param("@Sv", it.RefId))
+                                            ElseIf Not it.EsManual Then
+                                                BaseDatos.EjecutarSQLTx(cn, tx,
+                                                    "IF NOT EXISTS (SELECT 1 FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S) " &
+                                                    "INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico) " &
+                                                    "SELECT Id,@S,StockActual,StockMinimo,StockCritico FROM Productos WHERE Id=@P",
+                                                    BaseDatos.Param("@P", it.RefId), BaseDatos.Param("@S", sucursalStock))
+                                                BaseDatos.EjecutarSQLTx(cn, tx, "UPDATE ProductoStockSucursal SET StockActual=StockActual-@Cant, FechaActualizacion=GETDATE() WHERE ProductoId=@P AND SucursalId=@S",
+                                                    BaseDatos.Param("@Cant", it.Cantidad), BaseDatos.Param("@P", it.RefId), BaseDatos.Param("@S", sucursalStock))
+                                                BaseDatos.EjecutarSQLTx(cn, tx, "UPDATE Productos SET StockActual=ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@P), StockActual) WHERE Id=@P",
+                                                    BaseDatos.Param("@P", it.RefId))
+                                                BaseDatos.EjecutarSQLTx(cn, tx,
+                                                    "INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId,VentaId) " &
+                                                    "SELECT @P,@S,@Tipo,@Cant,StockActual+@Mov,StockActual,@Mot,@U,@V FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S",
+                                                    BaseDatos.Param("@P", it.RefId), BaseDatos.Param("@S", sucursalStock),
+                                                    BaseDatos.Param("@Tipo", If(it.Cantidad < 0, "Entrada", "Salida")), BaseDatos.Param("@Cant", Math.Abs(it.Cantidad)),
+                                                    BaseDatos.Param("@Mov", it.Cantidad), BaseDatos.Param("@Mot", If(it.EsDevolucion, "Cambio", "Venta")),
+                                                    BaseDatos.Param("@U", Sesion.UsuarioId), BaseDatos.Param("@V", ventaId))
+                                            End If
+                                        Next
                                     End Sub)
             Dim msg As String = "¡Venta registrada!" & vbCrLf & "Total: $ " & total.ToString("N2")
             If pagadoCC > 0 Then msg &= vbCrLf & "En cuenta corriente: $ " & pagadoCC.ToString("N2")
@@ -298,6 +351,21 @@ Partial Public Class frmVentaPos
         ' This right-aligns the text by drawing it its measured width to the left of derechaX.
         Dim w = g.MeasureString(texto, fuente).Width : g.DrawString(texto, fuente, brocha, derechaX - w, y)
     End Sub
+
+    ' Datos de la sucursal elegida para el encabezado del ticket.
+    Private Function NombreSucursal() As String
+        Return cboSucursal.Text
+    End Function
+
+    Private Function SucursalDireccionSeleccionada() As String
+        Return Convert.ToString(BaseDatos.ObtenerValor("SELECT Domicilio FROM Sucursales WHERE Id=@Id", BaseDatos.Param("@Id", cboSucursal.SelectedValue)))
+    End Function
+
+    ' "SucursalTelefono" es el teléfono de la sucursal elegida; no hay otras claves.
+    Private Function LeerConfig(clave As String) As String
+        If clave <> "SucursalTelefono" Then Return ""
+        Return Convert.ToString(BaseDatos.ObtenerValor("SELECT Telefono FROM Sucursales WHERE Id=@Id", BaseDatos.Param("@Id", cboSucursal.SelectedValue)))
+    End Function
 
     Private Function Recortar(s As String, n As Integer) As String
         If String.IsNullOrEmpty(s) Then Return ""

@@ -5,6 +5,12 @@ Partial Public Class frmVentaPos
 
     Public Delegate Sub VentaRegistradaEventHandler()
 
+    ' Venta en curso: su número queda vacío hasta que se registra.
+    Private Class VentaEnCurso
+        Public NroTicket As String = ""
+    End Class
+    Private ReadOnly _ventaActual As New VentaEnCurso
+
 #Region " Cambio de producto (devolución) "
 
     ''' <summary>

@@ -1,0 +1,107 @@
+Imports System.Reflection
+
+''' <summary>La ventana principal (frmPrincipal) sobre una base nueva, a través de sus propios métodos.</summary>
+Public Class PrincipalTests
+
+    ' La ventana tal como la abre el programa después del login, ya mostrada.
+    Private Shared Function AbrirPrincipal() As frmPrincipal
+        BaseDePrueba.Preparar()
+        Dim f As New frmPrincipal()
+        f.Show()
+        Application.DoEvents()
+        Return f
+    End Function
+
+    Private Shared Function Grilla(f As frmPrincipal, nombre As String) As DataGridView
+        Return DirectCast(Campo(f, "grillas"), Dictionary(Of String, DataGridView))(nombre)
+    End Function
+
+    ' frmEdicion es modal: mientras corre accion, completa el primero que se abra y lo guarda con su Guardar.
+    Private Shared Sub GuardandoEdicion(nombreCampo As String, valor As String, accion As Action)
+        Dim tmr As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler tmr.Tick, Sub()
+                                 Dim ed = Application.OpenForms.OfType(Of frmEdicion)().FirstOrDefault()
+                                 If ed Is Nothing Then Return
+                                 tmr.Stop()
+                                 DirectCast(Campo(ed, "_controles"), Dictionary(Of String, Control))(nombreCampo).Text = valor
+                                 Invocar(ed, "Guardar", Nothing, EventArgs.Empty)
+                             End Sub
+        tmr.Start()
+        Try
+            accion()
+        Finally
+            tmr.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LaGrillaPendienteCargaAlElegirSuPestana()
+        Using f = AbrirPrincipal()
+            Dim pendientes = DirectCast(Campo(f, "_grillasPendientes"), HashSet(Of String))
+            Assert.Contains("Especies", pendientes)
+            Invocar(f, "SeleccionarTab", "Especies")
+            Assert.DoesNotContain("Especies", pendientes)
+            Assert.IsType(Of DataTable)(Grilla(f, "Especies").DataSource)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoGuardadoConAbrirAbmApareceEnSuGrilla()
+        Using f = AbrirPrincipal()
+            Invocar(f, "SeleccionarTab", "Especies")
+            GuardandoEdicion("Nombre", "Hurón", Sub() Invocar(f, "AbrirAbm", "Especies"))
+            Assert.Contains(Grilla(f, "Especies").Rows.Cast(Of DataGridViewRow)(), Function(r) CStr(r.Cells("Nombre").Value) = "Hurón")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EliminarDaDeBajaElRegistroYLoSacaDeActivos()
+        Using f = AbrirPrincipal()
+            BaseDatos.EjecutarSQL("INSERT INTO Categorias (Nombre, Activa) VALUES ('Rubro de prueba', 1)")
+            Invocar(f, "SeleccionarTab", "Rubros")
+            Dim g = Grilla(f, "Rubros")
+            g.CurrentCell = g.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("Nombre").Value) = "Rubro de prueba").Cells("Nombre")
+            CerrandoDialogos(Sub() Invocar(f, "EliminarSeleccionado", "Rubros"), DialogResult.Yes)
+            Assert.Equal(0, Convert.ToInt32(BaseDatos.ObtenerValor("SELECT Activa FROM Categorias WHERE Nombre='Rubro de prueba'")))
+            Assert.DoesNotContain(g.Rows.Cast(Of DataGridViewRow)(), Function(r) CStr(r.Cells("Nombre").Value) = "Rubro de prueba")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TrasUnaBusquedaAvanzadaLaPestanaSigueAlcanzable()
+        Using f = AbrirPrincipal()
+            Dim tabs = DirectCast(Campo(f, "tabs"), TabControl)
+            Invocar(f, "SeleccionarTab", "Agenda")
+            Dim agenda = tabs.SelectedTab
+            Invocar(f, "EjecutarBusquedaAvanzada", "Agenda", "Todos los campos", "nadie")
+            Invocar(f, "SeleccionarTab", "Inicio")
+            Invocar(f, "SeleccionarTab", "Agenda")
+            Assert.Same(agenda, tabs.SelectedTab)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ElTimerAvisaLosTurnosQueEntranEnMinutosAntesYNoLosDeMasAdelante()
+        Using f = AbrirPrincipal()
+            Dim cfg = ConfigNotificaciones.Cargar()
+            ConfigNotificaciones.Guardar(cfg)   ' sin suspender; Turnos avisa MinutosAntes (15) antes
+            Try
+                Dim antes = cfg("Turnos").MinutosAntes
+                For Each t In {("Dentro", antes - 0.5), ("Fuera", antes + 30.0)}
+                    BaseDatos.EjecutarSQL("INSERT INTO Turnos (ClienteManual, Inicio, Estado) VALUES (@C, @I, 'Pendiente')",
+                                          BaseDatos.Param("@C", t.Item1), BaseDatos.Param("@I", Date.Now.AddMinutes(t.Item2)))
+                Next
+                ' El tick anterior fue hace un minuto.
+                f.GetType().GetField("ultimaRevisionVencidos", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, Date.Now.AddMinutes(-1))
+                Invocar(Campo(f, "timerNotif"), "OnTick", EventArgs.Empty)
+                Dim aviso = DirectCast(Campo(f, "popupAviso"), Form)
+                Assert.Contains("Dentro", aviso.Controls(0).Text)
+                Assert.DoesNotContain("Fuera", aviso.Controls(0).Text)
+                aviso.Close()
+            Finally
+                IO.File.Delete(IO.Path.Combine(Application.StartupPath, "notificaciones.cfg"))
+            End Try
+        End Using
+    End Sub
+
+End Class
