@@ -41,17 +41,21 @@ Public Class GruposTests
         BaseDatos.EjecutarSQL("INSERT INTO GruposClientes (Nombre) VALUES ('Con'), ('Vacio')")
         BaseDatos.EjecutarSQL("UPDATE Clientes SET GrupoId=(SELECT Id FROM GruposClientes WHERE Nombre='Con') WHERE Apellido='Perez'")
         Dim perez = Convert.ToInt32(BaseDatos.ObtenerValor("SELECT Id FROM Clientes WHERE Apellido='Perez'"))
+        Dim tildados As New List(Of Integer)
         Dim problemas = AbrirGrupos(perez,
             ("Grupos de clientes", Sub(f As Form) Boton(f, "Eliminar").PerformClick()),
             ("Grupos", Sub(f As Form) f.DialogResult = DialogResult.OK),
             ("Grupos de clientes", Sub(f As Form)
                                        Dim grilla = Buscar(Of DataGridView)(f)
+                                       tildados.Add(Buscar(Of CheckedListBox)(f).CheckedItems.Count)
                                        grilla.CurrentCell = grilla.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("Grupo").Value) = "Vacio").Cells("Grupo")
+                                       tildados.Add(Buscar(Of CheckedListBox)(f).CheckedItems.Count)
                                        Boton(f, "Eliminar").PerformClick()
                                    End Sub),
             ("Grupos", Sub(f As Form) f.DialogResult = DialogResult.Yes),
             ("Grupos de clientes", Sub(f As Form) Boton(f, "Cerrar").PerformClick()))
         Assert.Empty(problemas)
+        Assert.Equal("1,0", String.Join(",", tildados))
         Assert.Equal("Con", BaseDatos.ObtenerValor("SELECT GROUP_CONCAT(Nombre) FROM GruposClientes"))
         Assert.Equal(1, Convert.ToInt32(BaseDatos.ObtenerValor("SELECT COUNT(*) FROM Clientes WHERE GrupoId IS NOT NULL")))
     End Sub

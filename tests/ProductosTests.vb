@@ -14,7 +14,7 @@ Public Class ProductosTests
         Dim p = NuevoProducto("Recalculo", 100D, 99D, "(SELECT Id FROM Proveedores WHERE Nombre='Prov')")
         Lista(p, 1, 30D, 0D) : Lista(p, 2, 0D, 0D)
         Using f As New frmPrincipal()
-            CerrandoDialogos(Sub() Invocar(f, "RecalcularPreciosTodos", "Productos", "Productos"), DialogResult.Yes)
+            CerrandoDialogos(Sub() Invocar(f, "RecalcularPreciosTodos", "Producto", "Productos"), DialogResult.Yes)
         End Using
         Assert.Equal(120D, Valor("SELECT CostoBien FROM Productos WHERE Id=" & p))
         Assert.Equal(156D, Valor("SELECT PrecioVenta FROM ProductoStockSucursal WHERE SucursalId=1 AND ProductoId=" & p))
@@ -29,7 +29,7 @@ Public Class ProductosTests
         Next
         Dim vista As New List(Of String)
         Using f As New frmPrincipal()
-            ConDialogo(Sub() Invocar(f, "AbrirAjusteMasivoProductos", "Productos"),
+            ConDialogo(Sub() Invocar(f, "AbrirAjusteMasivoProductos", "Producto"),
                        Sub(d)
                            Dim todas = Todos(Of Button)(d).First(Function(b) b.Text = "Aplicar a todas las filas")
                            Dim paraTodas = todas.Parent.Controls.OfType(Of TextBox)().Single()
