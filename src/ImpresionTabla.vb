@@ -455,6 +455,8 @@ Public NotInheritable Class ImpresionTabla
         ' One height serves the header, each row and the totals row: the row font's line
         ' height plus 8 of padding.
         Dim lineaH = _fuente.GetHeight(g) + 8
+        ' Points scaled to 1/100 inch: the same page, but Mono's printer puts text drawn in Display units out of place.
+        g.PageUnit = GraphicsUnit.Point : g.ScaleTransform(0.72F, 0.72F)
         Dim y As Single = m.Top
 
         If _pagina = 1 Then

@@ -179,8 +179,9 @@ Public Module TemaPribera
         Dim entorno As Color = FondoPadre(btn)
         Dim fondo As Color
         ' Only an opaque, explicitly set back colour counts. A transparent colour or the
-        ' visual-style default is treated as white.
-        If Not btn.UseVisualStyleBackColor AndAlso btn.BackColor.A >= 255 Then
+        ' visual-style default is treated as white. Mono keeps UseVisualStyleBackColor True after
+        ' BackColor is set, so a colour other than the default also counts.
+        If (Not btn.UseVisualStyleBackColor OrElse btn.BackColor <> SystemColors.Control) AndAlso btn.BackColor.A >= 255 Then
             fondo = btn.BackColor
         Else
             fondo = Color.White

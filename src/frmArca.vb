@@ -162,6 +162,9 @@ Public Class frmArca
         ' buttons then sit above the text instead of covering it.
         contenedor.Controls.Add(txtResultado)
         contenedor.Controls.Add(acciones)
+        ' Under Mono a multiline TextBox goes back to its own 20-pixel height when its handle is
+        ' created, after the Fill layout, so that layout runs again once the dialog is shown.
+        AddHandler Shown, Sub() contenedor.PerformLayout()
 
         AddHandler btnProbar.Click, AddressOf ProbarConexion
         AddHandler btnUltimo.Click, AddressOf VerUltimo

@@ -23,7 +23,9 @@ Public Class frmBuscarCliente
         Font = New Font("Segoe UI", 9.5F)
         Try : Icon = Icon.ExtractAssociatedIcon(Application.ExecutablePath) : Catch : End Try
         Construir()
-        Buscar("")
+        ' On Load: Mono rebuilds the grid's columns when the form is shown, which would bring
+        ' back the id columns hidden by a search run earlier.
+        AddHandler Load, Sub() Buscar("")
     End Sub
 
     Private Sub Construir()

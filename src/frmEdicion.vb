@@ -338,6 +338,15 @@ Public Class frmEdicion
     ''' date/time and image fields cannot be selected and are passed over, and checkboxes are
     ''' skipped too, so focus lands on the first field that takes typing.
     ''' </summary>
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        MyBase.OnLoad(e)
+        ' A bound combo has its rows only once the form gives it a binding context, so the
+        ' initial values are chosen again here.
+        For Each campo In _campos.Where(Function(c) c.Tipo = TipoCampo.Combo AndAlso _valoresIniciales.ContainsKey(c.Nombre))
+            SeleccionarValorCombo(TryCast(_controles(campo.Nombre), ComboBox), _valoresIniciales(campo.Nombre))
+        Next
+    End Sub
+
     Protected Overrides Sub OnShown(e As EventArgs)
         MyBase.OnShown(e)
         For Each campo In _campos

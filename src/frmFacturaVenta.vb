@@ -330,7 +330,10 @@ Public Class frmFacturaVenta
     ''' </summary>
     Private Sub ImprimirPagina(sender As Object, e As PrintPageEventArgs)
         Using imagen As New Bitmap(facturaPanel.Width, facturaPanel.Height)
-            facturaPanel.DrawToBitmap(imagen, New Rectangle(0, 0, facturaPanel.Width, facturaPanel.Height))
+            Using gi = Graphics.FromImage(imagen)
+                gi.TranslateTransform(-facturaPanel.Left, -facturaPanel.Top)
+                PintarControl(gi, facturaPanel)
+            End Using
             ' The smaller of the two ratios fits the whole panel inside the margins without
             ' distortion. Example: margins of 650x900 for the 790x1040 panel give ratios 0.823 and
             ' 0.865. The scale is 0.823, which draws 650x855.
@@ -340,6 +343,27 @@ Public Class frmFacturaVenta
             e.Graphics.DrawImage(imagen, e.MarginBounds.Left, e.MarginBounds.Top, w, h)
         End Using
         e.HasMorePages = False
+    End Sub
+
+    ''' <summary>
+    ''' Paints c, its border and then its children into g at c's position. Mono's DrawToBitmap
+    ''' paints only the control itself, without children, which printed a blank page.
+    ''' </summary>
+    Private Sub PintarControl(g As Graphics, c As Control)
+        Dim estado = g.Save()
+        g.TranslateTransform(c.Left, c.Top)
+        g.IntersectClip(New Rectangle(0, 0, c.Width, c.Height))
+        Dim pe As New PaintEventArgs(g, New Rectangle(0, 0, c.Width, c.Height))
+        InvokePaintBackground(c, pe)
+        InvokePaint(c, pe)
+        If (TypeOf c Is Label AndAlso DirectCast(c, Label).BorderStyle <> BorderStyle.None) OrElse (TypeOf c Is Panel AndAlso DirectCast(c, Panel).BorderStyle <> BorderStyle.None) Then
+            g.DrawRectangle(Pens.Black, 0, 0, c.Width - 1, c.Height - 1)
+        End If
+        ' Controls(0) is the front-most, so the children are painted from the last one.
+        For i = c.Controls.Count - 1 To 0 Step -1
+            PintarControl(g, c.Controls(i))
+        Next
+        g.Restore(estado)
     End Sub
 
     ''' <summary>

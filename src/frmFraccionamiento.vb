@@ -52,6 +52,7 @@ Public Class frmFraccionamiento
         dgv.ColumnHeadersDefaultCellStyle.BackColor = Color.FromArgb(30, 41, 59)
         dgv.ColumnHeadersDefaultCellStyle.ForeColor = Color.White
         dgv.ColumnHeadersDefaultCellStyle.Font = New Font("Segoe UI Semibold", 9, FontStyle.Bold)
+        AddHandler dgv.DataBindingComplete, AddressOf FormatoColumnas
         pg.Controls.Add(dgv)
 
         ' The Fill panel is added first and the Top panels after it, so the last one added (the
@@ -69,15 +70,20 @@ Public Class frmFraccionamiento
                 "FROM Productos p LEFT JOIN Productos o ON o.Id = p.FraccionDeId " &
                 "WHERE p.Activo=1 AND p.FraccionDeId IS NOT NULL ORDER BY p.Descripcion")
             dgv.DataSource = dt
-            If dgv.Columns.Contains("Id") Then dgv.Columns("Id").Visible = False
-            For Each n As String In {"Peso c/u (kg)", "Precio", "Stock (u.)"}
-                If dgv.Columns.Contains(n) Then dgv.Columns(n).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
-            Next
-            If dgv.Columns.Contains("Precio") Then dgv.Columns("Precio").DefaultCellStyle.Format = "N2"
-            If dgv.Columns.Contains("Peso c/u (kg)") Then dgv.Columns("Peso c/u (kg)").DefaultCellStyle.Format = "0.###"
         Catch ex As Exception
             MessageBox.Show("No se pudieron cargar los fraccionados: " & ex.Message, "Fraccionar", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
+    End Sub
+
+    ' Binding again (Mono does so when the form's handle is created) regenerates the columns, so
+    ' their settings are applied after every binding.
+    Private Sub FormatoColumnas(sender As Object, e As DataGridViewBindingCompleteEventArgs)
+        If dgv.Columns.Contains("Id") Then dgv.Columns("Id").Visible = False
+        For Each n As String In {"Peso c/u (kg)", "Precio", "Stock (u.)"}
+            If dgv.Columns.Contains(n) Then dgv.Columns(n).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
+        Next
+        If dgv.Columns.Contains("Precio") Then dgv.Columns("Precio").DefaultCellStyle.Format = "N2"
+        If dgv.Columns.Contains("Peso c/u (kg)") Then dgv.Columns("Peso c/u (kg)").DefaultCellStyle.Format = "0.###"
     End Sub
 
     Private Sub QuitarFraccionado()
@@ -360,11 +366,11 @@ Public Class frmFraccionamiento
                                     ' refuses more bags than StockActual.
                                     BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE Productos SET StockActual = CASE WHEN StockActual - @B < 0 THEN 0 ELSE StockActual - @B END WHERE Id=@Id",
                                         BaseDatos.Param("@B", bolsas), BaseDatos.Param("@Id", origenId))
-                                    ' StockAnterior and StockNuevo are written as 0 for both
-                                    ' movements.
-                                    BaseDatos.EjecutarSQLTx(conn, tx, "INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId) VALUES (@Id,@S,'Salida',@B,0,0,'Fraccionamiento (bolsa)',@U)",
+                                    ' The branch rows have already moved, so each movement's
+                                    ' previous stock is worked back from the branch stock.
+                                    BaseDatos.EjecutarSQLTx(conn, tx, "INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId) VALUES (@Id,@S,'Salida',@B,ISNULL((SELECT StockActual FROM ProductoStockSucursal WHERE ProductoId=@Id AND SucursalId=@S),0)+@B,ISNULL((SELECT StockActual FROM ProductoStockSucursal WHERE ProductoId=@Id AND SucursalId=@S),0),'Fraccionamiento (bolsa)',@U)",
                                         BaseDatos.Param("@Id", origenId), BaseDatos.Param("@S", sucId), BaseDatos.Param("@B", bolsas), BaseDatos.Param("@U", Sesion.UsuarioId))
-                                    BaseDatos.EjecutarSQLTx(conn, tx, "INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId) VALUES (@Id,@S,'Entrada',@T,0,0,'Fraccionamiento (unidades)',@U)",
+                                    BaseDatos.EjecutarSQLTx(conn, tx, "INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId) VALUES (@Id,@S,'Entrada',@T,ISNULL((SELECT StockActual FROM ProductoStockSucursal WHERE ProductoId=@Id AND SucursalId=@S),0)-@T,ISNULL((SELECT StockActual FROM ProductoStockSucursal WHERE ProductoId=@Id AND SucursalId=@S),0),'Fraccionamiento (unidades)',@U)",
                                         BaseDatos.Param("@Id", fraccId), BaseDatos.Param("@S", sucId), BaseDatos.Param("@T", totalUnid), BaseDatos.Param("@U", Sesion.UsuarioId))
                                 End Sub)
     End Sub

@@ -246,7 +246,8 @@ Public Class frmIngresoMercaderia
         If casa < 0 AndAlso dtSuc.Rows.Count > 0 Then casa = Convert.ToInt32(dtSuc.Rows(0)("Id"))
         If casa >= 0 Then
             Try
-                cboSucursal.SelectedValue = casa
+                ' The Id column is Int64 (SQLite), and Mono only matches a value of the same type.
+                cboSucursal.SelectedValue = CLng(casa)
             Catch
                 cboSucursal.SelectedIndex = 0
             End Try
@@ -341,7 +342,7 @@ Public Class frmIngresoMercaderia
         ' Setting SelectedValue raises SelectedIndexChanged, which reloads the product list. It is
         ' only assigned when the supplier actually changes, so typing does not reload on every
         ' keystroke.
-        If idObj <> actual Then cboProveedor.SelectedValue = idObj
+        If idObj <> actual Then cboProveedor.SelectedValue = CLng(idObj)
     End Sub
 
     Private Sub SucursalCambiada(sender As Object, e As EventArgs)
@@ -914,6 +915,9 @@ Public Class frmIngresoMercaderia
     End Sub
 
     Private Sub PrintPageIngreso(sender As Object, e As PrintPageEventArgs)
+        ' Points scaled to 1/100 inch, as ImpresionTabla does: Mono's printer puts text drawn in
+        ' Display units out of place.
+        e.Graphics.PageUnit = GraphicsUnit.Point : e.Graphics.ScaleTransform(0.72F, 0.72F)
         Dim fTitulo As New Font("Segoe UI", 14, FontStyle.Bold)
         Dim fCuerpo As New Font("Segoe UI", 8)
         Dim fCabezal As New Font("Segoe UI", 8, FontStyle.Bold)

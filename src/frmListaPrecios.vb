@@ -90,6 +90,7 @@ Public Class frmListaPrecios
         dgv.ColumnHeadersDefaultCellStyle.BackColor = Color.FromArgb(30, 41, 59)
         dgv.ColumnHeadersDefaultCellStyle.ForeColor = Color.White
         dgv.ColumnHeadersDefaultCellStyle.Font = New Font("Segoe UI Semibold", 9, FontStyle.Bold)
+        AddHandler dgv.DataBindingComplete, AddressOf FormatoColumnas
 
         Dim pnlGrid As New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(12, 8, 12, 8),
                                        .BackColor = Color.FromArgb(248, 250, 252)}
@@ -255,6 +256,13 @@ Public Class frmListaPrecios
         End Try
 
         dgv.DataSource = _dt
+        AplicarColumnasSucursal()
+        AplicarFiltro()
+    End Sub
+
+    ' Binding again (Mono does so when the form's handle is created) regenerates the columns, so
+    ' their settings are applied after every binding.
+    Private Sub FormatoColumnas(sender As Object, e As DataGridViewBindingCompleteEventArgs)
         For Each c As DataGridViewColumn In dgv.Columns
             If c.Name = "Código" Then
                 c.Visible = False
@@ -272,7 +280,6 @@ Public Class frmListaPrecios
             End If
         Next
         AplicarColumnasSucursal()
-        AplicarFiltro()
     End Sub
 
     '--- Si lo buscado coincide con un proveedor (o es único) en el combo,
@@ -305,7 +312,8 @@ Public Class frmListaPrecios
             If cboProveedor.SelectedValue IsNot Nothing AndAlso Not IsDBNull(cboProveedor.SelectedValue) Then
                 actual = Convert.ToInt32(cboProveedor.SelectedValue)
             End If
-            If target <> actual Then cboProveedor.SelectedValue = target
+            ' The Id column is Int64 (SQLite), and Mono only matches a value of the same type.
+            If target <> actual Then cboProveedor.SelectedValue = CLng(target)
         End If
     End Sub
 
@@ -811,6 +819,8 @@ Public Class frmListaPrecios
         Try
             Dim ruta As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop),
                                                  "ListaPrecios_" & SufijoArchivoSuc() & DateTime.Now.ToString("yyyyMMdd_HHmm") & ".xlsx")
+            ' Under Mono the Desktop folder is a path that may not exist yet.
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(ruta))
             EscribirExcel(ruta)
             Dim copiado As Boolean = CopiarArchivoAlPortapapeles(ruta)
 

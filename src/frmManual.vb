@@ -1310,6 +1310,8 @@ Partial Public Class frmManual
         ' The print font is independent of the screen fonts. Changing its size changes how many
         ' characters fit on each page, not how the chapter looks in the window.
         Dim fuenteP As New Font("Segoe UI", 9.5)
+        ' Points scaled to 1/100 inch: the same page, but Mono's printer puts text drawn in Display units out of place.
+        e.Graphics.PageUnit = GraphicsUnit.Point : e.Graphics.ScaleTransform(0.72F, 0.72F)
         Dim chars, usedLines As Integer
         ' Measures how many characters, starting at printIndex, fit inside the margin rectangle.
         ' chars receives that count and usedLines the number of lines. Measuring and drawing both

@@ -153,9 +153,10 @@ Public Class frmMascotaEdit
         If dt.Rows.Count = 0 Then Return
         Dim r = dt.Rows(0)
         txtNombre.Text = Convert.ToString(r("Nombre"))
-        ' When the stored id is NULL, the combo stays on the "(ninguno)" row.
-        If r("EspecieId") IsNot DBNull.Value Then cboEspecie.SelectedValue = Convert.ToInt32(r("EspecieId"))
-        If r("RazaId") IsNot DBNull.Value Then cboRaza.SelectedValue = Convert.ToInt32(r("RazaId"))
+        ' When the stored id is NULL, the combo stays on the "(ninguno)" row. The Id columns are
+        ' Int64 (SQLite), and Mono only matches a value of the same type.
+        If r("EspecieId") IsNot DBNull.Value Then cboEspecie.SelectedValue = Convert.ToInt64(r("EspecieId"))
+        If r("RazaId") IsNot DBNull.Value Then cboRaza.SelectedValue = Convert.ToInt64(r("RazaId"))
         cboSexo.Text = Convert.ToString(r("Sexo"))
         txtColor.Text = Convert.ToString(r("Color"))
         ' Assigning a Value above Maximum throws, so stored weights above 9999 are shown as 9999.

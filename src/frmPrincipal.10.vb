@@ -286,9 +286,14 @@ Partial Public Class frmPrincipal
 
         Dim ResumenAjustado As Boolean = False
         ' This handler is attached before DataSource so it also runs on the first bind. The style
-        ' is applied again here because the columns exist only after binding.
+        ' and the hidden cost columns are applied here because the columns exist only after
+        ' binding, and Mono binds again when the grid joins the dialog.
         AddHandler grillaD.DataBindingComplete, Sub()
             EstiloGrillaPetShop(grillaD)
+            If Not verCostos Then
+                If grillaD.Columns.Contains("Costo") Then grillaD.Columns("Costo").Visible = False
+                If grillaD.Columns.Contains("Margen") Then grillaD.Columns("Margen").Visible = False
+            End If
             ' The band grows to fit the measured summary plus 12 px, but never below 28 px or
             ' above a quarter of the dialog's client height. For example, with a 560 px client
             ' area the cap is 140 px, and a 20 px text gives a 32 px band.
@@ -300,10 +305,6 @@ Partial Public Class frmPrincipal
         ' columns and raise DataBindingComplete as soon as DataSource is set.
         grillaD.BindingContext = New BindingContext()
         grillaD.DataSource = dt
-        If Not verCostos Then
-            If grillaD.Columns.Contains("Costo") Then grillaD.Columns("Costo").Visible = False
-            If grillaD.Columns.Contains("Margen") Then grillaD.Columns("Margen").Visible = False
-        End If
         AddHandler grillaD.CellFormatting, AddressOf ResaltarNotaCredito
         If esVentas Then
             AddHandler grillaD.CellDoubleClick, Sub(s2, e2)

@@ -173,6 +173,8 @@ Partial Public Class frmPrincipal
             If g.Columns.Contains("Costo") Then g.Columns("Costo").Visible = False
             If g.Columns.Contains("Margen") Then g.Columns("Margen").Visible = False
         End If
+        ' Mono binds again when the grid joins the window: the cost columns are hidden again then.
+        AddHandler g.DataBindingComplete, Sub() OcultarCostosSiNoCorresponde(g)
         If g.Columns.Contains("Fecha") Then g.Columns("Fecha").DefaultCellStyle.Format = "dd/MM/yyyy HH:mm"
         If g.Columns.Contains("Tipo") Then g.Columns("Tipo").FillWeight = 70
         If g.Columns.Contains("Items") Then

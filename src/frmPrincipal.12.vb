@@ -355,6 +355,8 @@ Partial Public Class frmPrincipal
             ' Runs after the formats and weights are set, so it acts on the columns that already
             ' exist.
             OcultarCostosSiNoCorresponde(gridDetalleVenta)
+            ' Mono binds again when the grid joins the window: the cost columns are hidden again then.
+            AddHandler gridDetalleVenta.DataBindingComplete, Sub(s, ev) OcultarCostosSiNoCorresponde(DirectCast(s, DataGridView))
             For Each det As DataRow In tDet.Rows
                 ' Null profits are skipped. The sum covers every row, even when the cost columns
                 ' end up hidden.

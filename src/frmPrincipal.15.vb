@@ -72,6 +72,9 @@ Partial Public Class frmPrincipal
         ' The calendar steps below cast this value with CType, so for Pedidos, vw_AgendaTurnos and
         ' vw_RecordatoriosPendientes it must be a DataTable, or they throw InvalidCastException.
         Dim dt As Object = BaseDatos.ObtenerTabla(sql, parametros.ToArray())
+        ' The advanced search of Agenda, Pedidos and Recordatorios filters the grid's rows; the
+        ' reloaded rows keep its filter.
+        Dim filtroBusqueda As String = If(origen = "vw_AgendaTurnos" OrElse origen = "Pedidos" OrElse origen = "vw_RecordatoriosPendientes", TablaDeGrilla(nombre)?.DefaultView.RowFilter, Nothing)
         ' nombre must already be a key in grillas. The indexer throws KeyNotFoundException
         ' otherwise, and so do the later lookups.
         grillas(nombre).DataSource = dt
@@ -117,6 +120,7 @@ Partial Public Class frmPrincipal
         ' Refiltering runs last so the current filter applies to the newly bound data after all
         ' formatting.
         RefiltrarGrilla(nombre)
+        If filtroBusqueda IsNot Nothing Then CType(dt, DataTable).DefaultView.RowFilter = filtroBusqueda
     End Sub
 
     Private Function CrearCalendarioPedidos(nombre As String) As Control

@@ -209,6 +209,7 @@ Partial Public Class frmPrincipal
 
         dgvStockLista = New DataGridView() With {.Dock = DockStyle.Fill, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .ReadOnly = True, .RowHeadersVisible = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .BackgroundColor = Color.White, .BorderStyle = BorderStyle.None}
         EstiloGrillaPetShop(dgvStockLista)
+        AddHandler dgvStockLista.DataBindingComplete, AddressOf FormatoStockLista
 
         ' Panel de totales
         Dim pnlKpi As New Panel() With {.Dock = DockStyle.Top, .Height = 78, .BackColor = Color.FromArgb(248, 250, 252), .Padding = New Padding(10, 6, 10, 6)}
@@ -288,19 +289,24 @@ Partial Public Class frmPrincipal
             If Not dt.Columns.Contains("Costo total") Then dt.Columns.Add("Costo total", GetType(Decimal), "[Cantidad] * [Costo bien]")
             If Not dt.Columns.Contains("Venta total") Then dt.Columns.Add("Venta total", GetType(Decimal), "[Cantidad] * [Precio venta]")
             dgvStockLista.DataSource = dt
-            If dgvStockLista.Columns.Contains("Producto") Then dgvStockLista.Columns("Producto").FillWeight = 200
-            ' Cantidad is only right-aligned. The money columns also get two decimals below.
-            For Each k As String In {"Cantidad", "Costo bien", "Precio venta", "Costo total", "Venta total"}
-                If dgvStockLista.Columns.Contains(k) Then dgvStockLista.Columns(k).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
-            Next
-            For Each k As String In {"Costo bien", "Precio venta", "Costo total", "Venta total"}
-                If dgvStockLista.Columns.Contains(k) Then dgvStockLista.Columns(k).DefaultCellStyle.Format = "N2"
-            Next
             AplicarFiltroStockLista()
         Catch ex As Exception
             ' When loading fails, the error is shown and the grid keeps its previous data.
             MessageBox.Show("No se pudo cargar el stock: " & ex.Message, "Stock", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
+    End Sub
+
+    ' Binding again (Mono does so when the tab's grid is first shown) regenerates the columns, so
+    ' their settings are applied after every binding.
+    Private Sub FormatoStockLista(sender As Object, e As DataGridViewBindingCompleteEventArgs)
+        If dgvStockLista.Columns.Contains("Producto") Then dgvStockLista.Columns("Producto").FillWeight = 200
+        ' Cantidad is only right-aligned. The money columns also get two decimals below.
+        For Each k As String In {"Cantidad", "Costo bien", "Precio venta", "Costo total", "Venta total"}
+            If dgvStockLista.Columns.Contains(k) Then dgvStockLista.Columns(k).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
+        Next
+        For Each k As String In {"Costo bien", "Precio venta", "Costo total", "Venta total"}
+            If dgvStockLista.Columns.Contains(k) Then dgvStockLista.Columns(k).DefaultCellStyle.Format = "N2"
+        Next
     End Sub
 
     Private Sub AplicarFiltroStockLista()

@@ -162,6 +162,9 @@ Partial Public Class frmPrincipal
             .RowHeadersVisible = False, .AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.Fill, .SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect,
             .BackgroundColor = System.Drawing.Color.White, .BorderStyle = System.Windows.Forms.BorderStyle.None}
         EstiloGrillaPetShop(dgvVenc)
+        ' Mono rebuilds the rows when the tab is first shown, which drops the colours and
+        ' alignments set in CargarVencimientos, so the list is loaded again each time it shows.
+        AddHandler dgvVenc.VisibleChanged, Sub() If dgvVenc.Visible Then CargarVencimientos()
         ' The grid is added before the top panel so the panel is docked first and takes its strip.
         ' The Fill grid then gets only the remaining area.
         tp.Controls.Add(dgvVenc) : tp.Controls.Add(top)

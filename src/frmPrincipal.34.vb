@@ -400,6 +400,8 @@ Partial Public Class frmPrincipal
                 If dv IsNot Nothing Then
                     If calEnRowItem Then panelCalendarioPedidos(nombre).Visible = False
                     grilla.Visible = True
+                    ' While the grid is shown, its row is the pedido Editar and Eliminar act on.
+                    pedidoSeleccionadoId = 0
 
                     Dim esc As String = t.Replace("'", "''")
                     Dim exprs As New List(Of String)()

@@ -168,6 +168,8 @@ Partial Public Class frmPrincipal
 
         If hastaAgenda Then panelCalendarioAgenda(nombre).Visible = False
         grilla.Visible = True
+        ' While the grid is shown, its row is the turno Editar acts on (VerDetalleGenerico).
+        turnoSeleccionadoId = 0
 
         ' The search text goes inside a DataView LIKE pattern, where [ ] * % are special and '
         ' ends the literal. Wrapping each special character in brackets makes it match itself, and

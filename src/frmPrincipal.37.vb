@@ -19,12 +19,15 @@ Partial Public Class frmPrincipal
         Dim afipTabla = BaseDatos.ObtenerTabla("SELECT TOP 1 * FROM FacturasAfip WHERE VentaId=@Id ORDER BY FechaSolicitud DESC", BaseDatos.Param("@Id", comprobanteVentaId))
         Dim detalle = BaseDatos.ObtenerTabla("SELECT Descripcion, Cantidad, PrecioUnitario, Subtotal FROM DetalleVentas WHERE VentaId=@Id ORDER BY Id", BaseDatos.Param("@Id", comprobanteVentaId))
         Dim g = e.Graphics, area = e.MarginBounds, x = area.Left, y = area.Top, w = area.Width
+        ' Points scaled to 1/100 inch, and the fonts scaled back: Mono's printer puts text drawn
+        ' in Display units out of place.
+        g.PageUnit = GraphicsUnit.Point : g.ScaleTransform(0.72F, 0.72F)
         Dim azul = Color.FromArgb(8, 37, 67)
-        Dim fTitulo As New Font("Segoe UI Semibold", 16, FontStyle.Bold)
-        Dim fTexto As New Font("Segoe UI", 9)
-        Dim fChico As New Font("Segoe UI Semibold", 9, FontStyle.Bold)
-        Dim fBody As New Font("Segoe UI", 9)
-        Dim fTotal As New Font("Segoe UI Semibold", 13, FontStyle.Bold)
+        Dim fTitulo As New Font("Segoe UI Semibold", 16 / 0.72F, FontStyle.Bold)
+        Dim fTexto As New Font("Segoe UI", 9 / 0.72F)
+        Dim fChico As New Font("Segoe UI Semibold", 9 / 0.72F, FontStyle.Bold)
+        Dim fBody As New Font("Segoe UI", 9 / 0.72F)
+        Dim fTotal As New Font("Segoe UI Semibold", 13 / 0.72F, FontStyle.Bold)
         Dim ln As New Pen(Color.FromArgb(190, 200, 210))
         Dim brush As New SolidBrush(azul)
 

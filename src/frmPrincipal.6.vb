@@ -54,8 +54,10 @@ Partial Public Class frmPrincipal
         End Select
     End Sub
 
-    ' La fila elegida en la grilla de Agenda es el turno sobre el que actúan Editar y Eliminar.
+    ' La fila elegida en la grilla de Agenda es el turno sobre el que actúan Editar y Eliminar,
+    ' solo mientras la grilla se ve (búsqueda): oculta, sus recargas no pisan el turno elegido.
     Private Sub VerDetalleGenerico(nombre As String, dgv As DataGridView)
+        If Not dgv.Visible Then Return
         If dgv.CurrentRow Is Nothing OrElse Not dgv.Columns.Contains("Id") OrElse IsDBNull(dgv.CurrentRow.Cells("Id").Value) Then
             turnoSeleccionadoId = 0
         Else
@@ -556,8 +558,7 @@ Partial Public Class frmPrincipal
             pnlBarra.Controls.Add(pnlBuscadorTurnos)
 
             Dim dgvTurnos As DataGridView = dgv
-            ' The grid is hidden behind the calendar, but selection changes on it still drive
-            ' VerDetalleGenerico.
+            ' Selection changes drive VerDetalleGenerico, which acts only while the grid is shown.
             AddHandler dgv.SelectionChanged, Sub() VerDetalleGenerico(nombreTurnos, dgvTurnos)
         End If
 

@@ -203,6 +203,7 @@ Partial Public Class frmPrincipal
         TemaPribera.EstiloBtnBarra(btnAyudaI, "manual", cAzulO, False)
         AddHandler btnAyudaI.Click, Sub() MostrarConsultaInforme()
         lst(tBtnsInf, btnAyudaI, 6)
+        cerrarFila(tBtnsInf)
         ' grpArmado is added first, so the right-docked group is laid out before it and the Fill
         ' row keeps only the space that is left.
         pnlFilaB1.Controls.Add(grpArmado)

@@ -68,14 +68,14 @@ Partial Public Class frmPrincipal
         splitMain.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
 
         Dim tlp As New TableLayoutPanel() With {
-            .Dock = DockStyle.Fill, .ColumnCount = 7, .RowCount = 8,
+            .Dock = DockStyle.Fill, .ColumnCount = 7, .RowCount = 7,
             .BackColor = Color.White,
             .CellBorderStyle = TableLayoutPanelCellBorderStyle.Single,
             .Margin = New Padding(0, 4, 6, 0)
         }
         For c As Integer = 0 To 6 : tlp.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0 / 7)) : Next
         tlp.RowStyles.Add(New RowStyle(SizeType.Absolute, 28))
-        For f As Integer = 1 To 7 : tlp.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0 / 6)) : Next
+        For f As Integer = 1 To 6 : tlp.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0 / 6)) : Next
 
         Dim pnlSel As New Panel() With {
             .Dock = DockStyle.Fill, .BackColor = Color.FromArgb(247, 249, 252), .Margin = New Padding(6, 4, 0, 0), .Padding = New Padding(0)}
@@ -256,6 +256,9 @@ Partial Public Class frmPrincipal
         Dim fechaRec As Date = Date.MinValue
         If Not IsDBNull(row("FechaProgramada")) Then Date.TryParse(Convert.ToString(row("FechaProgramada")), fechaRec)
         AddHandler chip.Click, Sub()
+                                   ' The clicked reminder becomes the grid row the tab bar's Editar
+                                   ' acts on.
+                                   SeleccionarTurnoEnGrilla(nombre, Convert.ToInt32(row("Id")))
                                    ' A chip on a day from a neighbouring month moves the calendar
                                    ' to that month before the day list is filled.
                                    fechaCalendarioRecordatorios = fechaRec.Date

@@ -211,10 +211,10 @@ Partial Public Class frmPrincipal
         ' cerrarRealmente set, really end the app.
         If Not cerrarRealmente AndAlso e.CloseReason = CloseReason.UserClosing Then
             e.Cancel = True ' la cruz deja la app abierta en la bandeja
+            ' Hiding also takes the window off the taskbar, so the tray icon is the only way back
+            ' in. ShowInTaskbar is left alone: changing it recreates the window, which under Mono
+            ' stays on screen and rebuilds the grids' columns (hidden ones show again).
             Me.Hide()
-            ' Taking the window off the taskbar as well leaves the tray icon as the only way
-            ' back in.
-            ShowInTaskbar = False
             Try
                 ' The balloon is only a courtesy. If it fails, the window still hides.
                 trayIcon.ShowBalloonTip(2500, "JalnoLin",
@@ -231,7 +231,6 @@ Partial Public Class frmPrincipal
 
     Private Sub RestaurarVentana()
         Me.Show()
-        ShowInTaskbar = True
         ' Restoring always maximizes the window, whatever its size before it was hidden.
         WindowState = FormWindowState.Maximized
         Activate()

@@ -528,6 +528,7 @@ Public Class frmProducto
         dgvStockSuc.ColumnHeadersDefaultCellStyle.ForeColor = Color.White
         dgvStockSuc.ColumnHeadersDefaultCellStyle.Font = New Font("Segoe UI Semibold", 9.0F, FontStyle.Bold)
 
+        AddHandler dgvStockSuc.DataBindingComplete, AddressOf EstiloColumnasStockSuc
         grp.Controls.Add(dgvStockSuc)
         ' lblHint is added last, so it docks first at the top and the grid fills the rest.
         grp.Controls.Add(lblHint)
@@ -1050,6 +1051,16 @@ Public Class frmProducto
         ' Columns are generated from the DataTable. "%", "Mínimo", "Crítico", "Stock", "Precio"
         ' and "SucId" are looked up by exact text, accents included, in several methods.
         dgvStockSuc.DataSource = dt
+        ' Al editar el % de una sucursal, recalcular y volcar su precio de venta.
+        RemoveHandler dgvStockSuc.CellEndEdit, AddressOf StockSucCellEndEdit
+        ' Removing the handler before adding it keeps exactly one subscription if the grid is
+        ' reloaded.
+        AddHandler dgvStockSuc.CellEndEdit, AddressOf StockSucCellEndEdit
+    End Sub
+
+    ' Binding again (Mono does so when the form's handle is created) regenerates the columns, so
+    ' their settings are applied after every binding.
+    Private Sub EstiloColumnasStockSuc(sender As Object, e As DataGridViewBindingCompleteEventArgs)
         If dgvStockSuc.Columns.Contains("SucId") Then dgvStockSuc.Columns("SucId").Visible = False
         If dgvStockSuc.Columns.Contains("Prev") Then dgvStockSuc.Columns("Prev").Visible = False
         ' Sucursal: solo identificación (no editable). Precio: precio de venta calculado
@@ -1079,11 +1090,6 @@ Public Class frmProducto
             dgvStockSuc.Columns("Stock").DefaultCellStyle.ForeColor = Color.FromArgb(100, 116, 139)
             dgvStockSuc.Columns("Stock").ToolTipText = "El stock se carga solo en Ingreso de mercadería (no se edita acá)."
         End If
-        ' Al editar el % de una sucursal, recalcular y volcar su precio de venta.
-        RemoveHandler dgvStockSuc.CellEndEdit, AddressOf StockSucCellEndEdit
-        ' Removing the handler before adding it keeps exactly one subscription if the grid is
-        ' reloaded.
-        AddHandler dgvStockSuc.CellEndEdit, AddressOf StockSucCellEndEdit
     End Sub
 
     Private Sub GuardarStockSucursales(prodId As Integer)

@@ -369,9 +369,9 @@ Partial Public Class frmVentaPos
         pnlTogglesRow.Controls.Add(btnMixto, 0, 0)
         pnlTogglesRow.Controls.Add(btnDescToggle, 1, 0)
 
-        ' Pago en domicilio
+        ' Pago en domicilio (sin emoji: con uno, la casilla de Mono no dibuja el texto)
         chkDomicilio = New CheckBox() With {
-            .Text = "🏠  Pago en domicilio (se cobra al entregar)",
+            .Text = "Pago en domicilio (se cobra al entregar)",
             .Dock = DockStyle.Top,
             .AutoSize = False,
             .Height = 32,

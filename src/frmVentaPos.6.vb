@@ -146,6 +146,10 @@ Partial Public Class frmVentaPos
             ' highlighted at 231.
             tabla.DefaultView.Sort = "Cantidad DESC"
             grid.DataSource = tabla.DefaultView
+            ' Mono builds the columns again when the dialog is shown, so their set-up runs after
+            ' every binding.
+            Dim formatearGrilla As Action =
+                Sub()
             If grid.Columns.Contains("ProductoId") Then
                 ' The product id column is hidden rather than removed, because
                 ' agregarSeleccionado reads it from the current row.
@@ -176,6 +180,9 @@ Partial Public Class frmVentaPos
             If grid.Columns.Contains("UltimaCompra") Then
                 grid.Columns("UltimaCompra").DefaultCellStyle.Format = "dd/MM/yyyy"
             End If
+                End Sub
+            formatearGrilla()
+            AddHandler grid.DataBindingComplete, Sub() formatearGrilla()
 
             Dim agregarProducto As Action(Of Integer) = AddressOf AgregarProductoPorId
             Dim agregarSeleccionado As Action =

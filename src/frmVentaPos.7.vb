@@ -278,10 +278,11 @@ Partial Public Class frmVentaPos
                 AddHandler doc.PrintPage,
                     Sub(s, e)
                         ' All coordinates on the ticket are in millimetres, so lines run from 2 to
-                        ' 78 mm.
-                        e.Graphics.PageUnit = Drawing.GraphicsUnit.Millimeter
-                        Dim fTit As New Drawing.Font("Segoe UI", 7, Drawing.FontStyle.Bold)
-                        Dim fBase As New Drawing.Font("Segoe UI", 6)
+                        ' 78 mm. Points scaled to millimetres (and the fonts scaled back): Mono's
+                        ' printer places text drawn in Millimeter units as if they were points.
+                        e.Graphics.PageUnit = Drawing.GraphicsUnit.Point : e.Graphics.ScaleTransform(72 / 25.4F, 72 / 25.4F)
+                        Dim fTit As New Drawing.Font("Segoe UI", 7 * 25.4F / 72, Drawing.FontStyle.Bold)
+                        Dim fBase As New Drawing.Font("Segoe UI", 6 * 25.4F / 72)
                         Dim bN = Brushes.Black, g = e.Graphics
                         Dim ml, mt, mr, y As Single
                         ml = 2 : mr = 78

@@ -76,9 +76,27 @@ Public Class CalendariosTests
             Dim tarjetaTurno As Control = Invocar(f, "CrearTarjetaAgenda", Fila(f, "Agenda", otroTurno), "Agenda")
             Dim tarjetaPedido As Control = Invocar(f, "CrearTarjetaPedido", Fila(f, "Pedidos", otroPedido), "Pedidos")
             CerrandoDialogos(Sub() Invocar(tarjetaTurno, "OnClick", EventArgs.Empty), DialogResult.Cancel)
+            ' Reloading the hidden grid moves its current row; the clicked turno stays.
+            Invocar(f, "CargarGrilla", "Agenda", "vw_AgendaTurnos")
             Assert.Equal(otroTurno, CInt(Invocar(f, "IdSeleccionado", "Agenda")))
             CerrandoDialogos(Sub() Invocar(tarjetaPedido, "OnClick", EventArgs.Empty), DialogResult.Cancel)
             Assert.Equal(otroPedido, CInt(Invocar(f, "IdSeleccionado", "Pedidos")))
+            ' A search shows the grid: its current row is the pedido, not the card clicked before.
+            Invocar(f, "BuscarHistorialPedidos", "Pedidos", "Prueba", "")
+            Assert.Equal(pedido, CInt(Invocar(f, "IdSeleccionado", "Pedidos")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ElChipPulsadoEsElRecordatorioQueEditaLaBarra()
+        For Each d In {9, 11}
+            BaseDatos.EjecutarSQL("INSERT INTO Recordatorios (Tipo, Mensaje, FechaProgramada) VALUES ('Vacuna', 'Prueba', @F)", BaseDatos.Param("@F", Date.Today.AddHours(d)))
+        Next
+        Using f As New frmPrincipal()
+            Invocar(f, "CargarGrilla", "Recordatorios", "vw_RecordatoriosPendientes")
+            Dim segunda As DataRow = DirectCast(Invocar(f, "TablaDeGrilla", "Recordatorios"), DataTable).Rows(1)
+            Invocar(Invocar(f, "CrearChipRecordatorio", segunda, "Recordatorios"), "OnClick", EventArgs.Empty)
+            Assert.Equal(CInt(segunda("Id")), CInt(Invocar(f, "IdSeleccionado", "Recordatorios")))
         End Using
     End Sub
 

@@ -129,6 +129,22 @@ Public Class VentaPosTests
     End Sub
 
     <Fact>
+    Public Sub ElComprobanteImpresoLlevaLoQueMuestraLaPantalla()
+        Agregar("Alimento perro")
+        ElegirForma("Efectivo")
+        Cobrar()
+        Using f As New frmFacturaVenta(Convert.ToInt32(Valor("SELECT MAX(Id) FROM Ventas")), False, True), hoja As New Bitmap(850, 1100), g = Graphics.FromImage(hoja)
+            f.Show()
+            Application.DoEvents()
+            g.Clear(Color.White)
+            Invocar(f, "ImprimirPagina", Nothing, New Printing.PrintPageEventArgs(g, New Rectangle(0, 0, 850, 1100), New Rectangle(0, 0, 850, 1100), Nothing))
+            ' Las bandas azules y el texto del comprobante dejan puntos oscuros; una hoja en blanco, ninguno.
+            Dim oscuros = Enumerable.Range(0, 850 \ 5).Sum(Function(x) Enumerable.Range(0, 1100 \ 5).Count(Function(y) hoja.GetPixel(x * 5, y * 5).GetBrightness() < 0.4F))
+            Assert.True(oscuros > 300, "puntos oscuros: " & oscuros)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LasTarjetasMuestranSoloLosFavoritos()
         Dim tarjetas = DirectCast(Campo(_f, "pnlAccesos"), FlowLayoutPanel).Controls.Cast(Of Control)().
             Select(Function(c) c.Controls(0).Text).ToList()
