@@ -15,9 +15,6 @@ Partial Public Class frmPrincipal
         ' Any error while moving to the day is swallowed, so opening from the tray never fails
         ' after the tab is already selected.
         Try
-            ' An advanced search left the grid in front of the calendar; the empty search brings the
-            ' calendar back (a tab without a grid throws here and only stays selected).
-            EjecutarBusquedaAvanzada(tabObjetivoNotif, "", "")
             Select Case tabObjetivoNotif
                 Case "Agenda"
                     ' The grid may not exist yet; the tab is still selected but no day is shown.

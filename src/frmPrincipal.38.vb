@@ -72,6 +72,8 @@ Partial Public Class frmPrincipal
             If page.Text = nombre Then
                 tabs.SelectedTab = page
                 ActualizarNavActiva(nombre)
+                ' A calendar tab reached from the menu, a pill or a notice shows its calendar again.
+                If panelCalendarioAgenda.ContainsKey(nombre) Then EjecutarBusquedaAvanzada(nombre, "", "")
                 Exit For
             End If
         Next

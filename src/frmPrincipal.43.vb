@@ -15,7 +15,7 @@ Partial Public Class frmPrincipal
 
     End Class
 
-    Private Class ItemClienteGrupo
+    Friend Class ItemClienteGrupo
         Public Id As Integer
         Public Texto As String          ' Nombre que se muestra en la lista
         Public GrupoId As Integer

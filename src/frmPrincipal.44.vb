@@ -7,7 +7,7 @@ Partial Public Class frmPrincipal
     ''' Editor de <b>grupos de clientes</b>: tabla de grupos a la izquierda y designación de
     ''' clientes del grupo seleccionado (checklist con filtro y contador).
     ''' </summary>
-    Partial Private NotInheritable Class EditorGruposClientes
+    Partial Friend NotInheritable Class EditorGruposClientes
         Public dgvGrupos As DataGridView
         Public lblContador As Label
         Public clbClientes As CheckedListBox
@@ -303,7 +303,7 @@ Partial Public Class frmPrincipal
     End Class
 
     ''' <summary>Estado compartido del editor de grupos de clientes.</summary>
-    Partial Private NotInheritable Class EstadoGruposClientes
+    Partial Friend NotInheritable Class EstadoGruposClientes
         ''' <summary>ID del grupo seleccionado en el editor (0 = ninguno).</summary>
         Public grupoSelId As Integer
         ''' <summary>Dueño de la selección de clientes del grupo: tildado/destildado por id.</summary>
@@ -391,7 +391,7 @@ Partial Public Class frmPrincipal
         End Function
     End Class
 
-    Private NotInheritable Class VentanaGruposClientes
+    Friend NotInheritable Class VentanaGruposClientes
         Public dialogo As Form
         Public estado As EstadoGruposClientes
 

@@ -150,12 +150,9 @@ Public Class frmServicio
         AddHandler nudPrecioGeneral.ValueChanged, Sub() Actualizar()
         AddHandler nudMargenVenta.ValueChanged, AddressOf MargenGeneralChanged
         AddHandler dgvSuc.CellEndEdit, AddressOf SucCellEndEdit
-        ' Binding can regenerate the columns, so the internal SucId and Fijo columns are hidden
-        ' again after each binding.
-        AddHandler dgvSuc.DataBindingComplete, Sub()
-                                                   If dgvSuc.Columns.Contains("SucId") Then dgvSuc.Columns("SucId").Visible = False
-                                                   If dgvSuc.Columns.Contains("Fijo") Then dgvSuc.Columns("Fijo").Visible = False
-                                               End Sub
+        ' Binding can regenerate the columns (Mono does so when the form is shown), so their
+        ' settings are applied again after each binding.
+        AddHandler dgvSuc.DataBindingComplete, Sub() FormatoSucursales()
         ' This stops the grid from throwing when typed text cannot be converted to the Decimal
         ' columns.
         AddHandler dgvSuc.DataError, Sub(s, e) e.ThrowException = False
@@ -269,6 +266,9 @@ Public Class frmServicio
         End Try
 
         dgvSuc.DataSource = _tablaSuc
+    End Sub
+
+    Private Sub FormatoSucursales()
         If dgvSuc.Columns.Contains("SucId") Then dgvSuc.Columns("SucId").Visible = False
         If dgvSuc.Columns.Contains("Fijo") Then dgvSuc.Columns("Fijo").Visible = False
         If dgvSuc.Columns.Contains("Sucursal") Then

@@ -68,6 +68,33 @@ Public Class PrincipalTests
     End Sub
 
     <Fact>
+    Public Sub LaFichaDeUnaMascotaAbreConSuEspecieYRaza()
+        BaseDePrueba.Preparar()
+        BaseDatos.EjecutarSQL("INSERT INTO Especies (Nombre) VALUES ('Perro')")
+        BaseDatos.EjecutarSQL("INSERT INTO Razas (EspecieId, Nombre) VALUES (1, 'Caniche')")
+        BaseDatos.EjecutarSQL("INSERT INTO Clientes (Nombre, Apellido) VALUES ('Ana', 'Gomez')")
+        BaseDatos.EjecutarSQL("INSERT INTO Mascotas (ClienteId, Nombre, EspecieId, RazaId) VALUES (1, 'Firu', 1, 1)")
+        Using m As New frmMascotaEdit(1, 1)
+            m.Show()
+            Application.DoEvents()
+            Assert.Equal("Perro", DirectCast(Campo(m, "cboEspecie"), ComboBox).Text)
+            Assert.Equal("Caniche", DirectCast(Campo(m, "cboRaza"), ComboBox).Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditarConservaLoElegidoEnLosCombos()
+        Using f = AbrirPrincipal()
+            BaseDatos.EjecutarSQL("INSERT INTO Especies (Nombre) VALUES ('Gato')")
+            BaseDatos.EjecutarSQL("INSERT INTO Especies (Nombre) VALUES ('Perro')")
+            BaseDatos.EjecutarSQL("INSERT INTO Razas (EspecieId, Nombre) VALUES (2, 'Caniche')")
+            Invocar(f, "SeleccionarTab", "Razas")
+            GuardandoEdicion("Nombre", "Caniche toy", Sub() Invocar(f, "AbrirAbmSeleccionado", "Razas"))
+            Assert.Equal(2, Convert.ToInt32(BaseDatos.ObtenerValor("SELECT EspecieId FROM Razas")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TrasUnaBusquedaAvanzadaLaPestanaSigueAlcanzable()
         Using f = AbrirPrincipal()
             Dim tabs = DirectCast(Campo(f, "tabs"), TabControl)

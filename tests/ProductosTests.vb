@@ -85,6 +85,21 @@ Public Class ProductosTests
         Assert.Equal({"Ingreso mercadería"}, todas.Where(Function(r) ModuloStockHistorial.CoincideBusqueda(r, "ingreso")).Select(Function(r) CStr(r("Detalle"))))
     End Sub
 
+    <Fact>
+    Public Sub FraccionarUnaBolsaAnotaElStockAnteriorYElNuevo()
+        BaseDatos.EjecutarSQL("INSERT INTO Productos (Codigo, Descripcion, Costo, Peso, StockActual, Fraccionable) VALUES ('B', 'Bolsa', 1000, 10, 2, 1)")
+        Dim bolsa = CInt(Valor("SELECT Id FROM Productos WHERE Codigo='B'"))
+        Lista(bolsa, 1, 0D, 0D)
+        BaseDatos.EjecutarSQL("UPDATE ProductoStockSucursal SET StockActual=2 WHERE ProductoId=" & bolsa)
+        Dim origen = BaseDatos.ObtenerTabla("SELECT Id, Descripcion, Costo, CategoriaId, ProveedorId, TieneVencimiento, FechaVencimiento FROM Productos WHERE Id=" & bolsa).DefaultView(0)
+        Using f As New frmFraccionamiento()
+            Invocar(f, "EjecutarFraccionamiento", origen, 1, 10D, 1D, "", 200D)
+        End Using
+        ' The Stock tab values a past date by undoing StockNuevo - StockAnterior of later movements.
+        Dim movs = BaseDatos.ObtenerTabla("SELECT Tipo, StockAnterior, StockNuevo FROM MovimientosStock ORDER BY Id").Rows.Cast(Of DataRow)()
+        Assert.Equal({"Salida 2>1", "Entrada 0>10"}, movs.Select(Function(r) $"{r("Tipo")} {r("StockAnterior")}>{r("StockNuevo")}").ToArray())
+    End Sub
+
     Private Shared Function NuevoProducto(descripcion As String, costo As Decimal, precioEfectivo As Decimal, proveedorSql As String) As Integer
         BaseDatos.EjecutarSQL("INSERT INTO Productos (Codigo, Descripcion, Costo, PrecioEfectivo, ProveedorId) VALUES (@C, @C, @Co, @P, " & proveedorSql & ")",
                               BaseDatos.Param("@C", descripcion), BaseDatos.Param("@Co", costo), BaseDatos.Param("@P", precioEfectivo))
