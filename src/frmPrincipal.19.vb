@@ -159,7 +159,7 @@ Partial Public Class frmPrincipal
         pnlSuperior.Controls.Add(btnBuscarProd)
         Dim btnExp As New Button() With {.Text = "Excel", .Location = New Point(280, 8), .Size = New Size(86, 30), .BackColor = Color.FromArgb(88, 145, 70), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat}
         AplicarIconoBoton(btnExp, "backup", Color.White)
-        AddHandler btnExp.Click, New EventHandler(Sub(a, b) ExportarGrillaAExcel(dgvStockLista, "Stock"))
+        AddHandler btnExp.Click, New EventHandler(Sub(a, b) ExportarDataGridView(dgvStockLista, "Stock"))
         pnlSuperior.Controls.Add(btnExp)
 
         ' ─ Fecha del stock a valorizar ─
@@ -232,10 +232,6 @@ Partial Public Class frmPrincipal
         tabs.TabPages.Add(tp)
 
         CargarStockExistencias()
-    End Sub
-
-    Private Sub ExportarGrillaAExcel(grilla As DataGridView, titulo As String)
-        ExportarDataGridView(grilla, titulo)
     End Sub
 
     Private Sub CargarStockExistencias()
