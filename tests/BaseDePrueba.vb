@@ -46,15 +46,21 @@ Public Module BaseDePrueba
     ''' </summary>
     Public Function CerrandoDialogos(accion As Action, Optional resultado As DialogResult = DialogResult.OK) As List(Of String)
         Dim vistos As New List(Of String)
+        ConTimer(Sub(tmr)
+                     For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                         If f.Modal Then
+                             vistos.Add(f.Text)
+                             f.DialogResult = resultado
+                         End If
+                     Next
+                 End Sub, accion)
+        Return vistos
+    End Function
+
+    ''' <summary>Corre accion con un timer de 50 ms que llama a alTick: así se atienden los modales que abre.</summary>
+    Public Sub ConTimer(alTick As Action(Of Windows.Forms.Timer), accion As Action)
         Dim tmr As New Windows.Forms.Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                     If f.Modal Then
-                                         vistos.Add(f.Text)
-                                         f.DialogResult = resultado
-                                     End If
-                                 Next
-                             End Sub
+        AddHandler tmr.Tick, Sub() alTick(tmr)
         tmr.Start()
         Try
             accion()
@@ -62,7 +68,6 @@ Public Module BaseDePrueba
             tmr.Stop()
             tmr.Dispose()
         End Try
-        Return vistos
-    End Function
+    End Sub
 
 End Module

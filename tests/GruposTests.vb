@@ -68,35 +68,28 @@ Public Class GruposTests
         Dim problemas As New List(Of String)
         Dim cola As New Queue(Of (Titulo As String, Hacer As Action(Of Form)))(pasos)
         Dim pendiente = False, esperas = 0
-        Dim tmr As New Windows.Forms.Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 Dim arriba = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-                                 If pendiente OrElse arriba Is Nothing Then Exit Sub
-                                 If cola.Count > 0 AndAlso arriba.Text = cola.Peek().Titulo Then
-                                     ' Fuera del Tick, para que el timer siga andando mientras el paso abre otro modal.
-                                     Dim paso = cola.Dequeue()
-                                     pendiente = True
-                                     esperas = 0
-                                     arriba.BeginInvoke(Sub()
-                                                            pendiente = False
-                                                            Try
-                                                                paso.Hacer(arriba)
-                                                            Catch ex As Exception
-                                                                problemas.Add(paso.Titulo & ": " & ex.Message)
-                                                            End Try
-                                                        End Sub)
-                                 Else
-                                     esperas += 1
-                                     If esperas > 100 Then problemas.Add("cerrada a la fuerza: " & arriba.Text) : arriba.DialogResult = DialogResult.Cancel : esperas = 0
-                                 End If
-                             End Sub
         Using principal As New frmPrincipal()
-            tmr.Start()
-            Try
-                Invocar(principal, "AdministrarGruposClientes", clienteId)
-            Finally
-                tmr.Dispose()
-            End Try
+            ConTimer(Sub(tmr)
+                         Dim arriba = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
+                         If pendiente OrElse arriba Is Nothing Then Exit Sub
+                         If cola.Count > 0 AndAlso arriba.Text = cola.Peek().Titulo Then
+                             ' Fuera del Tick, para que el timer siga andando mientras el paso abre otro modal.
+                             Dim paso = cola.Dequeue()
+                             pendiente = True
+                             esperas = 0
+                             arriba.BeginInvoke(Sub()
+                                                    pendiente = False
+                                                    Try
+                                                        paso.Hacer(arriba)
+                                                    Catch ex As Exception
+                                                        problemas.Add(paso.Titulo & ": " & ex.Message)
+                                                    End Try
+                                                End Sub)
+                         Else
+                             esperas += 1
+                             If esperas > 100 Then problemas.Add("cerrada a la fuerza: " & arriba.Text) : arriba.DialogResult = DialogResult.Cancel : esperas = 0
+                         End If
+                     End Sub, Sub() Invocar(principal, "AdministrarGruposClientes", clienteId))
         End Using
         problemas.AddRange(cola.Select(Function(p) "sin hacer: " & p.Titulo))
         Return problemas

@@ -61,22 +61,15 @@ Public Class InformesTests
         BaseDatos.EjecutarSQL("UPDATE Usuarios SET VerCostos=0 WHERE Id=1")
         BaseDatos.EjecutarSQL("INSERT INTO Ventas (UsuarioId, SucursalId, Subtotal, Total, Fecha) VALUES (1, 1, 100, 100, @F)", BaseDatos.Param("@F", Date.Now))
         Dim visibles As New List(Of String)
-        Dim tmr As New Windows.Forms.Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 Dim d = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Modal AndAlso x.Visible)
-                                 If d Is Nothing Then Exit Sub
-                                 For Each c As DataGridViewColumn In DirectCast(Invocar(GetType(frmPrincipal), "PrimeraGrilla", d), DataGridView).Columns
-                                     If c.Visible Then visibles.Add(c.Name)
-                                 Next
-                                 d.DialogResult = DialogResult.Cancel
-                             End Sub
         Using f As New frmPrincipal()
-            tmr.Start()
-            Try
-                Invocar(f, "VerDetalleAgrupadoInforme", "Vendedor", "Administrador")
-            Finally
-                tmr.Dispose()
-            End Try
+            ConTimer(Sub(tmr)
+                         Dim d = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Modal AndAlso x.Visible)
+                         If d Is Nothing Then Exit Sub
+                         For Each c As DataGridViewColumn In DirectCast(Invocar(GetType(frmPrincipal), "PrimeraGrilla", d), DataGridView).Columns
+                             If c.Visible Then visibles.Add(c.Name)
+                         Next
+                         d.DialogResult = DialogResult.Cancel
+                     End Sub, Sub() Invocar(f, "VerDetalleAgrupadoInforme", "Vendedor", "Administrador"))
         End Using
         Assert.Contains("Total", visibles)
         Assert.DoesNotContain("Costo", visibles)

@@ -18,20 +18,13 @@ Public Class PrincipalTests
 
     ' frmEdicion es modal: mientras corre accion, completa el primero que se abra y lo guarda con su Guardar.
     Private Shared Sub GuardandoEdicion(nombreCampo As String, valor As String, accion As Action)
-        Dim tmr As New Windows.Forms.Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 Dim ed = Application.OpenForms.OfType(Of frmEdicion)().FirstOrDefault()
-                                 If ed Is Nothing Then Return
-                                 tmr.Stop()
-                                 DirectCast(Campo(ed, "_controles"), Dictionary(Of String, Control))(nombreCampo).Text = valor
-                                 Invocar(ed, "Guardar", Nothing, EventArgs.Empty)
-                             End Sub
-        tmr.Start()
-        Try
-            accion()
-        Finally
-            tmr.Dispose()
-        End Try
+        ConTimer(Sub(tmr)
+                     Dim ed = Application.OpenForms.OfType(Of frmEdicion)().FirstOrDefault()
+                     If ed Is Nothing Then Return
+                     tmr.Stop()
+                     DirectCast(Campo(ed, "_controles"), Dictionary(Of String, Control))(nombreCampo).Text = valor
+                     Invocar(ed, "Guardar", Nothing, EventArgs.Empty)
+                 End Sub, accion)
     End Sub
 
     <Fact>

@@ -124,24 +124,17 @@ Public Class ProductosTests
     ''' <summary>Corre accion; cuando su diálogo (el que tiene grilla) ya muestra filas, le aplica enDialogo; los cuadros de mensaje se responden con Sí.</summary>
     Private Shared Sub ConDialogo(accion As Action, enDialogo As Action(Of Form))
         Dim atendido = False
-        Dim tmr As New Windows.Forms.Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 Dim arriba = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-                                 If arriba Is Nothing Then Exit Sub
-                                 Dim grilla = arriba.Controls.OfType(Of DataGridView)().FirstOrDefault()
-                                 If grilla Is Nothing Then
-                                     arriba.DialogResult = DialogResult.Yes
-                                 ElseIf Not atendido AndAlso grilla.Rows.Count > 0 Then
-                                     atendido = True
-                                     arriba.BeginInvoke(Sub() enDialogo(arriba))
-                                 End If
-                             End Sub
-        tmr.Start()
-        Try
-            accion()
-        Finally
-            tmr.Dispose()
-        End Try
+        ConTimer(Sub(tmr)
+                     Dim arriba = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
+                     If arriba Is Nothing Then Exit Sub
+                     Dim grilla = arriba.Controls.OfType(Of DataGridView)().FirstOrDefault()
+                     If grilla Is Nothing Then
+                         arriba.DialogResult = DialogResult.Yes
+                     ElseIf Not atendido AndAlso grilla.Rows.Count > 0 Then
+                         atendido = True
+                         arriba.BeginInvoke(Sub() enDialogo(arriba))
+                     End If
+                 End Sub, accion)
     End Sub
 
     Private Shared Function Todos(Of T As Control)(raiz As Control) As List(Of T)

@@ -36,19 +36,12 @@ Public Class VentaPosTests
 
     ''' <summary>Corre accion; cuando se abre el cuadro modal con ese título, le aplica responder.</summary>
     Private Shared Sub Respondiendo(titulo As String, responder As Action(Of Form), accion As Action)
-        Dim tmr As New Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 Dim d = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Modal AndAlso x.Text = titulo)
-                                 If d Is Nothing Then Return
-                                 tmr.Stop()
-                                 responder(d)
-                             End Sub
-        tmr.Start()
-        Try
-            accion()
-        Finally
-            tmr.Dispose()
-        End Try
+        ConTimer(Sub(tmr)
+                     Dim d = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Modal AndAlso x.Text = titulo)
+                     If d Is Nothing Then Return
+                     tmr.Stop()
+                     responder(d)
+                 End Sub, accion)
     End Sub
 
     Private Function Valor(sql As String) As Object
