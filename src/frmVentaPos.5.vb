@@ -69,7 +69,7 @@ Partial Public Class frmVentaPos
         SeleccionarRubro("Farmacia", "Farmacia")
     End Sub
     Private Sub SeleccionarCollares()
-        SeleccionarRubro("Collares  - Correas - Pretales", "Collares/Correas/Pretales")
+        SeleccionarRubro("Collares", "Collares/Correas/Pretales")
     End Sub
     Private Sub SeleccionarJuguete()
         SeleccionarRubro("Juguete", "Juguetes")

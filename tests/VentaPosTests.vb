@@ -138,6 +138,21 @@ Public Class VentaPosTests
     End Sub
 
     <Fact>
+    Public Sub CollaresEncuentraElRubroConEspaciosSimples()
+        BaseDatos.EjecutarSQL("INSERT INTO Categorias (Id,Nombre) VALUES (60,'Collares - Correas - Pretales')")
+        BaseDatos.EjecutarSQL("INSERT INTO Productos (Id,Codigo,Descripcion,PrecioEfectivo,Costo,StockActual,CategoriaId) VALUES (103,'C','Collar rojo',800,300,3,60)")
+        BaseDatos.EjecutarSQL("INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,PrecioVenta) VALUES (103,1,3,800)")
+        ' Agregar en el cuadro del rubro; un aviso ("No existe el rubro") se cierra y deja el carrito vacío.
+        ConTimer(Sub(tmr)
+                     For Each d In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal).ToList()
+                         If d.Text.StartsWith("Agregar de") Then d.AcceptButton.PerformClick() Else d.DialogResult = DialogResult.OK
+                     Next
+                 End Sub, Sub() Invocar(_f, "SeleccionarCollares"))
+        Dim lineas = DirectCast(Campo(_f, "_carrito"), IEnumerable).Cast(Of Object)().ToList()
+        Assert.Equal("P103", lineas.Single().Clave)
+    End Sub
+
+    <Fact>
     Public Sub LasTarjetasMuestranSoloLosFavoritos()
         Dim tarjetas = DirectCast(Campo(_f, "pnlAccesos"), FlowLayoutPanel).Controls.Cast(Of Control)().
             Select(Function(c) c.Controls(0).Text).ToList()
