@@ -15,14 +15,14 @@ Public Class frmConexion
     End Sub
 
     Private Sub Construir()
-        Controls.Add(New Label() With {.Text = "  Conexión BD", .Dock = DockStyle.Top, .Height = 42, .BackColor = Color.FromArgb(8, 37, 67), .ForeColor = Color.White, .Font = New Font("Segoe UI", 13, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft})
-
         Dim body As New Panel() With {.Dock = DockStyle.Fill, .Padding = New Padding(18), .BackColor = Color.White}
-        body.Controls.Add(New Label() With {.Text = "Cadena de conexión SQL Server", .Dock = DockStyle.Top, .Height = 24})
-        txtConexion = New TextBox() With {.Dock = DockStyle.Top, .Height = 86, .Multiline = True, .ScrollBars = ScrollBars.Vertical, .Text = BaseDatos.CadenaConexionActual}
-        body.Controls.Add(txtConexion)
+        ' Top-docked controls stack from the last added: help line first, caption last, so the
+        ' caption shows on top.
         Dim ayuda As New Label() With {.Text = "Se guardará en conexion.cfg. Reiniciá el sistema para usar la nueva conexión.", .Dock = DockStyle.Top, .Height = 34, .ForeColor = Color.FromArgb(85, 95, 105)}
         body.Controls.Add(ayuda)
+        txtConexion = New TextBox() With {.Dock = DockStyle.Top, .Height = 86, .Multiline = True, .ScrollBars = ScrollBars.Vertical, .Text = BaseDatos.CadenaConexionActual}
+        body.Controls.Add(txtConexion)
+        body.Controls.Add(New Label() With {.Text = "Cadena de conexión SQL Server", .Dock = DockStyle.Top, .Height = 24})
         Controls.Add(body)
 
         ' RightToLeft flow puts the first-added button, Guardar, at the right edge, with Cancelar
@@ -35,6 +35,8 @@ Public Class frmConexion
         footer.Controls.Add(btnGuardar)
         footer.Controls.Add(btnCancelar)
         Controls.Add(footer)
+        ' The header goes last so it takes its Top strip before the body fills what is left.
+        Controls.Add(New Label() With {.Text = "  Conexión BD", .Dock = DockStyle.Top, .Height = 42, .BackColor = Color.FromArgb(8, 37, 67), .ForeColor = Color.White, .Font = New Font("Segoe UI", 13, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft})
     End Sub
 
     Private Sub Guardar(sender As Object, e As EventArgs)

@@ -27,7 +27,6 @@ Partial Public Class frmConfigEmpresa
 
     Private Sub Construir()
         Dim header As New Label With {.Text = "  Mi Empresa", .Dock = DockStyle.Top, .Height = 42, .BackColor = Color.FromArgb(8, 37, 67), .ForeColor = Color.White, .Font = New Font("Segoe UI", 13, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft}
-        Controls.Add(header)
 
         Dim wrap As New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(18)}
         ' 9 rows of 34 px plus 10 px of slack gives a height of 316 px.
@@ -124,6 +123,9 @@ Partial Public Class frmConfigEmpresa
         footer.Controls.Add(btnGuardar)
         footer.Controls.Add(btnCancelar)
         Controls.Add(footer)
+        ' Docked controls are laid out from the last added to the first: the header goes last so it
+        ' takes its Top strip before the body fills what is left.
+        Controls.Add(header)
     End Sub
 
     Private Sub Cargar()

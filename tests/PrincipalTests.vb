@@ -101,6 +101,25 @@ Public Class PrincipalTests
     End Sub
 
     <Fact>
+    Public Sub MiEmpresaYConexionMuestranElEncabezadoSobreSusCampos()
+        BaseDePrueba.Preparar()
+        For Each f As Form In {New frmConfigEmpresa(), New frmConexion()}
+            Using f
+                f.Show()
+                Application.DoEvents()
+                Dim encabezado = f.Controls.OfType(Of Label)().Single()
+                Dim cuerpo = f.Controls.Cast(Of Control)().Single(Function(c) c.Dock = DockStyle.Fill)
+                Assert.True(cuerpo.Top >= encabezado.Bottom, f.Text)
+                If TypeOf f Is frmConexion Then
+                    Dim caja = DirectCast(Campo(f, "txtConexion"), TextBox)
+                    Dim orden = cuerpo.Controls.Cast(Of Control)().OrderBy(Function(c) c.Top).Select(Function(c) If(c Is caja, "caja", c.Text.Split(" "c)(0)))
+                    Assert.Equal({"Cadena", "caja", "Se"}, orden)
+                End If
+            End Using
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ElTimerAvisaLosTurnosQueEntranEnMinutosAntesYNoLosDeMasAdelante()
         Using f = AbrirPrincipal()
             Dim cfg = ConfigNotificaciones.Cargar()
