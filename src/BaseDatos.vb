@@ -116,13 +116,42 @@ Public Class BaseDatos
             Using cmd As New SQLiteCommand(ConvertirSql(sql), conexion)
                 cmd.CommandTimeout = 120
                 AgregarParametros(cmd, parametros)
-                Using da As New SQLiteDataAdapter(cmd)
-                    da.Fill(tabla)
+                Using rd = cmd.ExecuteReader()
+                    LlenarTabla(tabla, rd)
                 End Using
             End Using
         End Using
         Return tabla
     End Function
+
+    ''' <summary>
+    ''' Fills tabla as SQLiteDataAdapter does (column names, and types as SQLite gives them for the
+    ''' first row), except for a column without a declared type (a literal 0, IFNULL(...,0), a UNION)
+    ''' that the first row types as integer while a later row holds a fraction: the adapter would
+    ''' round 1500.75 into it, so it becomes Decimal, as on SQL Server. All-whole columns stay Int64.
+    ''' </summary>
+    Private Shared Sub LlenarTabla(tabla As DataTable, rd As SQLiteDataReader)
+        Dim tipos = Enumerable.Range(0, rd.FieldCount).Select(Function(i) rd.GetFieldType(i)).ToArray()
+        Dim nombres = Enumerable.Range(0, rd.FieldCount).Select(Function(i) rd.GetName(i)).ToArray()
+        Dim filas As New List(Of Object())
+        While rd.Read()
+            Dim valores(rd.FieldCount - 1) As Object
+            rd.GetValues(valores)
+            filas.Add(valores)
+        End While
+        For i = 0 To tipos.Length - 1
+            Dim col = i
+            If tipos(i) Is GetType(Long) AndAlso filas.Any(Function(f) TypeOf f(col) Is Double AndAlso CDbl(f(col)) <> Math.Truncate(CDbl(f(col)))) Then tipos(i) = GetType(Decimal)
+            ' The adapter's names: "Column1" for a blank one, a number after a repeated one.
+            Dim raiz = nombres(i), nombre = raiz, n = 0
+            If raiz = "" Then raiz = "Column" : n = 1 : nombre = "Column1"
+            While tabla.Columns.Contains(nombre) : n += 1 : nombre = raiz & n : End While
+            tabla.Columns.Add(nombre, tipos(i))
+        Next
+        tabla.BeginLoadData()
+        For Each valores In filas : tabla.LoadDataRow(valores, True) : Next
+        tabla.EndLoadData()
+    End Sub
 
     Public Shared Function ObtenerValor(sql As String, ParamArray parametros() As SQLiteParameter) As Object
         Return ObtenerValorArray(sql, parametros)

@@ -82,6 +82,18 @@ Public Class BaseDatosTests
     End Sub
 
     <Fact>
+    Public Sub ColumnaSinTipoConservaLosCentavosDeFilasPosteriores()
+        ' Como el estado de cuenta: el primer SELECT del UNION da un 0 entero, el segundo un pago con centavos.
+        Dim cuenta = BaseDatos.ObtenerTabla("SELECT 0 AS Haber, 1 AS Id UNION ALL SELECT 1500.75, 2")
+        Assert.Equal({0D, 1500.75D}, cuenta.Rows.Cast(Of DataRow)().Select(Function(r) Convert.ToDecimal(r("Haber"))))
+        Assert.Equal(GetType(Long), cuenta.Columns("Id").DataType)
+        ' Como los informes: ISNULL(g.Gastos,0) vale 0 en la primera fila y 2500.5 en la siguiente.
+        Dim gastos = BaseDatos.ObtenerTabla("SELECT ISNULL(g.Gastos,0) AS Gastos FROM (SELECT 1 AS P UNION SELECT 2) per " &
+                                            "LEFT JOIN (SELECT 2 AS P, 2500.5 AS Gastos) g ON g.P=per.P ORDER BY per.P")
+        Assert.Equal({0D, 2500.5D}, gastos.Rows.Cast(Of DataRow)().Select(Function(r) Convert.ToDecimal(r("Gastos"))))
+    End Sub
+
+    <Fact>
     Public Sub ColumnasQueEscribeElCodigo()
         BaseDatos.EjecutarSQL("INSERT INTO GruposClientes (Nombre, BajaLogica) VALUES ('VIP', 0)")
         BaseDatos.EjecutarSQL("UPDATE Productos SET CostoBien=12.5 WHERE Codigo='VARIOS'")
