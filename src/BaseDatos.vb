@@ -587,7 +587,7 @@ Public Class BaseDatos
             EjecutarSQL("UPDATE Usuarios SET VerCostos=1 WHERE LOWER(TRIM(Rol))='administrador' OR Rol IN (SELECT Rol FROM PermisosRol WHERE Clave='inf:VerCostos' AND Permitido=1)")
         End If
         ' Inicializar stock en todas las sucursales activas para los productos activos que aún no lo tengan
-        EjecutarSQL("INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico,Porcentaje,PrecioVenta) SELECT p.Id, s.Id, 0, 5, 2, 0, p.PrecioEfectivo FROM Productos p CROSS JOIN Sucursales s WHERE p.Activo=1 AND s.Activa=1 AND NOT EXISTS (SELECT 1 FROM ProductoStockSucursal x WHERE x.ProductoId=p.Id AND x.SucursalId=s.Id)")
+        EjecutarSQL("INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico,Porcentaje,PrecioVenta) SELECT p.Id, s.Id, CASE WHEN s.Id=(SELECT Id FROM Sucursales ORDER BY Id LIMIT 1) THEN p.StockActual ELSE 0 END, 5, 2, 0, p.PrecioEfectivo FROM Productos p CROSS JOIN Sucursales s WHERE p.Activo=1 AND s.Activa=1 AND NOT EXISTS (SELECT 1 FROM ProductoStockSucursal x WHERE x.ProductoId=p.Id AND x.SucursalId=s.Id)")
         AsegurarColumna("Ventas", "MontoCtaCte", "REAL NOT NULL DEFAULT 0")
         AsegurarColumna("Productos", "CodigoBarra", "TEXT")
         AsegurarColumna("Productos", "CodigoJuguete", "TEXT")
