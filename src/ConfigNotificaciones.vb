@@ -89,7 +89,8 @@ Public Module ConfigNotificaciones
             ' argument turns suspension off.
             lineas.Add("SUSPENDER|" & If(suspendidas, "1", "0"))
             File.WriteAllLines(Ruta, lineas)
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudo guardar la configuración de notificaciones: " & ex.Message, "Notificaciones", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 
