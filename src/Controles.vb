@@ -112,6 +112,7 @@ Public NotInheritable Class BuscadorPalabras
     ' volver a explorarla si nada cambió.
     Private _tablaVista As DataTable = Nothing
     Private _filasVistas As Integer = -1
+    Private _tablaCambio As Boolean = False
 
     ''' <summary>Tabla de donde se sacan las palabras que se van sugiriendo,
     ''' tal y como está en este momento. Si es Nothing, solo se usan las
@@ -210,9 +211,18 @@ Public NotInheritable Class BuscadorPalabras
 
         ' Si es la misma tabla de siempre y no hubo movimientos, el baúl
         ' de palabras sigue valiendo.
-        If t Is _tablaVista AndAlso t.Rows.Count = _filasVistas Then Return
+        If t Is _tablaVista AndAlso t.Rows.Count = _filasVistas AndAlso Not _tablaCambio Then Return
+        If t IsNot _tablaVista Then
+            If _tablaVista IsNot Nothing Then
+                RemoveHandler _tablaVista.RowChanged, AddressOf AlCambiarFila
+                RemoveHandler _tablaVista.RowDeleted, AddressOf AlCambiarFila
+            End If
+            AddHandler t.RowChanged, AddressOf AlCambiarFila
+            AddHandler t.RowDeleted, AddressOf AlCambiarFila
+        End If
         _tablaVista = t
         _filasVistas = t.Rows.Count
+        _tablaCambio = False
 
         ' Se eligen las columnas útiles.
         Dim cols As New List(Of DataColumn)()
@@ -245,6 +255,10 @@ Public NotInheritable Class BuscadorPalabras
             End If
         Next
         CargarPalabras(filas)
+    End Sub
+
+    Private Sub AlCambiarFila(ByVal sender As Object, ByVal e As DataRowChangeEventArgs)
+        _tablaCambio = True
     End Sub
 
     Private Function SugerenciaActiva() As Boolean
