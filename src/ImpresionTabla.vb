@@ -168,6 +168,8 @@ Public NotInheritable Class ImpresionTabla
             Catch ex As Exception
                 MessageBox.Show("No se pudo imprimir: " & ex.Message, "Imprimir", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
+            If imp._fuente IsNot Nothing Then imp._fuente.Dispose()
+            If imp._fuenteBold IsNot Nothing Then imp._fuenteBold.Dispose()
         End Using
     End Sub
 
@@ -334,6 +336,8 @@ Public NotInheritable Class ImpresionTabla
         ' More columns get a smaller font: over 12 columns use 7 pt, 9 to 12 use 7.5 pt, and
         ' up to 8 use 8.5 pt.
         Dim tamFuerza = If(n > 12, 7.0!, If(n > 8, 7.5!, 8.5!))
+        If _fuente IsNot Nothing Then _fuente.Dispose()
+        If _fuenteBold IsNot Nothing Then _fuenteBold.Dispose()
         _fuente = New Font("Segoe UI", tamFuerza)
         _fuenteBold = New Font("Segoe UI", tamFuerza, FontStyle.Bold)
 
@@ -451,6 +455,8 @@ Public NotInheritable Class ImpresionTabla
         Dim fPie As New Font("Segoe UI", 7.5!)
         Dim fStr As New StringFormat() With {.Alignment = StringAlignment.Near, .LineAlignment = StringAlignment.Center, .Trimming = StringTrimming.EllipsisCharacter, .FormatFlags = StringFormatFlags.NoWrap}
         Dim fStrNum As New StringFormat() With {.Alignment = StringAlignment.Far, .LineAlignment = StringAlignment.Center, .Trimming = StringTrimming.EllipsisCharacter, .FormatFlags = StringFormatFlags.NoWrap}
+        Dim brAzul As New SolidBrush(cAzul)
+        Dim brGris As New SolidBrush(cGris)
 
         ' One height serves the header, each row and the totals row: the row font's line
         ' height plus 8 of padding.
@@ -460,22 +466,22 @@ Public NotInheritable Class ImpresionTabla
         Dim y As Single = m.Top
 
         If _pagina = 1 Then
-            g.DrawString(_empresa, fTitulo, New SolidBrush(cAzul), New RectangleF(m.Left, y, m.Width * 0.65!, 22), fStr)
-            g.DrawString("Impreso: " & Date.Now.ToString("dd/MM/yyyy HH:mm"), fChico, New SolidBrush(cGris), New RectangleF(m.Left, y, m.Width, 22), fStrNum)
+            g.DrawString(_empresa, fTitulo, brAzul, New RectangleF(m.Left, y, m.Width * 0.65!, 22), fStr)
+            g.DrawString("Impreso: " & Date.Now.ToString("dd/MM/yyyy HH:mm"), fChico, brGris, New RectangleF(m.Left, y, m.Width, 22), fStrNum)
             y += 24
             g.DrawString(_titulo, fSub, Brushes.Black, New RectangleF(m.Left, y, m.Width * 0.75!, 20), fStr)
             ' The count covers data rows only, not the totals row.
-            g.DrawString(_filas.Count.ToString("N0") & If(_filas.Count = 1, " registro", " registros"), fChico, New SolidBrush(cGris), New RectangleF(m.Left, y, m.Width, 20), fStrNum)
+            g.DrawString(_filas.Count.ToString("N0") & If(_filas.Count = 1, " registro", " registros"), fChico, brGris, New RectangleF(m.Left, y, m.Width, 20), fStrNum)
             y += 20
             If _subtitulo <> "" Then
-                g.DrawString(_subtitulo, fChico, New SolidBrush(cGris), New RectangleF(m.Left, y, m.Width, 18), fStr)
+                g.DrawString(_subtitulo, fChico, brGris, New RectangleF(m.Left, y, m.Width, 18), fStr)
                 y += 18
             End If
         Else
-            g.DrawString(_titulo & "  (continuación)", fChico, New SolidBrush(cGris), New RectangleF(m.Left, y, m.Width, 18), fStr)
+            g.DrawString(_titulo & "  (continuación)", fChico, brGris, New RectangleF(m.Left, y, m.Width, 18), fStr)
             y += 18
         End If
-        g.FillRectangle(New SolidBrush(cAzul), m.Left, y + 2, m.Width, 2)
+        g.FillRectangle(brAzul, m.Left, y + 2, m.Width, 2)
         y += 8
 
         ' Zona reservada para el pie de página.
@@ -500,7 +506,9 @@ Public NotInheritable Class ImpresionTabla
 
         ' Encabezado de tabla.
         Dim x As Single = m.Left
-        g.FillRectangle(New SolidBrush(Color.FromArgb(30, 41, 59)), m.Left, y, m.Width, lineaH)
+        Using brEnc As New SolidBrush(Color.FromArgb(30, 41, 59))
+            g.FillRectangle(brEnc, m.Left, y, m.Width, lineaH)
+        End Using
         For i = 0 To _cols.Count - 1
             Dim rc As New RectangleF(x + 4, y, _cols(i).Ancho - 8, lineaH)
             g.DrawString(_cols(i).Titulo, _fuenteBold, Brushes.White, rc, If(_cols(i).Numerica, fStrNum, fStr))
@@ -510,6 +518,7 @@ Public NotInheritable Class ImpresionTabla
 
         Dim brZebra As New SolidBrush(Color.FromArgb(244, 247, 250))
         Dim penLinea As New Pen(Color.FromArgb(226, 232, 240))
+        Try
 
         ' Filas: dibuja mientras quepan.
         While _fila < _filas.Count
@@ -541,12 +550,16 @@ Public NotInheritable Class ImpresionTabla
             If y + lineaH > piePos Then
                 DibujarPie(g, m, fPie, cGris) : e.HasMorePages = True : Return
             End If
-            g.FillRectangle(New SolidBrush(Color.FromArgb(226, 236, 246)), m.Left, y, m.Width, lineaH)
-            g.DrawLine(New Pen(cAzul, 1.5!), m.Left, y, m.Right, y)
+            Using brTot As New SolidBrush(Color.FromArgb(226, 236, 246))
+                g.FillRectangle(brTot, m.Left, y, m.Width, lineaH)
+            End Using
+            Using penTot As New Pen(cAzul, 1.5!)
+                g.DrawLine(penTot, m.Left, y, m.Right, y)
+            End Using
             x = m.Left
             For i = 0 To _cols.Count - 1
                 Dim rc As New RectangleF(x + 4, y, _cols(i).Ancho - 8, lineaH)
-                g.DrawString(_totales(i), _fuenteBold, New SolidBrush(cAzul), rc, If(_cols(i).Numerica, fStrNum, fStr))
+                g.DrawString(_totales(i), _fuenteBold, brAzul, rc, If(_cols(i).Numerica, fStrNum, fStr))
                 x += _cols(i).Ancho
             Next
             y += lineaH
@@ -554,17 +567,26 @@ Public NotInheritable Class ImpresionTabla
 
         DibujarPie(g, m, fPie, cGris)
         e.HasMorePages = False
+        Finally
+            fTitulo.Dispose() : fSub.Dispose() : fChico.Dispose() : fPie.Dispose()
+            fStr.Dispose() : fStrNum.Dispose()
+            brAzul.Dispose() : brGris.Dispose() : brZebra.Dispose() : penLinea.Dispose()
+        End Try
     End Sub
 
     Private Sub DibujarPie(g As Graphics, m As Rectangle, fPie As Font, cGris As Color)
         Dim yP = m.Bottom - 16
-        g.DrawLine(New Pen(Color.FromArgb(203, 213, 225)), m.Left, yP - 3, m.Right, yP - 3)
+        Using penPie As New Pen(Color.FromArgb(203, 213, 225))
+            g.DrawLine(penPie, m.Left, yP - 3, m.Right, yP - 3)
+        End Using
         Dim fL As New StringFormat() With {.Alignment = StringAlignment.Near}
         Dim fR As New StringFormat() With {.Alignment = StringAlignment.Far}
-        g.DrawString(_empresa & "  ·  " & _titulo, fPie, New SolidBrush(cGris), New RectangleF(m.Left, yP, m.Width * 0.7!, 16), fL)
+        Dim brPie As New SolidBrush(cGris)
+        g.DrawString(_empresa & "  ·  " & _titulo, fPie, brPie, New RectangleF(m.Left, yP, m.Width * 0.7!, 16), fL)
         ' The estimate can fall short, so the page count shown is never below the current page
         ' number.
-        g.DrawString("Página " & _pagina & " de " & Math.Max(_pagina, _totalPaginas), fPie, New SolidBrush(cGris), New RectangleF(m.Left, yP, m.Width, 16), fR)
+        g.DrawString("Página " & _pagina & " de " & Math.Max(_pagina, _totalPaginas), fPie, brPie, New RectangleF(m.Left, yP, m.Width, 16), fR)
+        fL.Dispose() : fR.Dispose() : brPie.Dispose()
     End Sub
 
 #End Region
