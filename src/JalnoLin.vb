@@ -150,7 +150,10 @@ Public Class ArcaFacturacionService
     End Function
 
     Public Function ObtenerUltimoComprobante(cbteTipo As Integer) As Integer
-        Dim cred = ObtenerCredenciales()
+        Return ObtenerUltimoComprobante(cbteTipo, ObtenerCredenciales())
+    End Function
+
+    Private Function ObtenerUltimoComprobante(cbteTipo As Integer, cred As ArcaCredenciales) As Integer
         Dim body = EnvelopeWsfe("<ar:FECompUltimoAutorizado>" & AuthXml(cred) &
                                 "<ar:PtoVta>" & _cfg.PuntoVenta & "</ar:PtoVta><ar:CbteTipo>" & cbteTipo & "</ar:CbteTipo>" &
                                 "</ar:FECompUltimoAutorizado>")
@@ -164,7 +167,7 @@ Public Class ArcaFacturacionService
         Dim cred = ObtenerCredenciales()
         ' The new number is the last authorized number plus one, e.g. last 41 means 42 is sent as
         ' both CbteDesde and CbteHasta.
-        Dim ultimo = ObtenerUltimoComprobante(solicitud.ComprobanteTipo)
+        Dim ultimo = ObtenerUltimoComprobante(solicitud.ComprobanteTipo, cred)
         Dim nuevoNumero = ultimo + 1
         Dim fechaCbte = DateTime.Today.ToString("yyyyMMdd")
         Dim ivaXml = ""
@@ -240,7 +243,7 @@ Public Class ArcaFacturacionService
 
     Private Function FirmarCms(xml As String) As String
         ' The key is loaded into the machine key store rather than the user's.
-        Dim cert = New Security.Cryptography.X509Certificates.X509Certificate2(_cfg.CertificadoPfx, _cfg.CertificadoPassword, Security.Cryptography.X509Certificates.X509KeyStorageFlags.MachineKeySet Or Security.Cryptography.X509Certificates.X509KeyStorageFlags.Exportable)
+        Using cert = New Security.Cryptography.X509Certificates.X509Certificate2(_cfg.CertificadoPfx, _cfg.CertificadoPassword, Security.Cryptography.X509Certificates.X509KeyStorageFlags.MachineKeySet Or Security.Cryptography.X509Certificates.X509KeyStorageFlags.Exportable)
         If Not cert.HasPrivateKey Then Throw New InvalidOperationException("El certificado no tiene clave privada.")
         Dim contenido = New Security.Cryptography.Pkcs.ContentInfo(System.Text.Encoding.UTF8.GetBytes(xml))
         ' Passing False embeds the signed request inside the CMS instead of producing a detached
@@ -251,6 +254,7 @@ Public Class ArcaFacturacionService
         }
         signed.ComputeSignature(signer)
         Return Convert.ToBase64String(signed.Encode())
+        End Using
     End Function
 
     Private Function EnviarSoap(url As String, soapAction As String, body As String) As String
