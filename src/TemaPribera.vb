@@ -1423,9 +1423,13 @@ Public Module TemaPribera
             End Using
         End Using
 
-        ' An unknown or empty key disposes the bitmap and returns Nothing.
+        ' An unknown or empty key disposes the bitmap and tries the alternative key, if any;
+        ' otherwise it returns Nothing.
         If Not ok Then
             r.Dispose()
+            If Not String.IsNullOrEmpty(iconoAlternativo) AndAlso iconoAlternativo <> clave Then
+                Return IconoBarra(iconoAlternativo, Nothing, cIcono)
+            End If
             Return Nothing
         End If
         Return r
