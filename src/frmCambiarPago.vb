@@ -11,6 +11,8 @@ Public Class frmCambiarPago
     Private _total As Decimal = 0D
     Private _fpActual As String = ""
     Private _domActual As Boolean = False
+    Private _obsActual As String = ""
+    Private _ventaLeida As Boolean = False
     Private ReadOnly cAzulOsc As Color = Color.FromArgb(8, 37, 67)
 
     Private lblActual As Label
@@ -93,11 +95,12 @@ Public Class frmCambiarPago
         Catch : End Try
 
         Try
-            Dim t = BaseDatos.ObtenerTabla("SELECT FormaPago, Total, ISNULL(PagoEnDomicilio,0) AS Dom FROM Ventas WHERE Id=@Id", BaseDatos.Param("@Id", _ventaId))
+            Dim t = BaseDatos.ObtenerTabla("SELECT FormaPago, Total, ISNULL(PagoEnDomicilio,0) AS Dom, Observaciones FROM Ventas WHERE Id=@Id", BaseDatos.Param("@Id", _ventaId))
             If t.Rows.Count > 0 Then
                 _fpActual = Convert.ToString(t.Rows(0)("FormaPago"))
                 _total = If(t.Rows(0)("Total") Is DBNull.Value, 0D, Convert.ToDecimal(t.Rows(0)("Total")))
                 _domActual = Convert.ToInt32(t.Rows(0)("Dom")) = 1
+                _obsActual = Convert.ToString(t.Rows(0)("Observaciones"))
                 lblActual.Text = "Forma de pago actual: " & If(_fpActual = "", "—", _fpActual) & If(_domActual, "   (pendiente en domicilio)", "")
                 chkDomicilio.Checked = _domActual
                 ' Keeps the sale's current method selectable even if it is inactive or no longer
@@ -109,7 +112,10 @@ Public Class frmCambiarPago
                     If String.Equals(Convert.ToString(cboForma.Items(i)), _fpActual, StringComparison.OrdinalIgnoreCase) Then cboForma.SelectedIndex = i : Exit For
                 Next
             End If
-        Catch : End Try
+            _ventaLeida = True
+        Catch ex As Exception
+            MessageBox.Show("No se pudo leer la venta: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
         ' If the sale was not found or nothing matched, "Efectivo" becomes the default, so there
         ' is always a selection.
         If cboForma.SelectedIndex < 0 AndAlso cboForma.Items.Count > 0 Then cboForma.SelectedIndex = 0
@@ -127,13 +133,15 @@ Public Class frmCambiarPago
     End Sub
 
     Private Sub Guardar(sender As Object, e As EventArgs)
-        If cboForma.SelectedItem Is Nothing Then Exit Sub
+        If cboForma.SelectedItem Is Nothing OrElse Not _ventaLeida Then Exit Sub
         Dim nueva As String = Convert.ToString(cboForma.SelectedItem)
         ' Any method whose name contains "corriente" or "cta" puts the whole sale total on
         ' account. Example: "Cta. Cte." with total 1500 stores 1500; "Efectivo" stores 0.
         Dim montoCta As Decimal = If(nueva.ToLowerInvariant().Contains("corriente") OrElse nueva.ToLowerInvariant().Contains("cta"), _total, 0D)
-        ' Observaciones is replaced, not appended. Unchecking writes an empty string.
-        Dim obsDom As String = If(chkDomicilio.Checked, "PAGO EN DOMICILIO (a cobrar en la entrega)", "")
+        ' Observaciones keeps its existing text; only the pay-on-delivery note is added or removed.
+        Dim marcaDom As String = "PAGO EN DOMICILIO (a cobrar en la entrega)"
+        Dim obsBase As String = _obsActual.Replace(marcaDom, "").Trim()
+        Dim obsDom As String = If(chkDomicilio.Checked, If(obsBase = "", marcaDom, obsBase & " " & marcaDom), obsBase)
         Try
             ' The update and the history insert are separate calls. If the insert throws, the sale
             ' is already changed and only the error is shown.
