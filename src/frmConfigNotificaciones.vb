@@ -284,6 +284,10 @@ Public Class frmAvisoPopup
                                       Me.Close()
                                   End Sub
         _cierre.Start()
+        AddHandler Me.FormClosed, Sub()
+                                      _cierre.Stop()
+                                      _cierre.Dispose()
+                                  End Sub
     End Sub
 
     Private Sub Construir(titulo As String, mensaje As String)
