@@ -575,9 +575,9 @@ Public Class frmDevolucion
                 Dim row = dgvItems.Rows(idx)
                 row.Cells("ProdId").Value = Convert.ToInt32(dr("ProductoId"))
                 row.Cells("Producto").Value = Convert.ToString(dr("Descripcion"))
-                ' The sold quantity is stored as a decimal and shown rounded to whole units, and
-                ' it is the upper limit for Devolver.
-                row.Cells("Vendida").Value = Convert.ToInt32(Convert.ToDecimal(dr("Cantidad")))
+                ' The sold quantity is stored as a decimal and shown rounded to whole units. Less
+                ' what was already returned from this sale, it is the upper limit for Devolver.
+                row.Cells("Vendida").Value = Math.Max(0, Convert.ToInt32(Convert.ToDecimal(dr("Cantidad"))) - CantidadYaDevuelta(ventaId, Convert.ToInt32(dr("ProductoId"))))
                 ' Each line starts at 0, so nothing is returned unless the user enters a quantity.
                 row.Cells("Devolver").Value = 0
                 row.Cells("Precio").Value = Convert.ToDecimal(dr("PrecioUnitario"))
@@ -590,6 +590,19 @@ Public Class frmDevolucion
         End Try
         ActualizarTotal()
     End Sub
+
+    ' Cantidad ya devuelta de un producto de una venta (con o sin nota de crédito).
+    Private Function CantidadYaDevuelta(ventaId As Integer, prodId As Integer) As Integer
+        Dim t = BaseDatos.ObtenerTabla(
+            "SELECT ISNULL((SELECT SUM(-d.Cantidad) FROM DetalleVentas d INNER JOIN Ventas v ON v.Id=d.VentaId " &
+            "WHERE ISNULL(v.Estado,'')='Devolución' AND d.ProductoId=@p AND v.Observaciones LIKE @o),0) + " &
+            "ISNULL((SELECT SUM(m.Cantidad) FROM MovimientosStock m WHERE m.VentaId=@v AND m.ProductoId=@p " &
+            "AND m.Tipo='Entrada' AND m.Motivo LIKE 'Devolución sin N. crédito%'),0) AS Dev",
+            BaseDatos.Param("@p", prodId), BaseDatos.Param("@v", ventaId),
+            BaseDatos.Param("@o", "Devolución de la venta N° " & CStr(ventaId) & " ·%"))
+        If t.Rows.Count = 0 OrElse IsDBNull(t.Rows(0)(0)) Then Return 0
+        Return Convert.ToInt32(Convert.ToDecimal(t.Rows(0)(0)))
+    End Function
 
     ' Al editar una cantidad: limitamos a lo vendido y recalculamos subtotal/total.
     Private Sub ItemEditado(sender As Object, e As DataGridViewCellEventArgs)
@@ -860,10 +873,10 @@ Public Class frmDevolucion
                     BaseDatos.EjecutarSQLTx(conn, tx,
                         "IF NOT EXISTS (SELECT 1 FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S) " &
                         "INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico) " &
-                        "SELECT Id,@S,StockActual,StockMinimo,StockCritico FROM Productos WHERE Id=@P",
+                        "SELECT Id,@S,StockActual - ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@P),0),StockMinimo,StockCritico FROM Productos WHERE Id=@P",
                         BaseDatos.Param("@P", prodId), BaseDatos.Param("@S", sucursalId))
-                    ' The statement above creates the branch row from the product's own stock
-                    ' columns when it does not exist yet, so this read and the UPDATE below find a
+                    ' The statement above creates the branch row from the product's stock not yet
+                    ' held in other branch rows when it does not exist yet, so this read and the UPDATE below find a
                     ' row. The read must stay before the UPDATE so that StockAnterior is the
                     ' pre-return figure. For example, stock 5 and returning 2 records Ant 5 and
                     ' Nue 7.
