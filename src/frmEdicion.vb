@@ -775,7 +775,9 @@ Public Class frmEdicion
             Using fmt As New StringFormat()
                 fmt.Alignment = StringAlignment.Center
                 fmt.LineAlignment = StringAlignment.Center
-                g.DrawString("Sin foto", New Font("Segoe UI", 8.0!, FontStyle.Italic), Brushes.Gray, New RectangleF(0, 0, bmp.Width, bmp.Height), fmt)
+                Using fuente As New Font("Segoe UI", 8.0!, FontStyle.Italic)
+                    g.DrawString("Sin foto", fuente, Brushes.Gray, New RectangleF(0, 0, bmp.Width, bmp.Height), fmt)
+                End Using
             End Using
         End Using
         pic.Image = bmp
@@ -795,7 +797,14 @@ Public Class frmEdicion
             ' Validation stops at the first missing field, in _campos order. Seccion and Ayuda
             ' entries have no control and read as DBNull.Value, so they must not be marked
             ' Requerido.
-            If EsCampoRequerido(campo) AndAlso ObtenerValor(campo.Nombre) Is DBNull.Value Then
+            Dim valorCampo As Object
+            Try
+                valorCampo = ObtenerValor(campo.Nombre)
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
+                MessageBox.Show("Valor no válido en: " & campo.Etiqueta, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Return False
+            End Try
+            If EsCampoRequerido(campo) AndAlso valorCampo Is DBNull.Value Then
                 MessageBox.Show("Completá: " & campo.Etiqueta, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return False
             End If
@@ -827,10 +836,10 @@ Public Class frmEdicion
             Dim slotDerecha As Object = 0
             For Each campo In _campos
                 If campo.Tipo = TipoCampo.Seccion Then
-                    If slotDerecha <> 0 Then alto = alto + 38 : slotDerecha = 0
+                    If slotDerecha <> 0 Then slotDerecha = 0
                     alto = alto + 34
                 ElseIf campo.Tipo = TipoCampo.Ayuda Then
-                    If slotDerecha <> 0 Then alto = alto + 38 : slotDerecha = 0
+                    If slotDerecha <> 0 Then slotDerecha = 0
                     alto = alto + 30
                 Else
                     Dim altoControl = 38
@@ -838,7 +847,7 @@ Public Class frmEdicion
                     If campo.Tipo = TipoCampo.Imagen Then altoControl = 150
 
                     If campo.Tipo = TipoCampo.Multilinea OrElse campo.Tipo = TipoCampo.Imagen OrElse campo.OcupaFila Then
-                        If slotDerecha <> 0 Then alto = alto + 38
+                        If slotDerecha <> 0 Then slotDerecha = 0
                         alto = alto + altoControl
                         slotDerecha = 0
                     ElseIf slotDerecha = 0 Then
