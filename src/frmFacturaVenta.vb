@@ -141,8 +141,8 @@ Public Class frmFacturaVenta
         panel.Controls.Add(LabelSeccion("Detalle", 28, 334, 734))
         CrearEncabezadoDetalle(panel, 42, 374)
         ' The header starts at 374 and is 28 tall, so the first row goes at 406. Rows are 28
-        ' apart: twelve rows end at 742, just above the sections at 760, and a thirteenth would
-        ' start at 770.
+        ' apart: twelve rows end at 742, just above the sections at 760. Each further row moves
+        ' everything below the detail down by 28 and makes the panel taller by the same amount.
         Dim y As Object = 406
         ' With no stored lines, one "Venta" row is drawn with quantity 1. Its price and subtotal
         ' are both the sale's Subtotal.
@@ -155,6 +155,8 @@ Public Class frmFacturaVenta
                 y += 28
             Next
         End If
+        Dim desplazamiento As Integer = Math.Max(0, CInt(y) - 742)
+        Dim primerControlPie As Integer = panel.Controls.Count
 
         panel.Controls.Add(LabelSeccion("Totales", 500, 760, 220))
         panel.Controls.Add(LabelTexto("Subtotal", 520, 804, 90, 22, 10.0F, FontStyle.Bold, ContentAlignment.MiddleLeft))
@@ -186,11 +188,14 @@ Public Class frmFacturaVenta
             panel.Controls.Add(LabelTexto("Venta: " & _ventaId.ToString(), 42, 832, 360, 22, 9.0F, FontStyle.Regular, ContentAlignment.MiddleLeft))
         End If
 
-        ' When the cancelled block is shown, it reaches down to 950 (Motivo at 910, 40 tall), so
-        ' the remarks move to 954. Otherwise they go at 910. This condition must stay the same as
-        ' the one that draws the block.
-        panel.Controls.Add(LabelTexto("Observaciones: " & ValorFila(venta, "Observaciones", ""), 42, If(Not _sinArca AndAlso String.Equals(ValorFila(factura, "Estado", ""), "Anulada", StringComparison.OrdinalIgnoreCase), 954, 910), 680, 36, 9.0F, FontStyle.Regular, ContentAlignment.MiddleLeft))
+        ' The cancelled block (Motivo at 910, 40 tall) and the TOTAL row (922, 28 tall) both reach
+        ' down to 950, so the remarks go at 954.
+        panel.Controls.Add(LabelTexto("Observaciones: " & ValorFila(venta, "Observaciones", ""), 42, 954, 680, 36, 9.0F, FontStyle.Regular, ContentAlignment.MiddleLeft))
         panel.Controls.Add(LabelTexto("Documento generado desde JalnoLin.", 28, 994, 734, 20, 8.0F, FontStyle.Italic, ContentAlignment.MiddleCenter))
+        For i As Integer = primerControlPie To panel.Controls.Count - 1
+            panel.Controls(i).Top += desplazamiento
+        Next
+        panel.Height += desplazamiento
         Return panel
     End Function
 
