@@ -216,10 +216,9 @@ Public Class frmFraccionamiento
                                               ' 15 / 0.4 gives 37 per bag, times nBol.
                                               Dim porBolsa As Integer = If(nFrac.Value > 0, CInt(Math.Floor(nPeso.Value / nFrac.Value)), 0)
                                               Dim totalUnid As Integer = porBolsa * CInt(nBol.Value)
-                                              ' CInt rounds a fractional StockActual to the
-                                              ' nearest integer, with halves going to the even
-                                              ' one. The OK handler at 232 uses the same rounding.
-                                              Dim stockBol As Integer = If(it Is Nothing, 0, CInt(dec(it("StockActual"))))
+                                              ' A fractional StockActual is rounded down, as the
+                                              ' OK handler does.
+                                              Dim stockBol As Integer = If(it Is Nothing, 0, CInt(Math.Floor(dec(it("StockActual")))))
                                               ' Clamped for display only. The OK handler rejects
                                               ' asking for more bags than stock.
                                               Dim quedan As Integer = Math.Max(0, stockBol - CInt(nBol.Value))
@@ -259,7 +258,7 @@ Public Class frmFraccionamiento
                                       Dim it = getItem()
                                       If it Is Nothing Then Exit Sub
                                       Dim bolsasElegidas As Integer = CInt(nBol.Value)
-                                      Dim stockBol As Integer = CInt(dec(it("StockActual")))
+                                      Dim stockBol As Integer = CInt(Math.Floor(dec(it("StockActual"))))
                                       If bolsasElegidas > stockBol Then MessageBox.Show("No tenés tantas bolsas. Stock actual: " & stockBol & ".", "Fraccionar", MessageBoxButtons.OK, MessageBoxIcon.Warning) : Exit Sub
                                       If nFrac.Value <= 0 OrElse nPeso.Value <= 0 Then MessageBox.Show("Revisá el peso y la fracción.", "Fraccionar", MessageBoxButtons.OK, MessageBoxIcon.Information) : Exit Sub
                                       If nPrecio.Value <= 0 Then MessageBox.Show("Poné el precio de venta.", "Fraccionar", MessageBoxButtons.OK, MessageBoxIcon.Information) : Exit Sub
