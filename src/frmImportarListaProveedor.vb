@@ -823,7 +823,8 @@ Public Class frmImportarListaProveedor
         Dim codigoOtro As String = Texto(Celda(row, 0), "")
         Dim descripcion As String = Texto(Celda(row, 1), "")
         Dim unidadRaw As String = Texto(Celda(row, 2), "")
-        Dim peso As Decimal = Numero(unidadRaw)
+        Dim peso As Decimal = Numero(Celda(row, 2))
+        If Regex.IsMatch(unidadRaw, "\d\s*(?:g|gr|grs|gramos)\b", RegexOptions.IgnoreCase) Then peso /= 1000D
         Dim costo As Decimal = Numero(Celda(row, 3))
         Dim venta As Decimal = Numero(Celda(row, 7))
         If codigoOtro = "" AndAlso descripcion <> "" AndAlso costo <= 0 Then
@@ -893,8 +894,8 @@ Public Class frmImportarListaProveedor
         Dim pesoGenerico As Decimal = 0D
         Dim stockGenerico As Integer = 0
 
-        If col0 <> "" AndAlso col1 <> "" AndAlso Numero(col1) > 0 AndAlso col2Numero > 0 Then
-            pesoGenerico = Numero(col1)
+        If col0 <> "" AndAlso col1 <> "" AndAlso Numero(Celda(row, 1)) > 0 AndAlso col2Numero > 0 Then
+            pesoGenerico = Numero(Celda(row, 1))
             col1 = col0
             col0 = ""
         End If
@@ -928,7 +929,7 @@ Public Class frmImportarListaProveedor
     End Function
 
     ''' <summary>
-    ''' A code match is preferred over a supplier-plus-description match. The description is built
+    ''' Only this supplier's products are matched, and a code match is preferred over a description match. The description is built
     ''' with DescripcionConRaza exactly as AplicarClick saves it, so re-importing the same list
     ''' finds the same product.
     ''' </summary>
@@ -937,7 +938,7 @@ Public Class frmImportarListaProveedor
         Dim descripcionBuscada As Object = DescripcionConRaza(item.Descripcion, item.Raza)
         Dim dt = BaseDatos.ObtenerTabla(
             "SELECT TOP 1 Id FROM Productos " &
-            "WHERE Codigo=@Codigo OR (ProveedorId=@ProveedorId AND Descripcion=@Descripcion) " &
+            "WHERE ProveedorId=@ProveedorId AND (Codigo=@Codigo OR Descripcion=@Descripcion) " &
             "ORDER BY CASE WHEN Codigo=@Codigo THEN 0 ELSE 1 END",
             BaseDatos.Param("@Codigo", item.Codigo),
             BaseDatos.Param("@ProveedorId", proveedorId),
