@@ -673,8 +673,8 @@ Public Class frmIngresoMercaderia
         Dim total As Decimal = 0D, totalBien As Decimal = 0D
         For Each row As DataGridViewRow In dgv.Rows
             If row.IsNewRow Then Continue For
-            total += LeerDec(row, "Total")
-            totalBien += LeerDec(row, "TotalBien")
+            total += LeerDecSigned(row, "Total")
+            totalBien += LeerDecSigned(row, "TotalBien")
         Next
         lblTotal.Text = "TOTAL COMPRA: $ " & total.ToString("N2")
         lblTotalBien.Text = "Total bien: $ " & totalBien.ToString("N2")
@@ -751,8 +751,8 @@ Public Class frmIngresoMercaderia
             ' Rows whose quantity rounds to 0 are left out of the header totals. They are still
             ' processed below, so their cost and prices are updated.
             If CInt(LeerDecSigned(r, "Cantidad")) = 0 Then Continue For
-            totApagar += LeerDec(r, "Total")
-            totBienApagar += LeerDec(r, "TotalBien")
+            totApagar += LeerDecSigned(r, "Total")
+            totBienApagar += LeerDecSigned(r, "TotalBien")
         Next
         Dim nroFact As String = txtNroFactura.Text.Trim()
         Dim fechaFact As Date = dtpFechaFactura.Value.Date
@@ -784,8 +784,8 @@ Public Class frmIngresoMercaderia
                     Dim costoBien As Decimal = LeerDec(row, "CostoBien")
                     Dim reventaNew As Decimal = LeerDec(row, "Reventa")       ' precio de reventa calculado (sucursal Reventa)
                     Dim pv As Decimal = LeerDec(row, "PrecioVenta")           ' P. Venta calculado (sucursal de venta)
-                    Dim totE As Decimal = LeerDec(row, "Total")
-                    Dim totB As Decimal = LeerDec(row, "TotalBien")
+                    Dim totE As Decimal = LeerDecSigned(row, "Total")
+                    Dim totB As Decimal = LeerDecSigned(row, "TotalBien")
                     Dim provPct As Decimal = LeerDecSigned(row, "ProvPct")
                     Dim formula As String = Convert.ToString(row.Cells("Formula").Value)
                     Dim descProd As String = Convert.ToString(row.Cells("Producto").Value)
@@ -804,7 +804,7 @@ Public Class frmIngresoMercaderia
                         ' Branch prices are recomputed only where the branch has a non-zero
                         ' percentage; branch prices with a zero percentage keep their value.
                         BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE ServicioPrecioSucursal SET PrecioVenta=ROUND(@C*(1+Porcentaje/100.0),2) WHERE ServicioId=@S AND Porcentaje<>0", BaseDatos.Param("@C", costo), BaseDatos.Param("@S", svId))
-                        If cant <> 0 Then BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE Servicios SET StockActual=ISNULL(StockActual,0)+@Cant WHERE Id=@S", BaseDatos.Param("@Cant", cant), BaseDatos.Param("@S", svId))
+                        If cant <> 0 AndAlso Not soloPrecios Then BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE Servicios SET StockActual=ISNULL(StockActual,0)+@Cant WHERE Id=@S", BaseDatos.Param("@Cant", cant), BaseDatos.Param("@S", svId))
                         If Not soloPrecios Then
                             If cant <> 0 Then
                                 BaseDatos.EjecutarSQLTx(conn, tx, "INSERT INTO MovimientosServicio (ServicioId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId,IngresoId,CostoUnitario,Fecha) VALUES (@S,'Entrada',@Cant,@Ant,@Nue,'Ingreso mercadería',@U,@I,@Costo,GETDATE())",
@@ -850,7 +850,7 @@ Public Class frmIngresoMercaderia
                         BaseDatos.Param("@PV", pv), BaseDatos.Param("@P", prodId), BaseDatos.Param("@S", sucId))
 
                     ' 4) Stock: se suma en la sucursal donde vive el stock global del producto.
-                    If cant <> 0 Then BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE ProductoStockSucursal SET StockActual=StockActual+@Cant, FechaActualizacion=GETDATE() WHERE ProductoId=@P AND SucursalId=@S", BaseDatos.Param("@Cant", cant), BaseDatos.Param("@P", prodId), BaseDatos.Param("@S", sucCentral))
+                    If cant <> 0 AndAlso Not soloPrecios Then BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE ProductoStockSucursal SET StockActual=StockActual+@Cant, FechaActualizacion=GETDATE() WHERE ProductoId=@P AND SucursalId=@S", BaseDatos.Param("@Cant", cant), BaseDatos.Param("@P", prodId), BaseDatos.Param("@S", sucCentral))
 
                     ' 5) Stock global = suma de las sucursales; precio efectivo = P. Venta.
                     BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE Productos SET StockActual = ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@P), 0), PrecioEfectivo=@PV WHERE Id=@P",
@@ -960,6 +960,7 @@ Public Class frmIngresoMercaderia
             ' and the header is drawn again there.
             If y + alto > m.Bottom Then
                 e.HasMorePages = True
+                fTitulo.Dispose() : fCuerpo.Dispose() : fCabezal.Dispose() : fillH.Dispose() : pen.Dispose()
                 Return
             End If
             x = m.Left
@@ -977,9 +978,12 @@ Public Class frmIngresoMercaderia
         y += 10
         ' Runs only after the last row, so the total appears on the final page only.
         If lblTotal IsNot Nothing Then
-            e.Graphics.DrawString(lblTotal.Text, New Font("Segoe UI", 12, FontStyle.Bold), Brushes.Black, m.Right - 280, y)
+            Using fTotal As New Font("Segoe UI", 12, FontStyle.Bold)
+                e.Graphics.DrawString(lblTotal.Text, fTotal, Brushes.Black, m.Right - 280, y)
+            End Using
         End If
         e.HasMorePages = False
+        fTitulo.Dispose() : fCuerpo.Dispose() : fCabezal.Dispose() : fillH.Dispose() : pen.Dispose()
     End Sub
 
 End Class
