@@ -1009,8 +1009,12 @@ Public Class frmListaPrecios
             If dlg.ShowDialog(Me) = DialogResult.OK Then
                 For Each kvp As KeyValuePair(Of String, TextBox) In campos : cfg(kvp.Key) = kvp.Value.Text.Trim() : Next
                 cfg("Pass") = campos("Pass").Text
-                GuardarCfgMail(cfg)
-                MessageBox.Show("Configuración de email guardada.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Try
+                    GuardarCfgMail(cfg)
+                    MessageBox.Show("Configuración de email guardada.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Catch ex As Exception
+                    MessageBox.Show("No se pudo guardar la configuración de email: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                End Try
             End If
         End Using
     End Sub
