@@ -44,6 +44,7 @@ Public Class frmLogin
         lblTitulo.TextAlign = ContentAlignment.MiddleLeft
         AddHandler lblTitulo.MouseDown, AddressOf ArrastreDown
         AddHandler lblTitulo.MouseMove, AddressOf ArrastreMove
+        AddHandler lblTitulo.MouseUp, Sub() _drag = False
 
         lblSubtitulo.Text = "Sistema para pet shops, baños y veterinarias"
         lblSubtitulo.ForeColor = Color.FromArgb(223, 240, 250)
@@ -250,7 +251,7 @@ Public Class frmLogin
     Private _drag As Boolean
     Private _off As Point
     Private Sub ArrastreDown(sender As Object, e As MouseEventArgs)
-        If e.Button = MouseButtons.Left Then _drag = True : _off = e.Location
+        If e.Button = MouseButtons.Left Then _drag = True : _off = New Point(Cursor.Position.X - Me.Left, Cursor.Position.Y - Me.Top)
     End Sub
     Private Sub ArrastreMove(sender As Object, e As MouseEventArgs)
         If _drag Then Me.Location = New Point(Cursor.Position.X - _off.X, Cursor.Position.Y - _off.Y)
