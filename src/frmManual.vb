@@ -1309,7 +1309,7 @@ Partial Public Class frmManual
     Private Sub ImprimirPagina(sender As Object, e As PrintPageEventArgs)
         ' The print font is independent of the screen fonts. Changing its size changes how many
         ' characters fit on each page, not how the chapter looks in the window.
-        Dim fuenteP As New Font("Segoe UI", 9.5)
+        Using fuenteP As New Font("Segoe UI", 9.5)
         ' Points scaled to 1/100 inch: the same page, but Mono's printer puts text drawn in Display units out of place.
         e.Graphics.PageUnit = GraphicsUnit.Point : e.Graphics.ScaleTransform(0.72F, 0.72F)
         Dim chars, usedLines As Integer
@@ -1330,6 +1330,7 @@ Partial Public Class frmManual
         ' Asks for another page while unprinted text remains. The PrintPage handler then runs
         ' again and resumes from printIndex.
         e.HasMorePages = printIndex < txtManual.Text.Length
+        End Using
     End Sub
 
 End Class
