@@ -227,13 +227,13 @@ Public Class frmMoverStock
     ' sucursal (caso de productos cargados sin stock), se crea con el mismo
     ' umbral global del producto.
     Private Sub AsegurarFila(productoId As Integer, sucursalId As Object)
-        ' Only creates the row when it is missing, seeding it with the product's global
-        ' StockActual and thresholds; existing branch rows are left untouched. If no product has
-        ' that Id, nothing is inserted.
+        ' Only creates the row when it is missing, seeding it with the part of the product's global
+        ' StockActual not already held by other branches, and its thresholds; existing branch rows
+        ' are left untouched. If no product has that Id, nothing is inserted.
         BaseDatos.EjecutarSQL(
             "IF NOT EXISTS (SELECT 1 FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S) " &
             "INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico) " &
-            "SELECT Id,@S,StockActual,StockMinimo,StockCritico FROM Productos WHERE Id=@P",
+            "SELECT Id,@S,StockActual-ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@P),0),StockMinimo,StockCritico FROM Productos WHERE Id=@P",
             BaseDatos.Param("@P", productoId), BaseDatos.Param("@S", sucursalId))
     End Sub
 
