@@ -76,8 +76,9 @@ Public Class frmPermisosRol
 
         ' Usuarios que usan este rol
         Dim usuarios As New List(Of String)()
-        ' If the query fails, the list stays empty, so the label shows the "no active user"
-        ' warning.
+        Dim errorUsuarios As String = Nothing
+        ' If the query fails, the error message is kept so the label can report it instead of the
+        ' "no active user" warning.
         Try
             ' Role matching ignores case and surrounding spaces on both sides, and only active
             ' users are listed.
@@ -92,14 +93,18 @@ Public Class frmPermisosRol
                 If nom = "" Then nom = Convert.ToString(r("Usuario")).Trim()
                 usuarios.Add(nom)
             Next
-        Catch
+        Catch ex As Exception
+            errorUsuarios = ex.Message
         End Try
         Dim lblUsers As New Label() With {
             .Dock = DockStyle.Top, .Height = 24, .Padding = New Padding(16, 2, 0, 0),
             .AutoEllipsis = True, .Font = New Font("Segoe UI Semibold", 9)}
         ' With no users found, the label turns red. Otherwise it is green and lists every name,
         ' truncated with an ellipsis when it doesn't fit.
-        If usuarios.Count = 0 Then
+        If errorUsuarios IsNot Nothing Then
+            lblUsers.Text = "No se pudieron leer los usuarios de este rol: " & errorUsuarios
+            lblUsers.ForeColor = Color.FromArgb(100, 116, 139)
+        ElseIf usuarios.Count = 0 Then
             lblUsers.Text = "⚠ Ningún usuario activo tiene este rol. Revisá en Usuarios qué rol tiene asignado cada uno."
             lblUsers.ForeColor = Color.FromArgb(185, 28, 28)
         Else
