@@ -297,7 +297,10 @@ Partial Public Class frmPrincipal
             ' The band grows to fit the measured summary plus 12 px, but never below 28 px or
             ' above a quarter of the dialog's client height. For example, with a 560 px client
             ' area the cap is 140 px, and a 20 px text gives a 32 px band.
-            Dim altoTxt As Integer = CInt(Math.Ceiling(lblRes.CreateGraphics().MeasureString(resumen, lblRes.Font).Height)) + 12
+            Dim altoTxt As Integer
+            Using g As Graphics = lblRes.CreateGraphics()
+                altoTxt = CInt(Math.Ceiling(g.MeasureString(resumen, lblRes.Font).Height)) + 12
+            End Using
             banda.Height = Math.Max(28, Math.Min(altoTxt, Math.Max(28, dlg.ClientSize.Height \ 4)))
             ResumenAjustado = True
         End Sub
@@ -332,6 +335,7 @@ Partial Public Class frmPrincipal
         dlg.Controls.Add(cuerpo)
         dlg.Controls.Add(head)
         dlg.ShowDialog(Me)
+        dlg.Dispose()
     End Sub
 
     ' Arma el filtro (fecha, cliente y forma de pago) y los parámetros de una
