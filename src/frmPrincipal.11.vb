@@ -102,9 +102,11 @@ Partial Public Class frmPrincipal
                     "ISNULL(u.Nombre,'') AS Usuario " &
                     "FROM Gastos g " &
                     "LEFT JOIN Usuarios u ON u.Id=g.UsuarioId" & fG & " ORDER BY g.Fecha", pG.ToArray())
-            Catch
-                ' If expenses fail to load, the window still opens with sales only; unlike the
-                ' sales query, no message is shown.
+            Catch ex As Exception
+                ' If expenses fail to load, the window still opens with sales only, after a
+                ' message is shown.
+                MessageBox.Show("No se pudieron cargar los gastos:" & vbCrLf & ex.Message, "Detalle",
+                                MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 dtG = Nothing
             End Try
         End If
@@ -278,7 +280,11 @@ Partial Public Class frmPrincipal
         ' Added last so the header band docks to the top first and the content panel fills the
         ' rest.
         frm.Controls.Add(franja)
-        frm.ShowDialog(Me)
+        Try
+            frm.ShowDialog(Me)
+        Finally
+            frm.Dispose()
+        End Try
     End Sub
 
     ' Doble clic en una venta del detalle: VerDetalleVenta abre su propia ventana, así que frm
