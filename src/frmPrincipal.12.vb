@@ -141,7 +141,8 @@ Partial Public Class frmPrincipal
                 End If
             Next
             lblMovimientos.Text = tEventos.Rows.Count.ToString() & " ventas     ·     Total: $ " & totalVentas.ToString("N2") & "    "
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudieron cargar las ventas: " & ex.Message, titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
         ' Doble clic sobre una venta: muestra el detalle de la venta.
@@ -243,7 +244,8 @@ Partial Public Class frmPrincipal
             ' subtracted. For example, cash sales of 1,500.00 and cash expenses of 300.00 give
             ' TOTAL EFECTIVO 1,200.00, whatever the Buzón total is.
             lblRetirosTotal.Text = "Gastos: $ " & totalGastos.ToString("N2") & "     ·     Buzón: $ " & totalBuzon.ToString("N2") & "     ·     TOTAL EFECTIVO: $ " & (totalEfectivo - retiroEfectivo).ToString("N2") & "    "
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudieron cargar los gastos: " & ex.Message, titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
         ' Same order as the sales panel: grid first, then footer and label, so the grid fills what
@@ -260,6 +262,7 @@ Partial Public Class frmPrincipal
         ventana.Controls.Add(panelTitulo)
         ' Modal: the call returns only after the window is closed.
         ventana.ShowDialog(Me)
+        ventana.Dispose()
     End Sub
 
     ''' <summary>Muestra los ítems de una venta en una ventana de detalle.</summary>
@@ -287,7 +290,9 @@ Partial Public Class frmPrincipal
                 sucursal = Convert.ToString(rCli("Sucursal"))
                 total = If(IsDBNull(rCli("Total")), 0D, Convert.ToDecimal(rCli("Total")))
             End If
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudo cargar la venta: " & ex.Message, "Detalle de venta", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return
         End Try
 
         Dim formaVenta As New Form With {
@@ -365,8 +370,8 @@ Partial Public Class frmPrincipal
         Catch ex As Exception
             MessageBox.Show("No se pudo cargar el detalle: " & ex.Message, "Detalle de venta", MessageBoxButtons.OK, MessageBoxIcon.Error)
             ' If the items cannot be loaded, no window is shown at all. Failures in the header
-            ' query above are ignored, and the window still opens with empty text and a total of
-            ' 0.
+            ' query above also stop before the window is created.
+            formaVenta.Dispose()
             Return
         End Try
 
@@ -401,6 +406,7 @@ Partial Public Class frmPrincipal
         formaVenta.Controls.Add(panelInfo)
         ' Modal: the call returns only when the detail window is closed.
         formaVenta.ShowDialog(Me)
+        formaVenta.Dispose()
     End Sub
 
     ''' <summary>Muestra los datos de un pago de cuenta corriente.</summary>
