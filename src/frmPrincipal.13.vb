@@ -281,11 +281,11 @@ Partial Public Class frmPrincipal
 
     Private Function CrearBadgeVX() As Bitmap
         Dim bmp As New Bitmap(62, 88)
-        Using g As Object = Graphics.FromImage(bmp)
+        Using g As Graphics = Graphics.FromImage(bmp)
             g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
             g.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
             g.Clear(Color.FromArgb(29, 158, 117))
-            Using fuente As Object = New Font("Segoe UI Black", 18.0F, FontStyle.Bold)
+            Using fuente As Font = New Font("Segoe UI Black", 18.0F, FontStyle.Bold)
                 Dim formato As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
                 g.DrawString("VX", fuente, Brushes.White, New RectangleF(0.0F, 0.0F, 62.0F, 88.0F), formato)
             End Using
@@ -298,7 +298,7 @@ Partial Public Class frmPrincipal
         If bytes Is Nothing OrElse bytes.Length = 0 Then Return Nothing
         Try
             Using ms As New MemoryStream(bytes)
-                Using img As Object = Image.FromStream(ms)
+                Using img As Image = Image.FromStream(ms)
                     ' The image is copied into a new Bitmap because Image.FromStream needs its
                     ' stream open for the image's lifetime, and this stream closes here.
                     Return New Bitmap(CType(img, Image))
