@@ -11,7 +11,7 @@ Partial Public Class frmPrincipal
         Dim calendario = calendariosAgenda(nombre)
         ' Layout is suspended while 49 controls are replaced, so it runs once at ResumeLayout.
         calendario.SuspendLayout()
-        calendario.Controls.Clear()
+        VaciarControles(calendario)
         If lblMesAgenda.ContainsKey(nombre) Then lblMesAgenda(nombre).Text = fechaCalendarioAgenda.ToString("MMMM yyyy", CultureInfo.GetCultureInfo("es-AR")).ToUpperInvariant()
         Dim dias = {"Lunes", "Martes", "Miércoles", "Jueves", "Viernes", "Sábado", "Domingo"}
         For indice As Integer = 0 To 6
@@ -26,6 +26,24 @@ Partial Public Class frmPrincipal
             calendario.Controls.Add(CrearDiaCalendarioAgenda(inicio.AddDays(indice), datos, nombre), indice Mod 7, 1 + (indice \ 7))
         Next
         calendario.ResumeLayout()
+    End Sub
+
+    Private Shared Sub VaciarControles(contenedor As Control)
+        Dim fuentes As New List(Of Font)()
+        ReunirFuentes(contenedor, fuentes)
+        Dim anteriores(contenedor.Controls.Count - 1) As Control
+        contenedor.Controls.CopyTo(anteriores, 0)
+        contenedor.Controls.Clear()
+        For Each anterior As Control In anteriores : anterior.Dispose() : Next
+        For Each fuente As Font In fuentes : fuente.Dispose() : Next
+    End Sub
+
+    Private Shared Sub ReunirFuentes(contenedor As Control, fuentes As List(Of Font))
+        For Each hijo As Control In contenedor.Controls
+            ' An inherited font is the parent's own instance and is not collected.
+            If hijo.Font IsNot contenedor.Font Then fuentes.Add(hijo.Font)
+            ReunirFuentes(hijo, fuentes)
+        Next
     End Sub
 
     Private Function CrearDiaCalendarioAgenda(fechaDia As Date, datos As DataTable, nombre As String) As Control
@@ -72,7 +90,7 @@ Partial Public Class frmPrincipal
         ' es-AR day names are lowercase, so only the first letter is raised. The title is updated
         ' only when panel.Tag holds a Label.
         If etiquetaDia IsNot Nothing Then Dim texto = fechaDia.ToString("dddd d 'de' MMMM", CultureInfo.GetCultureInfo("es-AR")) : texto = Char.ToUpperInvariant(texto(0)) & texto.Substring(1) : etiquetaDia.Text = "  " & texto
-        panel.Controls.Clear()
+        VaciarControles(panel)
         Dim boton As New Button() With {.Text = "+ Nuevo turno", .Dock = DockStyle.Top, .Height = 34, .BackColor = Color.FromArgb(0, 120, 190), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 8.5F), .Margin = New Padding(0, 0, 0, 8)}
         boton.FlatAppearance.BorderSize = 0
         AddHandler boton.Click, Sub()
