@@ -130,6 +130,7 @@ Partial Public Class frmPrincipal
         win.Controls.Add(filtros)
         win.Controls.Add(header)
         win.ShowDialog(Me)
+        win.Dispose()
     End Sub
 
     ''' <summary>
