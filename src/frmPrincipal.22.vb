@@ -264,9 +264,10 @@ Partial Public Class frmPrincipal
                 "SELECT ISNULL((SELECT SUM(ISNULL(MontoCtaCte,0)) FROM Ventas WHERE ClienteId=@id AND ISNULL(Estado,'')<>'Anulada'),0)" &
                 " - ISNULL((SELECT SUM(Monto) FROM PagosCuentaCorriente WHERE ClienteId=@id),0)", New SQLiteParameter("@id", clienteId))
             If v IsNot Nothing AndAlso Not IsDBNull(v) Then Return Convert.ToDecimal(v)
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudo calcular el saldo del cliente: " & ex.Message, "Cuenta corriente", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
-        ' A failed query also returns 0, which looks the same as a settled account.
+        ' A failed query also returns 0, after the error has been shown.
         Return 0D
     End Function
 
