@@ -327,7 +327,17 @@ Partial Public Class frmPrincipal
         win.Controls.Add(pie)
         win.Controls.Add(top)
         ' Passing Me as owner makes the window modal to this form and lets CenterParent place it.
-        win.ShowDialog(Me)
+        Try
+            win.ShowDialog(Me)
+        Finally
+            Dim fTop = top.Controls(0).Font
+            Dim fTot = lblTot.Font
+            Dim dtDet = TryCast(grilla.DataSource, DataTable)
+            win.Dispose()
+            If dtDet IsNot Nothing Then dtDet.Dispose()
+            fTop.Dispose()
+            fTot.Dispose()
+        End Try
     End Sub
 
     Private Sub IrAMascotasDeCliente(nombreTab As String)
