@@ -14,8 +14,7 @@ Partial Public Class frmPrincipal
         Dim descs As New List(Of String)
         Dim ignorado As New List(Of String)
         Dim proveedores As New List(Of String)
-        ' If the query fails, the empty Catch leaves the lists empty, and the user sees the "no
-        ' products" message instead of an error.
+        ' If the query fails, the error is shown to the user and the dialog is not opened.
         Try
             Dim t = BaseDatos.ObtenerTabla(
                 "SELECT p.Descripcion, ISNULL(pr.Nombre,'(sin proveedor)') AS Proveedor " &
@@ -31,7 +30,9 @@ Partial Public Class frmPrincipal
                     If Not proveedores.Contains(prov) Then proveedores.Add(prov)
                 End If
             Next
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudieron cargar los productos:" & vbCrLf & ex.Message, "Buscar producto", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return ""
         End Try
 
         If descs.Count = 0 Then
