@@ -187,7 +187,7 @@ Partial Public Class frmPrincipal
                       "LEFT JOIN DetalleVentas d ON d.VentaId=v.Id " & joinSubtotalesSql &
                       "WHERE v.Estado<>'Anulada'" & f & fProd &
                       " GROUP BY cl.Apellido, cl.Nombre, v.ClienteManual" &
-                      " ORDER BY SUM(" & aporteLinea & ") DESC"
+                      " ORDER BY SUM(" & aporte & ") DESC"
             Case "FormaPago"
                 Dim fG As String = ""
                 ' Expenses are filtered only by date and payment method. The client, branch and
