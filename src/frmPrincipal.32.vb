@@ -252,6 +252,10 @@ Partial Public Class frmPrincipal
             frm.ShowDialog(Me)
         Finally
             frm.Dispose()
+            fEtiqueta.Dispose()
+            fSeccion.Dispose()
+            fTexto.Dispose()
+            txt.Font.Dispose()
         End Try
     End Sub
 
