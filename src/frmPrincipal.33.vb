@@ -276,12 +276,13 @@ Partial Public Class frmPrincipal
     ' RichTextBox y secciones de títulos en negrita seguidas de los renglones con viñeta.
     Private Sub MostrarExplicacion(tituloVentana As String, titulo As String, secciones As List(Of KeyValuePair(Of String, List(Of String))))
 
+        Dim fBase As New Font("Segoe UI", 10.5F)
         Dim txt As New RichTextBox() With {
             .Dock = DockStyle.Fill,
             .ReadOnly = True,
             .BorderStyle = BorderStyle.None,
             .BackColor = Color.White,
-            .Font = New Font("Segoe UI", 10.5F),
+            .Font = fBase,
             .DetectUrls = False
         }
 
@@ -358,6 +359,10 @@ Partial Public Class frmPrincipal
 
             modal.ShowDialog(Me)
         End Using
+        fBase.Dispose()
+        fTitulo.Dispose()
+        fSeccion.Dispose()
+        fCuerpo.Dispose()
     End Sub
 
 End Class
