@@ -85,7 +85,9 @@ Partial Public Class frmPrincipal
         ' colS takes whatever is left, so the four columns always add up to w. Example with w=650:
         ' 338, 91, 110 (CInt rounds 110.5 to even) and 111.
         Dim colD = CInt(w * 0.52), colC = CInt(w * 0.14), colP = CInt(w * 0.17), colS = w - colD - colC - colP
-        g.FillRectangle(New SolidBrush(Color.FromArgb(230, 238, 245)), x, y, w, 26)
+        Using fondo As New SolidBrush(Color.FromArgb(230, 238, 245))
+            g.FillRectangle(fondo, x, y, w, 26)
+        End Using
         DibujarCelda(g, "Descripción", fChico, x, y, colD, 26, ln)
         DibujarCelda(g, "Cant.", fChico, x + colD, y, colC, 26, ln)
         DibujarCelda(g, "Precio", fChico, x + colD + colC, y, colP, 26, ln)
@@ -125,6 +127,8 @@ Partial Public Class frmPrincipal
         g.DrawString("Documento generado desde JalnoLin.", fTexto, Brushes.Gray, x, area.Bottom - 24)
         ' The whole invoice is always printed on this single page.
         e.HasMorePages = False
+        fTitulo.Dispose() : fTexto.Dispose() : fChico.Dispose() : fBody.Dispose() : fTotal.Dispose()
+        ln.Dispose() : brush.Dispose()
     End Sub
 
 End Class
