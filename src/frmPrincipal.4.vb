@@ -101,7 +101,7 @@ Partial Public Class frmPrincipal
         ' scrollbar when the window is shorter than the content.
         Dim layout As New TableLayoutPanel() With {
             .Dock = DockStyle.Top,
-            .Height = 700,
+            .Height = 716,
             .ColumnCount = 1,
             .RowCount = 4,
             .BackColor = colorFondo,
