@@ -132,6 +132,8 @@ Partial Public Class frmPrincipal
                         BaseDatos.Param("@Id", id))
                     BaseDatos.EjecutarSQL("UPDATE DetalleVentas SET ProveedorId=NULL WHERE ProveedorId=@Id",
                         BaseDatos.Param("@Id", id))
+                    BaseDatos.EjecutarSQL("UPDATE Productos SET ProveedorId=NULL WHERE ProveedorId=@Id",
+                        BaseDatos.Param("@Id", id))
                     BaseDatos.EjecutarSQL("DELETE FROM Proveedores WHERE Id=@Id",
                         BaseDatos.Param("@Id", id))
                 End If
