@@ -184,10 +184,22 @@ Partial Public Class frmPrincipal
         End Sub
 
         Friend Sub DgvGrupos_SelectionChanged(sender As Object, e As EventArgs)
-            ' The handler fires after the grid has already moved, so the confirmation's result
-            ' does not stop the switch.
+            ' The handler fires after the grid has already moved, so a False confirmation moves
+            ' the grid back to the previous group and keeps its pending ticks.
             If Not ventana.estado.recargandoGrupos AndAlso grupoSeleccionadoId.Invoke() <> ventana.estado.grupoSelId Then
-                confirmarSalida.Invoke()
+                If Not confirmarSalida.Invoke() Then
+                    dgvGrupos.BeginInvoke(New Action(Sub()
+                                                         ventana.estado.recargandoGrupos = True
+                                                         For Each fila As DataGridViewRow In dgvGrupos.Rows
+                                                             If Convert.ToInt32(fila.Cells("Id").Value) = ventana.estado.grupoSelId Then
+                                                                 dgvGrupos.CurrentCell = fila.Cells("Grupo")
+                                                                 Exit For
+                                                             End If
+                                                         Next
+                                                         ventana.estado.recargandoGrupos = False
+                                                     End Sub))
+                    Exit Sub
+                End If
                 recargarClientes.Invoke()
                 cambiarGrupo.Invoke()
             End If
@@ -535,6 +547,7 @@ Partial Public Class frmPrincipal
 #Region "Búsqueda de productos"
 
     Friend NotInheritable Class BusquedaProductos
+        Private Shared ReadOnly fuenteSinStock As New Font("Segoe UI Semibold", 9)
         Public cmbCampos As ComboBox
         Public dgvResultados As DataGridView
         Public txtBuscar As TextBox
@@ -599,7 +612,7 @@ Partial Public Class frmPrincipal
                     If stock = 0 Then
                         fila.Cells("Stock").Style.BackColor = Color.FromArgb(255, 228, 228)
                         fila.Cells("Stock").Style.ForeColor = Color.FromArgb(185, 28, 28)
-                        fila.Cells("Stock").Style.Font = New Font("Segoe UI Semibold", 9)
+                        fila.Cells("Stock").Style.Font = fuenteSinStock
                     ElseIf stock <= 3 Then
                         fila.Cells("Stock").Style.BackColor = Color.FromArgb(255, 247, 205)
                         fila.Cells("Stock").Style.ForeColor = Color.FromArgb(120, 88, 0)
