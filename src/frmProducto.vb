@@ -742,7 +742,9 @@ Public Class frmProducto
                 Using imgOriginal = Image.FromFile(dlg.FileName)
                     Using imgRedim = RedimensionarImagen(imgOriginal, 720, 540)
                         ' A copy is shown because imgRedim is disposed when its Using ends.
+                        Dim imgAnterior = picFoto.Image
                         picFoto.Image = New Bitmap(imgRedim)
+                        If imgAnterior IsNot Nothing Then imgAnterior.Dispose()
                         Using ms As New MemoryStream()
                             imgRedim.Save(ms, ImageFormat.Png)
                             ' _fotoBytes is assigned only after PNG encoding succeeds. A failure
@@ -760,7 +762,9 @@ Public Class frmProducto
     Private Sub QuitarFotoClick(sender As Object, e As EventArgs)
         ' With no bytes, the photo is saved as NULL.
         _fotoBytes = Nothing
+        Dim imgAnterior = picFoto.Image
         picFoto.Image = Nothing
+        If imgAnterior IsNot Nothing Then imgAnterior.Dispose()
         MostrarPlaceholder()
     End Sub
 
