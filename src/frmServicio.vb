@@ -263,6 +263,7 @@ Public Class frmServicio
                 _tablaSuc.Rows.Add(Convert.ToInt32(r("Id")), Convert.ToString(r("Nombre")), pct, p, fijo)
             Next
         Catch ex As Exception
+            MessageBox.Show("No se pudieron leer las sucursales: " & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
         dgvSuc.DataSource = _tablaSuc
@@ -381,14 +382,15 @@ Public Class frmServicio
         If tipo = "" Then tipo = "Otro"
         Try
             Dim idServ As Integer
-            If _id IsNot Nothing Then
-                idServ = _id.Value
+            If _id IsNot Nothing OrElse _idCreado IsNot Nothing Then
+                idServ = If(_id, _idCreado).Value
                 BaseDatos.EjecutarSQL("UPDATE Servicios SET Nombre=@N, Tipo=@T, DuracionMinutos=@D, PrecioBase=@P, Costo=@C, MargenVenta=@M, Activo=@A WHERE Id=@Id", New SQLiteParameter() {BaseDatos.Param("@N", nombre), BaseDatos.Param("@T", tipo), BaseDatos.Param("@D", CInt(nudDuracion.Value)), BaseDatos.Param("@P", nudPrecioGeneral.Value), BaseDatos.Param("@C", nudCosto.Value), BaseDatos.Param("@M", nudMargenVenta.Value), BaseDatos.Param("@A", chkActivo.Checked), BaseDatos.Param("@Id", idServ)})
             Else
                 BaseDatos.EjecutarSQL("INSERT INTO Servicios (Nombre, Tipo, DuracionMinutos, PrecioBase, Costo, MargenVenta, Activo) VALUES (@N, @T, @D, @P, @C, @M, @A)", New SQLiteParameter() {BaseDatos.Param("@N", nombre), BaseDatos.Param("@T", tipo), BaseDatos.Param("@D", CInt(nudDuracion.Value)), BaseDatos.Param("@P", nudPrecioGeneral.Value), BaseDatos.Param("@C", nudCosto.Value), BaseDatos.Param("@M", nudMargenVenta.Value), BaseDatos.Param("@A", chkActivo.Checked)})
                 ' This takes the highest Id with this name, which is the newest row carrying it
                 ' when names repeat.
                 idServ = Convert.ToInt32(BaseDatos.ObtenerValor("SELECT MAX(Id) FROM Servicios WHERE Nombre=@N", New SQLiteParameter() {BaseDatos.Param("@N", nombre)}))
+                _idCreado = idServ
             End If
 
             ' Control de stock (chequera). El ajuste manual deja movimiento de auditoría.
@@ -438,4 +440,5 @@ Public Class frmServicio
     Private _tablaSuc As DataTable
     Private _cargando As Boolean = False
     Private _stockOriginal As Integer = 0
+    Private _idCreado As Integer?
 End Class
