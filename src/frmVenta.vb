@@ -379,7 +379,7 @@ Public Class frmVenta
                                                           Decimal.TryParse(args2.Value.ToString(), stockV)
                                                           If stockV < 0 Then
                                                               args2.CellStyle.ForeColor = Color.FromArgb(220, 38, 38)
-                                                              args2.CellStyle.Font = New Font("Segoe UI", 9.0F, FontStyle.Bold)
+                                                              args2.CellStyle.Font = fuenteLbl
                                                           ElseIf stockV = 0 Then
                                                               args2.CellStyle.ForeColor = Color.FromArgb(160, 120, 0)
                                                           Else
@@ -574,6 +574,7 @@ Public Class frmVenta
         ' A list with a blank TipoPrecio falls back to TipoPrecioSucursal, whose own fallback
         ' chain can end at the payment method.
         Dim tipo = If(lista Is Nothing, TipoPrecioSucursal(), ValorTexto(lista("TipoPrecio"), TipoPrecioSucursal()))
+        If tipo = "" Then tipo = TipoPrecioSucursal()
         If tipo = "Tarjeta" Then Return PrecioGuardadoOCalculado(r, lista, "PrecioTarjeta")
         If tipo = "Mayorista" Then Return PrecioGuardadoOCalculado(r, lista, "PrecioMayorista")
         ' A "Libre" list always computes from cost and ignores any price stored on the
