@@ -181,8 +181,8 @@ Partial Public Class frmVentaPos
 
         ConstruirVocabulario() ' vocabulario completo → motor de sugerencias
 
-        FiltrarLista(BuscadorPalabras.TextoBusqueda(txtBuscar))
         ConstruirGrupos()
+        FiltrarLista(BuscadorPalabras.TextoBusqueda(txtBuscar))
         ' The fingerprint is taken after the reload, so ChequearCambios compares against exactly
         ' what is on screen.
         _fpDatos = FingerprintDatos()
