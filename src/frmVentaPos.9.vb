@@ -72,8 +72,8 @@ Partial Public Class frmVentaPos
         Dim nudPrecio As New NumericUpDown With {.Location = New Point(15, 350), .Size = New Size(130, 0), .Minimum = 0D, .Maximum = 9999999, .DecimalPlaces = 2, .Increment = 10, .ThousandsSeparator = True, .TextAlign = HorizontalAlignment.Right, .Value = 0D}
         Dim lblNuevaCant As New Label With {.Text = "Cant:", .Location = New Point(160, 330), .AutoSize = True}
         Dim nudCant As New NumericUpDown With {.Location = New Point(160, 350), .Size = New Size(90, 0), .Minimum = 1, .Maximum = 999999, .Value = 1, .TextAlign = HorizontalAlignment.Center}
-        Dim btnCancelar As New Button With {.Text = "Cancelar", .Location = New Point(225, 374), .Size = New Size(85, 0)}
-        Dim btnConfirmar As New Button With {.Text = "Confirmar", .Location = New Point(315, 374), .Size = New Size(90, 0)}
+        Dim btnCancelar As New Button With {.Text = "Cancelar", .Location = New Point(225, 374), .Size = New Size(85, 0), .AutoSize = True}
+        Dim btnConfirmar As New Button With {.Text = "Confirmar", .Location = New Point(315, 374), .Size = New Size(90, 0), .AutoSize = True}
 
         AddHandler lstBuscar.SelectedIndexChanged, Sub()
                                                        Dim dev = TryCast(lstBuscar.SelectedItem, ProdPos)
@@ -123,7 +123,11 @@ Partial Public Class frmVentaPos
 
         ' Closing with Cancel, Escape or the window's close box leaves DialogResult as Cancel, so
         ' callers get Nothing and must handle that.
-        If f.ShowDialog() = DialogResult.OK Then Return New _FormCambio With {.Devuelto = resDevuelto, .Cantidad = resCantidad, .NuevoPrecio = resPrecio}
+        Dim aceptado As Boolean = f.ShowDialog() = DialogResult.OK
+        Dim fuenteTitulo As Font = lblTitulo.Font
+        f.Dispose()
+        fuenteTitulo.Dispose()
+        If aceptado Then Return New _FormCambio With {.Devuelto = resDevuelto, .Cantidad = resCantidad, .NuevoPrecio = resPrecio}
         Return Nothing
     End Function
 
@@ -149,8 +153,8 @@ Partial Public Class frmVentaPos
 
         Dim txtBuscar As New TextBox With {.Location = New Point(15, 15), .Size = New Size(390, 0)}
         Dim lstBuscar As New ListBox With {.Location = New Point(15, 40), .Size = New Size(390, 210), .IntegralHeight = False, .DisplayMember = "Descripcion"}
-        Dim btnCancelar As New Button With {.Text = "Cancelar", .Location = New Point(225, 262), .Size = New Size(85, 0)}
-        Dim btnAceptar As New Button With {.Text = "Aceptar", .Location = New Point(315, 262), .Size = New Size(90, 0)}
+        Dim btnCancelar As New Button With {.Text = "Cancelar", .Location = New Point(225, 262), .Size = New Size(85, 0), .AutoSize = True}
+        Dim btnAceptar As New Button With {.Text = "Aceptar", .Location = New Point(315, 262), .Size = New Size(90, 0), .AutoSize = True}
 
         Dim _recargar As Action(Of String) = Sub(f2)
                                                  lstBuscar.BeginUpdate()
@@ -184,7 +188,9 @@ Partial Public Class frmVentaPos
         f.Controls.AddRange({txtBuscar, lstBuscar, btnCancelar, btnAceptar})
         f.CancelButton = btnCancelar
 
-        If f.ShowDialog() = DialogResult.OK Then Return elegido
+        Dim aceptado As Boolean = f.ShowDialog() = DialogResult.OK
+        f.Dispose()
+        If aceptado Then Return elegido
         Return Nothing
     End Function
 
