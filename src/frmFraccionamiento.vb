@@ -349,12 +349,13 @@ Public Class frmFraccionamiento
                                             BaseDatos.Param("@Id", fraccId), BaseDatos.Param("@S", sucId))
                                         BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE ProductoStockSucursal SET StockActual = StockActual + @T WHERE ProductoId=@Id AND SucursalId=@S",
                                             BaseDatos.Param("@T", totalUnid), BaseDatos.Param("@Id", fraccId), BaseDatos.Param("@S", sucId))
-                                        ' Seeds the origin's branch row from Productos.StockActual
+                                        ' Seeds the origin's branch row from the Productos.StockActual
+                                        ' that no other branch holds,
                                         ' before that column is reduced further down. If this ran
                                         ' after that update, the copied value would already be
                                         ' reduced and then the bags would be subtracted a second
                                         ' time.
-                                        BaseDatos.EjecutarSQLTx(conn, tx, "IF NOT EXISTS (SELECT 1 FROM ProductoStockSucursal WHERE ProductoId=@Id AND SucursalId=@S) INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico) SELECT Id,@S,StockActual,StockMinimo,StockCritico FROM Productos WHERE Id=@Id",
+                                        BaseDatos.EjecutarSQLTx(conn, tx, "IF NOT EXISTS (SELECT 1 FROM ProductoStockSucursal WHERE ProductoId=@Id AND SucursalId=@S) INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico) SELECT Id,@S,StockActual-ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@Id),0),StockMinimo,StockCritico FROM Productos WHERE Id=@Id",
                                             BaseDatos.Param("@Id", origenId), BaseDatos.Param("@S", sucId))
                                         ' The branch stock is not clamped here and can go below
                                         ' zero, unlike the product total below.

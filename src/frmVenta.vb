@@ -860,11 +860,12 @@ Public Class frmVenta
                 ' rounded. A line of 2.75 takes 2 off stock, and a 0.5 KG line takes 0, even
                 ' though the detail row keeps the full 2.75 or 0.5.
                 Dim cantidadStock = CInt(Math.Truncate(cantidad))
-                ' The first sale of a product in a branch creates its branch row by copying
-                ' the product's global StockActual, StockMinimo and StockCritico.
+                ' The first sale of a product in a branch creates its branch row with the part
+                ' of the product's global StockActual not held by other branches, and its
+                ' StockMinimo and StockCritico.
                 BaseDatos.EjecutarSQL("IF NOT EXISTS (SELECT 1 FROM ProductoStockSucursal WHERE ProductoId=@ProductoId AND SucursalId=@SucursalId) " &
                                       "INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico) " &
-                                      "SELECT Id,@SucursalId,StockActual,StockMinimo,StockCritico FROM Productos WHERE Id=@ProductoId",
+                                      "SELECT Id,@SucursalId,StockActual-ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@ProductoId),0),StockMinimo,StockCritico FROM Productos WHERE Id=@ProductoId",
                                       BaseDatos.Param("@ProductoId", productoId),
                                       BaseDatos.Param("@SucursalId", sucursalId))
                 ' This must stay after the insert above, which guarantees the branch row

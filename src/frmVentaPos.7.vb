@@ -203,7 +203,7 @@ Partial Public Class frmVentaPos
                                                 BaseDatos.EjecutarSQLTx(cn, tx,
                                                     "IF NOT EXISTS (SELECT 1 FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S) " &
                                                     "INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico) " &
-                                                    "SELECT Id,@S,StockActual,StockMinimo,StockCritico FROM Productos WHERE Id=@P",
+                                                    "SELECT Id,@S,StockActual-ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@P),0),StockMinimo,StockCritico FROM Productos WHERE Id=@P",
                                                     BaseDatos.Param("@P", it.RefId), BaseDatos.Param("@S", sucursalStock))
                                                 BaseDatos.EjecutarSQLTx(cn, tx, "UPDATE ProductoStockSucursal SET StockActual=StockActual-@Cant, FechaActualizacion=GETDATE() WHERE ProductoId=@P AND SucursalId=@S",
                                                     BaseDatos.Param("@Cant", it.Cantidad), BaseDatos.Param("@P", it.RefId), BaseDatos.Param("@S", sucursalStock))
