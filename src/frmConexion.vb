@@ -49,8 +49,13 @@ Public Class frmConexion
         End If
 
         ' Overwrites the whole of conexion.cfg in the program's own folder. If the write throws,
-        ' DialogResult stays unset and the dialog remains open.
-        File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "conexion.cfg"), texto)
+        ' the error is shown, DialogResult stays unset and the dialog remains open.
+        Try
+            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "conexion.cfg"), texto)
+        Catch ex As Exception
+            MessageBox.Show("No se pudo guardar la conexión: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return
+        End Try
         ' The running session keeps its current connection; only the file changes.
         MessageBox.Show("Conexión guardada. Reiniciá el sistema para aplicarla.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
         ' Setting DialogResult closes the modal dialog, so this happens only after the file is
