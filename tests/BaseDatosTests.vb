@@ -9,7 +9,9 @@ Public Class BaseDatosTests
 
     <Fact>
     Public Sub BaseNuevaSeInicializaYSeReabre()
+        BaseDatos.EjecutarSQL("INSERT INTO Productos (Codigo, Descripcion, StockActual) VALUES ('S', 'Sin fila por sucursal', 10)")
         BaseDatos.Inicializar()
+        Assert.Equal(10, Convert.ToInt32(BaseDatos.ObtenerValor("SELECT StockActual FROM ProductoStockSucursal WHERE SucursalId=1 AND ProductoId=(SELECT Id FROM Productos WHERE Codigo='S')")))
         Assert.Equal(1, Convert.ToInt32(BaseDatos.ObtenerValor("SELECT COUNT(*) FROM LicenciaSistema")))
         Assert.Equal(1, Convert.ToInt32(BaseDatos.ObtenerValor("SELECT COUNT(*) FROM Usuarios WHERE Usuario='admin'")))
         Assert.True(Convert.ToInt32(BaseDatos.ObtenerValor("SELECT COUNT(*) FROM HistorialPrecioProducto WHERE Motivo='Snapshot inicial'")) > 0)

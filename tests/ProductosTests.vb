@@ -68,6 +68,40 @@ Public Class ProductosTests
     End Sub
 
     <Fact>
+    Public Sub ImportarListaLeePesosDecimalesYNoTomaProductosDeOtroProveedor()
+        BaseDatos.EjecutarSQL("INSERT INTO Proveedores (Id, Nombre) VALUES (1, 'Uno'), (2, 'Dos')")
+        BaseDatos.EjecutarSQL("INSERT INTO Productos (Codigo, Descripcion, ProveedorId) VALUES ('46', 'Propio', 1)")
+        Using f As New frmImportarListaProveedor()
+            Dim item = Invocar(f, "DetectarRoyal", New List(Of Object) From {"46", "Adulto", 2.5D, 100D, "", "", "", 150D}, 2, "")
+            Assert.Equal(2.5D, item.Peso)
+            Assert.Equal(0.5D, Invocar(f, "DetectarRoyal", New List(Of Object) From {"47", "Cachorro", "500 GR", 100D, "", "", "", 150D}, 2, "").Peso)
+            Invocar(f, "CompletarProductoExistente", item, 2)
+            Assert.Equal("Crear", item.Estado)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IngresoSoloPreciosNoMueveStockYUnaDevolucionRestaDelTotal()
+        Dim p = NuevoProducto("Ingresado", 100D, 0D, "NULL")
+        BaseDatos.EjecutarSQL("UPDATE Productos SET StockActual=5 WHERE Id=" & p)
+        BaseDatos.EjecutarSQL("INSERT INTO ProductoStockSucursal (ProductoId, SucursalId, StockActual) VALUES (" & p & ", 1, 5)")
+        Dim ingresar = Sub(cantidad As Decimal, soloPrecios As Boolean)
+                           Using f As New frmIngresoMercaderia()
+                               f.Show()
+                               Application.DoEvents()
+                               Dim prod = DirectCast(Campo(f, "_productos"), IEnumerable).Cast(Of Object)().First(Function(x) x.Id = p)
+                               Invocar(f, "AgregarProductoIng", prod, cantidad, False)
+                               CerrandoDialogos(Sub() Invocar(f, "Registrar", soloPrecios))
+                           End Using
+                       End Sub
+        ingresar(3D, True)
+        Assert.Equal(5D, Valor("SELECT StockActual FROM Productos WHERE Id=" & p))
+        ingresar(-2D, False)
+        Assert.Equal(3D, Valor("SELECT StockActual FROM Productos WHERE Id=" & p))
+        Assert.Equal(-200D, Valor("SELECT Total FROM Ingresos"))
+    End Sub
+
+    <Fact>
     Public Sub HistorialFiltraPorFechasTipoSucursalYTexto()
         Dim p = NuevoProducto("Historial", 0D, 0D, "NULL"), otro = NuevoProducto("Otro", 0D, 0D, "NULL")
         Movimiento(p, 1, "Entrada", "Ingreso mercadería", Nothing, #1/10/2024 10:00#)
@@ -98,6 +132,17 @@ Public Class ProductosTests
         ' The Stock tab values a past date by undoing StockNuevo - StockAnterior of later movements.
         Dim movs = BaseDatos.ObtenerTabla("SELECT Tipo, StockAnterior, StockNuevo FROM MovimientosStock ORDER BY Id").Rows.Cast(Of DataRow)()
         Assert.Equal({"Salida 2>1", "Entrada 0>10"}, movs.Select(Function(r) $"{r("Tipo")} {r("StockAnterior")}>{r("StockNuevo")}").ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub MoverStockCreaLaFilaDeOtraSucursalSinDuplicarElStock()
+        Dim p = NuevoProducto("Movido", 100D, 0D, "NULL")
+        BaseDatos.EjecutarSQL("UPDATE Productos SET StockActual=10 WHERE Id=" & p)
+        BaseDatos.EjecutarSQL("INSERT INTO ProductoStockSucursal (ProductoId, SucursalId, StockActual) VALUES (" & p & ", 1, 10)")
+        Using f As New frmMoverStock()
+            Invocar(f, "AsegurarFila", p, 2)
+        End Using
+        Assert.Equal(10D, Valor("SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=" & p))
     End Sub
 
     Private Shared Function NuevoProducto(descripcion As String, costo As Decimal, precioEfectivo As Decimal, proveedorSql As String) As Integer

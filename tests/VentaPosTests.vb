@@ -119,6 +119,12 @@ Public Class VentaPosTests
         Assert.Equal(1000D, Convert.ToDecimal(Valor("SELECT SUM(MontoCtaCte) FROM Ventas WHERE ClienteId=301")))
         Assert.Equal(9L, Valor("SELECT StockActual FROM ProductoStockSucursal WHERE ProductoId=101"))
         Assert.Equal(9L, Valor("SELECT StockActual FROM Productos WHERE Id=101"))
+        ' La misma venta vuelta a elegir ofrece devolver solo lo que queda.
+        Using d As New frmDevolucion(False)
+            d.Show()
+            Respondiendo("Buscar cliente / mascota", Sub(b) Invocar(b, "Seleccionar"), Sub() Invocar(d, "ElegirCliente"))
+            Assert.Equal(1, DirectCast(Campo(d, "dgvItems"), DataGridView).Rows(0).Cells("Vendida").Value)
+        End Using
     End Sub
 
     <Fact>
@@ -135,6 +141,19 @@ Public Class VentaPosTests
             Dim oscuros = Enumerable.Range(0, 850 \ 5).Sum(Function(x) Enumerable.Range(0, 1100 \ 5).Count(Function(y) hoja.GetPixel(x * 5, y * 5).GetBrightness() < 0.4F))
             Assert.True(oscuros > 300, "puntos oscuros: " & oscuros)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub CambiarLaFormaDePagoConservaLasObservaciones()
+        Agregar("Bozal")
+        ElegirForma("Efectivo")
+        Cobrar()
+        BaseDatos.EjecutarSQL("UPDATE Ventas SET Observaciones='Entregar martes'")
+        Using d As New frmCambiarPago(Convert.ToInt32(Valor("SELECT MAX(Id) FROM Ventas")))
+            Invocar(d, "Guardar", Nothing, EventArgs.Empty)
+        End Using
+        Assert.Equal("Entregar martes", Valor("SELECT Observaciones FROM Ventas"))
+        Assert.Equal(1L, Valor("SELECT COUNT(*) FROM HistorialPagoVenta"))
     End Sub
 
     <Fact>
