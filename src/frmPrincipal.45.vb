@@ -22,17 +22,17 @@ Partial Public Class frmPrincipal
         Public bld As TextBox
         Public ble As Func(Of String, Integer)
         Public blf As Func(Of String, List(Of DataRow))
-        Public blg As fr
+        Public blg As ContextoAjustePorcentajes
         Public blh As Comparison(Of KeyValuePair(Of String, Decimal))
 
         ' Construye las filas de la grilla, aplicando el filtro y el ordenamiento de la lista.
         Friend Sub blj()
-            ' The grid and the key-to-rows map bkd are rebuilt from scratch on every call. The
-            ' written percentages in bke survive and are reattached by key further down.
+            ' The grid and the key-to-rows map filasPorClave are rebuilt from scratch on every call. The
+            ' written percentages in porcentajesEscritos survive and are reattached by key further down.
             bko.Rows.Clear()
-            blg.bmb.bkd.Clear()
+            blg.estado.filasPorClave.Clear()
             ' With no table loaded yet, or after a failed read, the grid stays empty.
-            If blg.bmb.bkc Is Nothing Then Return
+            If blg.estado.tablaProductos Is Nothing Then Return
 
             Dim hayBusqueda As Boolean
             Dim textoBuscado As String
@@ -50,7 +50,7 @@ Partial Public Class frmPrincipal
 
             Dim datosClave As New Dictionary(Of String, String())
             Dim claves As New List(Of String)
-            For Each fila As DataRow In blg.bmb.bkc.Rows
+            For Each fila As DataRow In blg.estado.tablaProductos.Rows
                 ' A product passes the filter when its description, supplier name or code matches.
                 ' Without search text every row passes.
                 If hayBusqueda AndAlso Not BuscadorPalabras.Coincide(Convert.ToString(fila("Descripcion")), textoBuscado) AndAlso
@@ -70,7 +70,7 @@ Partial Public Class frmPrincipal
                 Select Case modo
                     ' The prefixes keep keys of different modes apart. Category 5 with supplier 12
                     ' gives "C5" in mode 0, "P12" in mode 1 and "C5|P12" in mode 2, so changing
-                    ' mode neither merges nor drops values already written in bke.
+                    ' mode neither merges nor drops values already written in porcentajesEscritos.
                     Case 0 : clave = "C" & Convert.ToString(fila("Cat"))
                     Case 1 : clave = "P" & Convert.ToString(fila("Prov"))
                     Case 2 : clave = "C" & Convert.ToString(fila("Cat")) & "|P" & Convert.ToString(fila("Prov"))
@@ -79,12 +79,12 @@ Partial Public Class frmPrincipal
 
                 ' A key's names come from its first row. In the grouped modes its description is
                 ' only used to break sort ties.
-                If Not blg.bmb.bkd.ContainsKey(clave) Then
-                    blg.bmb.bkd(clave) = New List(Of DataRow)
+                If Not blg.estado.filasPorClave.ContainsKey(clave) Then
+                    blg.estado.filasPorClave(clave) = New List(Of DataRow)
                     claves.Add(clave)
                     datosClave(clave) = New String() {rubro, proveedor, Convert.ToString(fila("Descripcion"))}
                 End If
-                blg.bmb.bkd(clave).Add(fila)
+                blg.estado.filasPorClave(clave).Add(fila)
             Next
 
             claves.Sort(Function(a, b)
@@ -114,7 +114,7 @@ Partial Public Class frmPrincipal
                         End Function)
 
             For Each clave As String In claves
-                Dim filasClave As List(Of DataRow) = blg.bmb.bkd(clave)
+                Dim filasClave As List(Of DataRow) = blg.estado.filasPorClave(clave)
                 ' Each key holds at least one row, so min and max are always set. Example: current
                 ' 30 and 45 give "varios (30 a 45)", and all at 0 give "precio fijo".
                 Dim minimo As Decimal = Decimal.MaxValue, maximo As Decimal = Decimal.MinValue
@@ -134,7 +134,7 @@ Partial Public Class frmPrincipal
                 Dim escrito As String = ""
                 ' Restores what was typed for this key before the rebuild, so searching or
                 ' regrouping keeps unapplied entries.
-                If blg.bmb.bke.ContainsKey(clave) Then escrito = blg.bmb.bke(clave)
+                If blg.estado.porcentajesEscritos.ContainsKey(clave) Then escrito = blg.estado.porcentajesEscritos(clave)
                 Dim indice As Integer = bko.Rows.Add(clave, datos(0), datos(1), datos(2), filasClave.Count, textoPorcentaje, escrito, "")
                 bkw.Invoke(bko.Rows(indice))
             Next
@@ -142,7 +142,7 @@ Partial Public Class frmPrincipal
             bkx.Text = If(hayBusqueda, claves.Count & " productos encontrados", claves.Count & " filas")
             ' This counts every pending entry, including those under another mode's keys or hidden
             ' by the search.
-            If blg.bmb.bke.Count > 0 Then bkx.Text &= "   ·   " & blg.bmb.bke.Count & " % escritos sin aplicar"
+            If blg.estado.porcentajesEscritos.Count > 0 Then bkx.Text &= "   ·   " & blg.estado.porcentajesEscritos.Count & " % escritos sin aplicar"
         End Sub
 
         ' Refresca la grilla desde la base de datos y arma las filas.
@@ -152,7 +152,7 @@ Partial Public Class frmPrincipal
             Try
                 ' The INNER JOIN keeps only active products with a stock row for the selected
                 ' list. Pc and PV are that list's current percentage and price.
-                blg.bmb.bkc = BaseDatos.ObtenerTabla(
+                blg.estado.tablaProductos = BaseDatos.ObtenerTabla(
                     "SELECT p.Id, ISNULL(p.CategoriaId,0) AS Cat, ISNULL(c.Nombre,'') AS RubroNombre, " &
                     "ISNULL(p.ProveedorId,0) AS Prov, ISNULL(pr.Nombre,'') AS ProvNombre, " &
                     "ISNULL(p.Descripcion,'') AS Descripcion, ISNULL(p.Codigo,'') AS Codigo, p.Costo, " &
@@ -165,7 +165,7 @@ Partial Public Class frmPrincipal
                     "WHERE p.Activo=1 ORDER BY p.Descripcion",
                     BaseDatos.Param("@S", sucursal))
             Catch ex As Exception
-                ' On failure bkc keeps the previous table, and the grid is not rebuilt.
+                ' On failure tablaProductos keeps the previous table, and the grid is not rebuilt.
                 MessageBox.Show("No se pudieron leer los productos:" & vbCrLf & ex.Message, "% por rubro / proveedor", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return
             End Try
@@ -182,15 +182,15 @@ Partial Public Class frmPrincipal
 
         ' Cambio de lista; si hay % escritos sin aplicar, avisa antes de borrarlos.
         Friend Sub blm(s As Object, e As EventArgs)
-            ' Commits a cell still being edited so its value is counted in bke before deciding.
+            ' Commits a cell still being edited so its value is counted in porcentajesEscritos before deciding.
             bko.EndEdit()
-            If blg.bmb.bke.Count > 0 Then
+            If blg.estado.porcentajesEscritos.Count > 0 Then
                 If MessageBox.Show("Al cambiar de lista se borran los % que escribiste y no aplicaste. ¿Seguir?", "% por rubro / proveedor", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then
                     ' blb holds the last accepted list, so declining puts the combo back on it.
                     bky.SelectedValue = blb
                     Return
                 End If
-                blg.bmb.bke.Clear()
+                blg.estado.porcentajesEscritos.Clear()
             End If
             ' The new list becomes the baseline only after the change is accepted or nothing was
             ' pending.
@@ -226,9 +226,9 @@ Partial Public Class frmPrincipal
             bko.EndEdit()
             For Each fila As DataGridViewRow In bko.Rows
                 ' Hidden rows keep their values. Example: 30.5 is written as "30.5" using the
-                ' format in bkb.
+                ' format in cultura.
                 If fila.Visible Then
-                    fila.Cells("Nuevo").Value = porcentaje.ToString("0.##", blg.bmb.bkb)
+                    fila.Cells("Nuevo").Value = porcentaje.ToString("0.##", blg.estado.cultura)
                     bla.Invoke(fila)
                     bkw.Invoke(fila)
                 End If
@@ -251,12 +251,12 @@ Partial Public Class frmPrincipal
         Friend Sub bls(s As Object, e As EventArgs)
             bko.EndEdit()
             ' Both a selected list and a loaded table are required; otherwise nothing happens.
-            If bky.SelectedValue Is Nothing OrElse blg.bmb.bkc Is Nothing Then Return
+            If bky.SelectedValue Is Nothing OrElse blg.estado.tablaProductos Is Nothing Then Return
             Dim sucursal As Integer = Convert.ToInt32(bky.SelectedValue)
             Dim nombreLista As String = bky.Text
 
             Dim pendientes As New List(Of KeyValuePair(Of String, Decimal))
-            For Each escrito As KeyValuePair(Of String, String) In blg.bmb.bke
+            For Each escrito As KeyValuePair(Of String, String) In blg.estado.porcentajesEscritos
                 Dim porcentaje As Decimal
                 ' Every written value is checked first. One invalid entry cancels the whole apply
                 ' before anything is shown or saved.
@@ -318,8 +318,8 @@ Partial Public Class frmPrincipal
             Dim actualizados As Integer = 0
             Dim sinCosto As Integer = 0
             ' Saved so the success path and the error path both restore the same cursor.
-            Dim cursorAnterior As Cursor = blg.bma.Cursor
-            blg.bma.Cursor = Cursors.WaitCursor
+            Dim cursorAnterior As Cursor = blg.dialogo.Cursor
+            blg.dialogo.Cursor = Cursors.WaitCursor
             Try
                 ' The backup runs as separate statements before the transaction. Each apply
                 ' empties the table and copies every row of ProductoStockSucursal for all lists,
@@ -333,7 +333,7 @@ Partial Public Class frmPrincipal
                         For Each item As KeyValuePair(Of Integer, Decimal) In porcentajePorProducto
                             ' Cost comes from the row read when the list was loaded; it is not
                             ' reread here.
-                            Dim costo As Decimal = blg.bmb.bkg.CostoBienDeFila(filaPorProducto(item.Key))
+                            Dim costo As Decimal = blg.estado.principal.CostoBienDeFila(filaPorProducto(item.Key))
                             ' A zero or negative cost leaves the stored percentage and price
                             ' unchanged.
                             If costo <= 0 Then
@@ -350,15 +350,15 @@ Partial Public Class frmPrincipal
                         Next
                     End Sub)
             Catch ex As Exception
-                ' bke is not cleared on failure, so the written values stay for another attempt.
-                blg.bma.Cursor = cursorAnterior
+                ' porcentajesEscritos is not cleared on failure, so the written values stay for another attempt.
+                blg.dialogo.Cursor = cursorAnterior
                 MessageBox.Show("No se pudo aplicar el porcentaje (no se cambió nada):" & vbCrLf & ex.Message, "% por rubro / proveedor", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return
             End Try
-            blg.bma.Cursor = cursorAnterior
-            blg.bmb.bkf = True 'Hubo actualizaciones de precios, hay que refrescar la pantalla principal al cerrar
+            blg.dialogo.Cursor = cursorAnterior
+            blg.estado.preciosCambiados = True 'Hubo actualizaciones de precios, hay que refrescar la pantalla principal al cerrar
             ' Cleared only after the transaction succeeds.
-            blg.bmb.bke.Clear()
+            blg.estado.porcentajesEscritos.Clear()
             MessageBox.Show("Listo. Precios actualizados en """ & nombreLista & """: " & actualizados & If(sinCosto > 0, vbCrLf & "Sin costo cargado (no se tocaron): " & sinCosto, ""), "% por rubro / proveedor", MessageBoxButtons.OK, MessageBoxIcon.Information)
             blc.Invoke()
         End Sub
@@ -373,14 +373,14 @@ Partial Public Class frmPrincipal
 
     End Class
 
-    Friend NotInheritable Class fr
-        Public bma As Form
-        Public bmb As fn
+    Friend NotInheritable Class ContextoAjustePorcentajes
+        Public dialogo As Form
+        Public estado As EstadoAjustePorcentajes
 
-        Public Sub New(arg0 As fr)
-            ' A null argument leaves bma unset. bmb is never copied and starts as Nothing.
-            If arg0 IsNot Nothing Then
-                bma = arg0.bma
+        Public Sub New(anterior As ContextoAjustePorcentajes)
+            ' A null argument leaves dialogo unset. estado is never copied and starts as Nothing.
+            If anterior IsNot Nothing Then
+                dialogo = anterior.dialogo
             End If
         End Sub
     End Class
@@ -569,18 +569,18 @@ Partial Public Class frmPrincipal
     End Class
 
     ''' <summary>Estado del diálogo "% por rubro / proveedor".</summary>
-    Friend NotInheritable Class fn
+    Friend NotInheritable Class EstadoAjustePorcentajes
         ' Cultura con que se escriben los porcentajes.
-        Public bkb As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+        Public cultura As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
         ' Productos de la lista elegida.
-        Public bkc As DataTable
+        Public tablaProductos As DataTable
         ' Clave de agrupación -> filas de productos.
-        Public bkd As New Dictionary(Of String, List(Of DataRow))
+        Public filasPorClave As New Dictionary(Of String, List(Of DataRow))
         ' Clave -> % escrito y todavía no aplicado.
-        Public bke As New Dictionary(Of String, String)
+        Public porcentajesEscritos As New Dictionary(Of String, String)
         ' Hubo cambios de precios: recargar la grilla al cerrar.
-        Public bkf As Boolean
-        Public bkg As frmPrincipal
+        Public preciosCambiados As Boolean
+        Public principal As frmPrincipal
     End Class
 
 End Class

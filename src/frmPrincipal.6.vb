@@ -747,11 +747,11 @@ Partial Public Class frmPrincipal
 
     ' "% por rubro / proveedor": se escribe un % nuevo por rubro, proveedor, ambos o producto, se ve
     ' el precio que resulta y se graba en la lista (sucursal) elegida. El estado y los manejadores
-    ' están en fo / fr / fn (frmPrincipal.45.vb).
+    ' están en fo / ContextoAjustePorcentajes / EstadoAjustePorcentajes (frmPrincipal.45.vb).
     Private Sub AbrirAjusteMasivoProductos(nombreGrilla As String)
         Using dlg As New Form() With {.Text = "% por rubro / proveedor", .ShowIcon = False, .StartPosition = FormStartPosition.CenterParent, .Size = New Size(1000, 620), .MinimizeBox = False, .MaximizeBox = False, .FormBorderStyle = FormBorderStyle.Sizable, .BackColor = Color.White}
             Controles.AdaptarPantalla(dlg)
-            Dim c As New fo With {.blg = New fr(Nothing) With {.bma = dlg, .bmb = New fn With {.bkg = Me}}}
+            Dim c As New fo With {.blg = New ContextoAjustePorcentajes(Nothing) With {.dialogo = dlg, .estado = New EstadoAjustePorcentajes With {.principal = Me}}}
             Dim gris As Color = Color.FromArgb(100, 116, 139)
             Dim lb As Func(Of String, Label) = Function(t) New Label() With {.Text = t, .AutoSize = True, .ForeColor = gris, .Margin = New Padding(0, 8, 4, 0)}
 
@@ -790,13 +790,13 @@ Partial Public Class frmPrincipal
 
             c.bkz = AddressOf c.blj
             c.blc = AddressOf c.blk
-            c.bkv = Function(d) d.ToString("0.##", c.blg.bmb.bkb) & " %"
+            c.bkv = Function(d) d.ToString("0.##", c.blg.estado.cultura) & " %"
             c.ble = Function(clave) If(clave.StartsWith("I"), 3, If(clave.Contains("|"), 2, If(clave.StartsWith("P"), 1, 0)))
-            ' Filas de bkc de una clave de cualquier agrupación (armada como en fo.blj).
+            ' Filas de tablaProductos de una clave de cualquier agrupación (armada como en fo.blj).
             c.blf = Function(clave)
-                        If c.blg.bmb.bkd.ContainsKey(clave) Then Return c.blg.bmb.bkd(clave)
+                        If c.blg.estado.filasPorClave.ContainsKey(clave) Then Return c.blg.estado.filasPorClave(clave)
                         Dim filas As New List(Of DataRow)
-                        For Each r As DataRow In c.blg.bmb.bkc.Rows
+                        For Each r As DataRow In c.blg.estado.tablaProductos.Rows
                             Dim cat As String = "C" & Convert.ToString(r("Cat")), prov As String = "P" & Convert.ToString(r("Prov"))
                             If clave = {cat, prov, cat & "|" & prov, "I" & Convert.ToString(r("Id"))}(c.ble(clave)) Then filas.Add(r)
                         Next
@@ -806,7 +806,7 @@ Partial Public Class frmPrincipal
             c.bla = Sub(fila)
                         Dim clave As String = Convert.ToString(fila.Cells("Clave").Value)
                         Dim texto As String = Convert.ToString(fila.Cells("Nuevo").Value).Trim()
-                        If texto = "" Then c.blg.bmb.bke.Remove(clave) Else c.blg.bmb.bke(clave) = texto
+                        If texto = "" Then c.blg.estado.porcentajesEscritos.Remove(clave) Else c.blg.estado.porcentajesEscritos(clave) = texto
                     End Sub
             ' Vista previa: Costo Bien × (1 + % escrito) de los productos de la fila (mínimo a máximo).
             c.bkw = Sub(fila)
@@ -840,7 +840,7 @@ Partial Public Class frmPrincipal
             dlg.Controls.Add(pie)
             dlg.Controls.Add(filtros)
             dlg.ShowDialog(Me)
-            If c.blg.bmb.bkf Then CargarGrilla(nombreGrilla, "Productos")
+            If c.blg.estado.preciosCambiados Then CargarGrilla(nombreGrilla, "Productos")
         End Using
     End Sub
 End Class
