@@ -3,54 +3,54 @@ Imports System.Text
 Partial Public Class frmPrincipal
     Inherits Form
 
-    Partial Friend NotInheritable Class fo
-        Public bko As DataGridView
-        Public bkp As TextBox
-        Public bkq As ComboBox
-        Public bkr As DataGridViewTextBoxColumn
-        Public bks As DataGridViewTextBoxColumn
-        Public bkt As DataGridViewTextBoxColumn
-        Public bku As DataGridViewTextBoxColumn
-        Public bkv As Func(Of Decimal, String)
-        Public bkw As Action(Of DataGridViewRow)
-        Public bkx As Label
-        Public bky As ComboBox
-        Public bkz As Action
-        Public bla As Action(Of DataGridViewRow)
-        Public blb As Object
-        Public blc As Action
-        Public bld As TextBox
-        Public ble As Func(Of String, Integer)
-        Public blf As Func(Of String, List(Of DataRow))
-        Public blg As ContextoAjustePorcentajes
-        Public blh As Comparison(Of KeyValuePair(Of String, Decimal))
+    Partial Friend NotInheritable Class VentanaAjustePorcentajes
+        Public grilla As DataGridView
+        Public txtBuscar As TextBox
+        Public cboAgrupar As ComboBox
+        Public colRubro As DataGridViewTextBoxColumn
+        Public colProveedor As DataGridViewTextBoxColumn
+        Public colProducto As DataGridViewTextBoxColumn
+        Public colCantidad As DataGridViewTextBoxColumn
+        Public formatoPorcentaje As Func(Of Decimal, String)
+        Public mostrarPrecioNuevo As Action(Of DataGridViewRow)
+        Public lblEstado As Label
+        Public cboLista As ComboBox
+        Public reconstruirFilas As Action
+        Public guardarEscrito As Action(Of DataGridViewRow)
+        Public listaAceptada As Object
+        Public recargar As Action
+        Public txtPorcentajeTodas As TextBox
+        Public nivelDeClave As Func(Of String, Integer)
+        Public filasDeClave As Func(Of String, List(Of DataRow))
+        Public contexto As ContextoAjustePorcentajes
+        Public compararPendientes As Comparison(Of KeyValuePair(Of String, Decimal))
 
         ' Construye las filas de la grilla, aplicando el filtro y el ordenamiento de la lista.
-        Friend Sub blj()
+        Friend Sub ConstruirFilas()
             ' The grid and the key-to-rows map filasPorClave are rebuilt from scratch on every call. The
             ' written percentages in porcentajesEscritos survive and are reattached by key further down.
-            bko.Rows.Clear()
-            blg.estado.filasPorClave.Clear()
+            grilla.Rows.Clear()
+            contexto.estado.filasPorClave.Clear()
             ' With no table loaded yet, or after a failed read, the grid stays empty.
-            If blg.estado.tablaProductos Is Nothing Then Return
+            If contexto.estado.tablaProductos Is Nothing Then Return
 
             Dim hayBusqueda As Boolean
             Dim textoBuscado As String
             Dim modo As Integer
-            textoBuscado = BuscadorPalabras.TextoBusqueda(bkp).Trim()
+            textoBuscado = BuscadorPalabras.TextoBusqueda(txtBuscar).Trim()
             hayBusqueda = textoBuscado <> ""
             ' Any search text forces mode 3, one row per product. It also locks the grouping combo
             ' until the search box is cleared.
-            modo = If(hayBusqueda, 3, bkq.SelectedIndex)
-            bkq.Enabled = Not hayBusqueda
-            bkr.Visible = modo <> 1
-            bks.Visible = modo <> 0
-            bkt.Visible = modo = 3
-            bku.Visible = modo <> 3
+            modo = If(hayBusqueda, 3, cboAgrupar.SelectedIndex)
+            cboAgrupar.Enabled = Not hayBusqueda
+            colRubro.Visible = modo <> 1
+            colProveedor.Visible = modo <> 0
+            colProducto.Visible = modo = 3
+            colCantidad.Visible = modo <> 3
 
             Dim datosClave As New Dictionary(Of String, String())
             Dim claves As New List(Of String)
-            For Each fila As DataRow In blg.estado.tablaProductos.Rows
+            For Each fila As DataRow In contexto.estado.tablaProductos.Rows
                 ' A product passes the filter when its description, supplier name or code matches.
                 ' Without search text every row passes.
                 If hayBusqueda AndAlso Not BuscadorPalabras.Coincide(Convert.ToString(fila("Descripcion")), textoBuscado) AndAlso
@@ -79,12 +79,12 @@ Partial Public Class frmPrincipal
 
                 ' A key's names come from its first row. In the grouped modes its description is
                 ' only used to break sort ties.
-                If Not blg.estado.filasPorClave.ContainsKey(clave) Then
-                    blg.estado.filasPorClave(clave) = New List(Of DataRow)
+                If Not contexto.estado.filasPorClave.ContainsKey(clave) Then
+                    contexto.estado.filasPorClave(clave) = New List(Of DataRow)
                     claves.Add(clave)
                     datosClave(clave) = New String() {rubro, proveedor, Convert.ToString(fila("Descripcion"))}
                 End If
-                blg.estado.filasPorClave(clave).Add(fila)
+                contexto.estado.filasPorClave(clave).Add(fila)
             Next
 
             claves.Sort(Function(a, b)
@@ -114,7 +114,7 @@ Partial Public Class frmPrincipal
                         End Function)
 
             For Each clave As String In claves
-                Dim filasClave As List(Of DataRow) = blg.estado.filasPorClave(clave)
+                Dim filasClave As List(Of DataRow) = contexto.estado.filasPorClave(clave)
                 ' Each key holds at least one row, so min and max are always set. Example: current
                 ' 30 and 45 give "varios (30 a 45)", and all at 0 give "precio fijo".
                 Dim minimo As Decimal = Decimal.MaxValue, maximo As Decimal = Decimal.MinValue
@@ -125,34 +125,34 @@ Partial Public Class frmPrincipal
                 Next
                 Dim textoPorcentaje As String
                 If minimo = maximo Then
-                    textoPorcentaje = If(minimo = 0, "precio fijo", bkv.Invoke(minimo))
+                    textoPorcentaje = If(minimo = 0, "precio fijo", formatoPorcentaje.Invoke(minimo))
                 Else
-                    textoPorcentaje = "varios (" & bkv.Invoke(minimo) & " a " & bkv.Invoke(maximo) & ")"
+                    textoPorcentaje = "varios (" & formatoPorcentaje.Invoke(minimo) & " a " & formatoPorcentaje.Invoke(maximo) & ")"
                 End If
 
                 Dim datos As String() = datosClave(clave)
                 Dim escrito As String = ""
                 ' Restores what was typed for this key before the rebuild, so searching or
                 ' regrouping keeps unapplied entries.
-                If blg.estado.porcentajesEscritos.ContainsKey(clave) Then escrito = blg.estado.porcentajesEscritos(clave)
-                Dim indice As Integer = bko.Rows.Add(clave, datos(0), datos(1), datos(2), filasClave.Count, textoPorcentaje, escrito, "")
-                bkw.Invoke(bko.Rows(indice))
+                If contexto.estado.porcentajesEscritos.ContainsKey(clave) Then escrito = contexto.estado.porcentajesEscritos(clave)
+                Dim indice As Integer = grilla.Rows.Add(clave, datos(0), datos(1), datos(2), filasClave.Count, textoPorcentaje, escrito, "")
+                mostrarPrecioNuevo.Invoke(grilla.Rows(indice))
             Next
 
-            bkx.Text = If(hayBusqueda, claves.Count & " productos encontrados", claves.Count & " filas")
+            lblEstado.Text = If(hayBusqueda, claves.Count & " productos encontrados", claves.Count & " filas")
             ' This counts every pending entry, including those under another mode's keys or hidden
             ' by the search.
-            If blg.estado.porcentajesEscritos.Count > 0 Then bkx.Text &= "   ·   " & blg.estado.porcentajesEscritos.Count & " % escritos sin aplicar"
+            If contexto.estado.porcentajesEscritos.Count > 0 Then lblEstado.Text &= "   ·   " & contexto.estado.porcentajesEscritos.Count & " % escritos sin aplicar"
         End Sub
 
         ' Refresca la grilla desde la base de datos y arma las filas.
-        Friend Sub blk()
-            If bky.SelectedValue Is Nothing Then Return
-            Dim sucursal As Integer = Convert.ToInt32(bky.SelectedValue)
+        Friend Sub CargarProductos()
+            If cboLista.SelectedValue Is Nothing Then Return
+            Dim sucursal As Integer = Convert.ToInt32(cboLista.SelectedValue)
             Try
                 ' The INNER JOIN keeps only active products with a stock row for the selected
                 ' list. Pc and PV are that list's current percentage and price.
-                blg.estado.tablaProductos = BaseDatos.ObtenerTabla(
+                contexto.estado.tablaProductos = BaseDatos.ObtenerTabla(
                     "SELECT p.Id, ISNULL(p.CategoriaId,0) AS Cat, ISNULL(c.Nombre,'') AS RubroNombre, " &
                     "ISNULL(p.ProveedorId,0) AS Prov, ISNULL(pr.Nombre,'') AS ProvNombre, " &
                     "ISNULL(p.Descripcion,'') AS Descripcion, ISNULL(p.Codigo,'') AS Codigo, p.Costo, " &
@@ -169,94 +169,94 @@ Partial Public Class frmPrincipal
                 MessageBox.Show("No se pudieron leer los productos:" & vbCrLf & ex.Message, "% por rubro / proveedor", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return
             End Try
-            bkz.Invoke()
+            reconstruirFilas.Invoke()
         End Sub
 
         ' Al editar la columna "Nuevo", vuelve a procesar la fila (no toca la base).
-        Friend Sub bll(s As Object, e As DataGridViewCellEventArgs)
+        Friend Sub GrillaCellEndEdit(s As Object, e As DataGridViewCellEventArgs)
             ' Ignores the header row (index -1) and edits in any column other than "Nuevo".
-            If e.RowIndex < 0 OrElse bko.Columns(e.ColumnIndex).Name <> "Nuevo" Then Return
-            bla.Invoke(bko.Rows(e.RowIndex))
-            bkw.Invoke(bko.Rows(e.RowIndex))
+            If e.RowIndex < 0 OrElse grilla.Columns(e.ColumnIndex).Name <> "Nuevo" Then Return
+            guardarEscrito.Invoke(grilla.Rows(e.RowIndex))
+            mostrarPrecioNuevo.Invoke(grilla.Rows(e.RowIndex))
         End Sub
 
         ' Cambio de lista; si hay % escritos sin aplicar, avisa antes de borrarlos.
-        Friend Sub blm(s As Object, e As EventArgs)
+        Friend Sub CboListaCambio(s As Object, e As EventArgs)
             ' Commits a cell still being edited so its value is counted in porcentajesEscritos before deciding.
-            bko.EndEdit()
-            If blg.estado.porcentajesEscritos.Count > 0 Then
+            grilla.EndEdit()
+            If contexto.estado.porcentajesEscritos.Count > 0 Then
                 If MessageBox.Show("Al cambiar de lista se borran los % que escribiste y no aplicaste. ¿Seguir?", "% por rubro / proveedor", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then
-                    ' blb holds the last accepted list, so declining puts the combo back on it.
-                    bky.SelectedValue = blb
+                    ' listaAceptada holds the last accepted list, so declining puts the combo back on it.
+                    cboLista.SelectedValue = listaAceptada
                     Return
                 End If
-                blg.estado.porcentajesEscritos.Clear()
+                contexto.estado.porcentajesEscritos.Clear()
             End If
             ' The new list becomes the baseline only after the change is accepted or nothing was
             ' pending.
-            blb = bky.SelectedValue
-            blc.Invoke()
+            listaAceptada = cboLista.SelectedValue
+            recargar.Invoke()
         End Sub
 
-        Friend Sub bln(s As Object, e As EventArgs)
+        Friend Sub CboAgruparCambio(s As Object, e As EventArgs)
             ' Commits the edit in progress before regrouping so the typed value is kept under its
             ' current key.
-            bko.EndEdit()
-            bkz.Invoke()
+            grilla.EndEdit()
+            reconstruirFilas.Invoke()
         End Sub
 
-        Friend Sub blo(tx As String)
-            bko.EndEdit()
-            bkz.Invoke()
+        Friend Sub BusquedaCambiada(texto As String)
+            grilla.EndEdit()
+            reconstruirFilas.Invoke()
         End Sub
 
-        Friend Sub blp(s As Object, e As EventArgs)
-            bkp.Text = ""
-            bkp.Focus()
+        Friend Sub LimpiarBusqueda(s As Object, e As EventArgs)
+            txtBuscar.Text = ""
+            txtBuscar.Focus()
         End Sub
 
         ' "Aplicar a todas las filas": pasa el % escrito a todas las filas visibles (no toca la base).
-        Friend Sub blq(s As Object, e As EventArgs)
+        Friend Sub AplicarATodasLasFilas(s As Object, e As EventArgs)
             ' An unreadable percentage stops here, before any cell is changed.
             Dim porcentaje As Decimal = 0
-            If Not LeerPorcentajeCelda(bld.Text, porcentaje) Then
+            If Not LeerPorcentajeCelda(txtPorcentajeTodas.Text, porcentaje) Then
                 MessageBox.Show("Escribí un % válido (ej: 30).", "% por rubro / proveedor", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Return
             End If
-            bko.EndEdit()
-            For Each fila As DataGridViewRow In bko.Rows
+            grilla.EndEdit()
+            For Each fila As DataGridViewRow In grilla.Rows
                 ' Hidden rows keep their values. Example: 30.5 is written as "30.5" using the
                 ' format in cultura.
                 If fila.Visible Then
-                    fila.Cells("Nuevo").Value = porcentaje.ToString("0.##", blg.estado.cultura)
-                    bla.Invoke(fila)
-                    bkw.Invoke(fila)
+                    fila.Cells("Nuevo").Value = porcentaje.ToString("0.##", contexto.estado.cultura)
+                    guardarEscrito.Invoke(fila)
+                    mostrarPrecioNuevo.Invoke(fila)
                 End If
             Next
         End Sub
 
         ' "Borrar todo lo escrito en las filas visibles" (no toca la base hasta aplicar).
-        Friend Sub blr(s As Object, e As EventArgs)
-            bko.EndEdit()
-            For Each fila As DataGridViewRow In bko.Rows
+        Friend Sub BorrarEscrito(s As Object, e As EventArgs)
+            grilla.EndEdit()
+            For Each fila As DataGridViewRow In grilla.Rows
                 If fila.Visible Then
                     fila.Cells("Nuevo").Value = ""
-                    bla.Invoke(fila)
-                    bkw.Invoke(fila)
+                    guardarEscrito.Invoke(fila)
+                    mostrarPrecioNuevo.Invoke(fila)
                 End If
             Next
         End Sub
 
         ' "Aplicar todo a la base": recalcula y graba todos los % escritos.
-        Friend Sub bls(s As Object, e As EventArgs)
-            bko.EndEdit()
+        Friend Sub AplicarEnBase(s As Object, e As EventArgs)
+            grilla.EndEdit()
             ' Both a selected list and a loaded table are required; otherwise nothing happens.
-            If bky.SelectedValue Is Nothing OrElse blg.estado.tablaProductos Is Nothing Then Return
-            Dim sucursal As Integer = Convert.ToInt32(bky.SelectedValue)
-            Dim nombreLista As String = bky.Text
+            If cboLista.SelectedValue Is Nothing OrElse contexto.estado.tablaProductos Is Nothing Then Return
+            Dim sucursal As Integer = Convert.ToInt32(cboLista.SelectedValue)
+            Dim nombreLista As String = cboLista.Text
 
             Dim pendientes As New List(Of KeyValuePair(Of String, Decimal))
-            For Each escrito As KeyValuePair(Of String, String) In blg.estado.porcentajesEscritos
+            For Each escrito As KeyValuePair(Of String, String) In contexto.estado.porcentajesEscritos
                 Dim porcentaje As Decimal
                 ' Every written value is checked first. One invalid entry cancels the whole apply
                 ' before anything is shown or saved.
@@ -273,13 +273,13 @@ Partial Public Class frmPrincipal
 
             'Resumen corto y exacto de lo que se va a modificar (maximo 20 renglones).
             pendientes.Sort(
-                Function(a, b) ble.Invoke(a.Key).CompareTo(ble.Invoke(b.Key)))
+                Function(a, b) nivelDeClave.Invoke(a.Key).CompareTo(nivelDeClave.Invoke(b.Key)))
             Dim resumen As New StringBuilder()
             ' A set, so a product reached through several keys counts once in the total.
             Dim productos As New HashSet(Of Integer)()
             Dim renglones As Integer = 0
             For Each pendiente As KeyValuePair(Of String, Decimal) In pendientes
-                Dim filas As List(Of DataRow) = blf.Invoke(pendiente.Key)
+                Dim filas As List(Of DataRow) = filasDeClave.Invoke(pendiente.Key)
                 For Each fila As DataRow In filas
                     productos.Add(Convert.ToInt32(fila("Id")))
                 Next
@@ -294,12 +294,12 @@ Partial Public Class frmPrincipal
                 If rubro.Trim() = "" Then rubro = "(Sin rubro)"
                 If proveedor.Trim() = "" Then proveedor = "(Sin proveedor)"
                 Dim descripcion As String
-                Select Case ble.Invoke(pendiente.Key)
+                Select Case nivelDeClave.Invoke(pendiente.Key)
                     Case 2 : descripcion = rubro & " / " & proveedor
                     Case 3 : descripcion = "Producto: " & Convert.ToString(primera("Descripcion"))
                     Case Else : descripcion = If(pendiente.Key.StartsWith("C"), "Rubro " & rubro, "Proveedor " & proveedor)
                 End Select
-                resumen.AppendLine("   • " & descripcion & " → " & bkv.Invoke(pendiente.Value) & If(filas.Count > 1, "  (" & filas.Count & " productos)", ""))
+                resumen.AppendLine("   • " & descripcion & " → " & formatoPorcentaje.Invoke(pendiente.Value) & If(filas.Count > 1, "  (" & filas.Count & " productos)", ""))
             Next
             If renglones > 20 Then resumen.AppendLine("   … y " & (renglones - 20) & " más")
             Dim totalProductos As Integer = productos.Count
@@ -307,10 +307,10 @@ Partial Public Class frmPrincipal
 
             Dim porcentajePorProducto As New Dictionary(Of Integer, Decimal)
             Dim filaPorProducto As New Dictionary(Of Integer, DataRow)
-            ' pendientes was sorted by ble. When a product falls under several keys, it takes the
-            ' percentage of the key with the highest ble value, because that key is assigned last.
+            ' pendientes was sorted by nivelDeClave. When a product falls under several keys, it takes the
+            ' percentage of the key with the highest nivelDeClave value, because that key is assigned last.
             For Each pendiente As KeyValuePair(Of String, Decimal) In pendientes
-                For Each fila As DataRow In blf.Invoke(pendiente.Key)
+                For Each fila As DataRow In filasDeClave.Invoke(pendiente.Key)
                     Dim productoId As Integer = Convert.ToInt32(fila("Id"))
                     porcentajePorProducto(productoId) = pendiente.Value : filaPorProducto(productoId) = fila
                 Next
@@ -318,8 +318,8 @@ Partial Public Class frmPrincipal
             Dim actualizados As Integer = 0
             Dim sinCosto As Integer = 0
             ' Saved so the success path and the error path both restore the same cursor.
-            Dim cursorAnterior As Cursor = blg.dialogo.Cursor
-            blg.dialogo.Cursor = Cursors.WaitCursor
+            Dim cursorAnterior As Cursor = contexto.dialogo.Cursor
+            contexto.dialogo.Cursor = Cursors.WaitCursor
             Try
                 ' The backup runs as separate statements before the transaction. Each apply
                 ' empties the table and copies every row of ProductoStockSucursal for all lists,
@@ -333,7 +333,7 @@ Partial Public Class frmPrincipal
                         For Each item As KeyValuePair(Of Integer, Decimal) In porcentajePorProducto
                             ' Cost comes from the row read when the list was loaded; it is not
                             ' reread here.
-                            Dim costo As Decimal = blg.estado.principal.CostoBienDeFila(filaPorProducto(item.Key))
+                            Dim costo As Decimal = contexto.estado.principal.CostoBienDeFila(filaPorProducto(item.Key))
                             ' A zero or negative cost leaves the stored percentage and price
                             ' unchanged.
                             If costo <= 0 Then
@@ -351,24 +351,24 @@ Partial Public Class frmPrincipal
                     End Sub)
             Catch ex As Exception
                 ' porcentajesEscritos is not cleared on failure, so the written values stay for another attempt.
-                blg.dialogo.Cursor = cursorAnterior
+                contexto.dialogo.Cursor = cursorAnterior
                 MessageBox.Show("No se pudo aplicar el porcentaje (no se cambió nada):" & vbCrLf & ex.Message, "% por rubro / proveedor", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return
             End Try
-            blg.dialogo.Cursor = cursorAnterior
-            blg.estado.preciosCambiados = True 'Hubo actualizaciones de precios, hay que refrescar la pantalla principal al cerrar
+            contexto.dialogo.Cursor = cursorAnterior
+            contexto.estado.preciosCambiados = True 'Hubo actualizaciones de precios, hay que refrescar la pantalla principal al cerrar
             ' Cleared only after the transaction succeeds.
-            blg.estado.porcentajesEscritos.Clear()
+            contexto.estado.porcentajesEscritos.Clear()
             MessageBox.Show("Listo. Precios actualizados en """ & nombreLista & """: " & actualizados & If(sinCosto > 0, vbCrLf & "Sin costo cargado (no se tocaron): " & sinCosto, ""), "% por rubro / proveedor", MessageBoxButtons.OK, MessageBoxIcon.Information)
-            blc.Invoke()
+            recargar.Invoke()
         End Sub
 
-        Friend Sub blu(s As Object, e As EventArgs)
-            ' Records the current list as the baseline that blm reverts to when a change is
+        Friend Sub DialogoMostrado(s As Object, e As EventArgs)
+            ' Records the current list as the baseline that CboListaCambio reverts to when a change is
             ' declined.
-            blb = bky.SelectedValue
-            blc.Invoke()
-            bkp.Focus()
+            listaAceptada = cboLista.SelectedValue
+            recargar.Invoke()
+            txtBuscar.Focus()
         End Sub
 
     End Class

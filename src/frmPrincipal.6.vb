@@ -747,75 +747,75 @@ Partial Public Class frmPrincipal
 
     ' "% por rubro / proveedor": se escribe un % nuevo por rubro, proveedor, ambos o producto, se ve
     ' el precio que resulta y se graba en la lista (sucursal) elegida. El estado y los manejadores
-    ' están en fo / ContextoAjustePorcentajes / EstadoAjustePorcentajes (frmPrincipal.45.vb).
+    ' están en VentanaAjustePorcentajes / ContextoAjustePorcentajes / EstadoAjustePorcentajes (frmPrincipal.45.vb).
     Private Sub AbrirAjusteMasivoProductos(nombreGrilla As String)
         Using dlg As New Form() With {.Text = "% por rubro / proveedor", .ShowIcon = False, .StartPosition = FormStartPosition.CenterParent, .Size = New Size(1000, 620), .MinimizeBox = False, .MaximizeBox = False, .FormBorderStyle = FormBorderStyle.Sizable, .BackColor = Color.White}
             Controles.AdaptarPantalla(dlg)
-            Dim c As New fo With {.blg = New ContextoAjustePorcentajes(Nothing) With {.dialogo = dlg, .estado = New EstadoAjustePorcentajes With {.principal = Me}}}
+            Dim c As New VentanaAjustePorcentajes With {.contexto = New ContextoAjustePorcentajes(Nothing) With {.dialogo = dlg, .estado = New EstadoAjustePorcentajes With {.principal = Me}}}
             Dim gris As Color = Color.FromArgb(100, 116, 139)
             Dim lb As Func(Of String, Label) = Function(t) New Label() With {.Text = t, .AutoSize = True, .ForeColor = gris, .Margin = New Padding(0, 8, 4, 0)}
 
             ' ── Lista, agrupación y búsqueda ──
             Dim filtros As New FlowLayoutPanel() With {.Dock = DockStyle.Top, .Height = 44, .BackColor = Color.White, .WrapContents = False, .Padding = New Padding(8, 8, 8, 4)}
-            c.bky = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 180, .Margin = New Padding(0, 4, 12, 0), .DisplayMember = "Nombre", .ValueMember = "Id"}
-            c.bky.DataSource = BaseDatos.ObtenerTabla("SELECT Id, Nombre FROM Sucursales WHERE Activa=1 ORDER BY Nombre")
-            c.bkq = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 150, .Margin = New Padding(0, 4, 12, 0)}
-            c.bkq.Items.AddRange(New Object() {"Rubro", "Proveedor", "Rubro y proveedor"})
-            c.bkq.SelectedIndex = 0
-            c.bkp = New TextBox() With {.Width = 200, .Margin = New Padding(0, 4, 0, 0), .Font = New Font("Segoe UI", 10.0!), .BorderStyle = BorderStyle.FixedSingle}
+            c.cboLista = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 180, .Margin = New Padding(0, 4, 12, 0), .DisplayMember = "Nombre", .ValueMember = "Id"}
+            c.cboLista.DataSource = BaseDatos.ObtenerTabla("SELECT Id, Nombre FROM Sucursales WHERE Activa=1 ORDER BY Nombre")
+            c.cboAgrupar = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 150, .Margin = New Padding(0, 4, 12, 0)}
+            c.cboAgrupar.Items.AddRange(New Object() {"Rubro", "Proveedor", "Rubro y proveedor"})
+            c.cboAgrupar.SelectedIndex = 0
+            c.txtBuscar = New TextBox() With {.Width = 200, .Margin = New Padding(0, 4, 0, 0), .Font = New Font("Segoe UI", 10.0!), .BorderStyle = BorderStyle.FixedSingle}
             Dim btnLimpiar As New Button() With {.Text = "✕", .Size = New Size(28, 26), .Margin = New Padding(2, 4, 0, 0), .FlatStyle = FlatStyle.Flat}
-            filtros.Controls.AddRange(New Control() {lb("Lista:"), c.bky, lb("Agrupar por:"), c.bkq, lb("Buscar producto:"), c.bkp, btnLimpiar})
+            filtros.Controls.AddRange(New Control() {lb("Lista:"), c.cboLista, lb("Agrupar por:"), c.cboAgrupar, lb("Buscar producto:"), c.txtBuscar, btnLimpiar})
 
             ' ── Grilla: una fila por clave; solo "Nuevo" se edita ──
-            c.bko = New DataGridView() With {.Dock = DockStyle.Fill, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill, .SelectionMode = DataGridViewSelectionMode.CellSelect, .EditMode = DataGridViewEditMode.EditOnEnter}
-            EstiloGrillaPetShop(c.bko)
-            c.bkr = New DataGridViewTextBoxColumn() With {.Name = "Rubro", .HeaderText = "Rubro", .ReadOnly = True}
-            c.bks = New DataGridViewTextBoxColumn() With {.Name = "Proveedor", .HeaderText = "Proveedor", .ReadOnly = True}
-            c.bkt = New DataGridViewTextBoxColumn() With {.Name = "Producto", .HeaderText = "Producto", .ReadOnly = True, .FillWeight = 200}
-            c.bku = New DataGridViewTextBoxColumn() With {.Name = "Productos", .HeaderText = "Productos", .ReadOnly = True, .FillWeight = 60}
-            c.bko.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Clave", .Visible = False})
-            c.bko.Columns.AddRange(c.bkr, c.bks, c.bkt, c.bku)
-            c.bko.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Actual", .HeaderText = "% actual", .ReadOnly = True})
-            c.bko.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Nuevo", .HeaderText = "Nuevo %", .FillWeight = 70})
-            c.bko.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Precio", .HeaderText = "Precio nuevo", .ReadOnly = True})
+            c.grilla = New DataGridView() With {.Dock = DockStyle.Fill, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill, .SelectionMode = DataGridViewSelectionMode.CellSelect, .EditMode = DataGridViewEditMode.EditOnEnter}
+            EstiloGrillaPetShop(c.grilla)
+            c.colRubro = New DataGridViewTextBoxColumn() With {.Name = "Rubro", .HeaderText = "Rubro", .ReadOnly = True}
+            c.colProveedor = New DataGridViewTextBoxColumn() With {.Name = "Proveedor", .HeaderText = "Proveedor", .ReadOnly = True}
+            c.colProducto = New DataGridViewTextBoxColumn() With {.Name = "Producto", .HeaderText = "Producto", .ReadOnly = True, .FillWeight = 200}
+            c.colCantidad = New DataGridViewTextBoxColumn() With {.Name = "Productos", .HeaderText = "Productos", .ReadOnly = True, .FillWeight = 60}
+            c.grilla.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Clave", .Visible = False})
+            c.grilla.Columns.AddRange(c.colRubro, c.colProveedor, c.colProducto, c.colCantidad)
+            c.grilla.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Actual", .HeaderText = "% actual", .ReadOnly = True})
+            c.grilla.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Nuevo", .HeaderText = "Nuevo %", .FillWeight = 70})
+            c.grilla.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "Precio", .HeaderText = "Precio nuevo", .ReadOnly = True})
 
             ' ── Pie: % para todas, borrar, aplicar y estado ──
             Dim pie As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .Height = 48, .BackColor = Color.FromArgb(245, 248, 250), .WrapContents = False, .Padding = New Padding(8, 8, 8, 4)}
-            c.bld = New TextBox() With {.Width = 70, .Margin = New Padding(0, 4, 4, 0), .Font = New Font("Segoe UI", 10.0!), .BorderStyle = BorderStyle.FixedSingle}
+            c.txtPorcentajeTodas = New TextBox() With {.Width = 70, .Margin = New Padding(0, 4, 4, 0), .Font = New Font("Segoe UI", 10.0!), .BorderStyle = BorderStyle.FixedSingle}
             Dim btnTodas As New Button() With {.Text = "Aplicar a todas las filas", .AutoSize = True, .FlatStyle = FlatStyle.Flat}
             Dim btnBorrar As New Button() With {.Text = "Borrar lo escrito", .AutoSize = True, .FlatStyle = FlatStyle.Flat}
             Dim btnAplicar As New Button() With {.Text = "Aplicar todo a la base", .AutoSize = True, .FlatStyle = FlatStyle.Flat, .BackColor = Color.FromArgb(123, 31, 162), .ForeColor = Color.White, .Margin = New Padding(12, 3, 3, 3)}
-            c.bkx = New Label() With {.AutoSize = True, .ForeColor = gris, .Margin = New Padding(12, 8, 0, 0)}
-            pie.Controls.AddRange(New Control() {lb("% para todas:"), c.bld, btnTodas, btnBorrar, btnAplicar, c.bkx})
+            c.lblEstado = New Label() With {.AutoSize = True, .ForeColor = gris, .Margin = New Padding(12, 8, 0, 0)}
+            pie.Controls.AddRange(New Control() {lb("% para todas:"), c.txtPorcentajeTodas, btnTodas, btnBorrar, btnAplicar, c.lblEstado})
 
-            c.bkz = AddressOf c.blj
-            c.blc = AddressOf c.blk
-            c.bkv = Function(d) d.ToString("0.##", c.blg.estado.cultura) & " %"
-            c.ble = Function(clave) If(clave.StartsWith("I"), 3, If(clave.Contains("|"), 2, If(clave.StartsWith("P"), 1, 0)))
-            ' Filas de tablaProductos de una clave de cualquier agrupación (armada como en fo.blj).
-            c.blf = Function(clave)
-                        If c.blg.estado.filasPorClave.ContainsKey(clave) Then Return c.blg.estado.filasPorClave(clave)
+            c.reconstruirFilas = AddressOf c.ConstruirFilas
+            c.recargar = AddressOf c.CargarProductos
+            c.formatoPorcentaje = Function(d) d.ToString("0.##", c.contexto.estado.cultura) & " %"
+            c.nivelDeClave = Function(clave) If(clave.StartsWith("I"), 3, If(clave.Contains("|"), 2, If(clave.StartsWith("P"), 1, 0)))
+            ' Filas de tablaProductos de una clave de cualquier agrupación (armada como en VentanaAjustePorcentajes.ConstruirFilas).
+            c.filasDeClave = Function(clave)
+                        If c.contexto.estado.filasPorClave.ContainsKey(clave) Then Return c.contexto.estado.filasPorClave(clave)
                         Dim filas As New List(Of DataRow)
-                        For Each r As DataRow In c.blg.estado.tablaProductos.Rows
+                        For Each r As DataRow In c.contexto.estado.tablaProductos.Rows
                             Dim cat As String = "C" & Convert.ToString(r("Cat")), prov As String = "P" & Convert.ToString(r("Prov"))
-                            If clave = {cat, prov, cat & "|" & prov, "I" & Convert.ToString(r("Id"))}(c.ble(clave)) Then filas.Add(r)
+                            If clave = {cat, prov, cat & "|" & prov, "I" & Convert.ToString(r("Id"))}(c.nivelDeClave(clave)) Then filas.Add(r)
                         Next
                         Return filas
                     End Function
             ' Guarda (o quita, si quedó vacío) el % escrito en la fila, bajo su clave.
-            c.bla = Sub(fila)
+            c.guardarEscrito = Sub(fila)
                         Dim clave As String = Convert.ToString(fila.Cells("Clave").Value)
                         Dim texto As String = Convert.ToString(fila.Cells("Nuevo").Value).Trim()
-                        If texto = "" Then c.blg.estado.porcentajesEscritos.Remove(clave) Else c.blg.estado.porcentajesEscritos(clave) = texto
+                        If texto = "" Then c.contexto.estado.porcentajesEscritos.Remove(clave) Else c.contexto.estado.porcentajesEscritos(clave) = texto
                     End Sub
             ' Vista previa: Costo Bien × (1 + % escrito) de los productos de la fila (mínimo a máximo).
-            c.bkw = Sub(fila)
+            c.mostrarPrecioNuevo = Sub(fila)
                         Dim pct As Decimal
                         If Not LeerPorcentajeCelda(fila.Cells("Nuevo").Value, pct) Then
                             fila.Cells("Precio").Value = If(Convert.ToString(fila.Cells("Nuevo").Value).Trim() = "", "", "% no válido")
                             Return
                         End If
-                        Dim precios As List(Of Decimal) = c.blf(Convert.ToString(fila.Cells("Clave").Value)).Select(Function(r) CostoBienDeFila(r)).Where(Function(x) x > 0).Select(Function(x) Math.Round(x * (1 + pct / 100D), 2)).ToList()
+                        Dim precios As List(Of Decimal) = c.filasDeClave(Convert.ToString(fila.Cells("Clave").Value)).Select(Function(r) CostoBienDeFila(r)).Where(Function(x) x > 0).Select(Function(x) Math.Round(x * (1 + pct / 100D), 2)).ToList()
                         If precios.Count = 0 Then
                             fila.Cells("Precio").Value = "sin costo"
                         ElseIf precios.Min() = precios.Max() Then
@@ -825,22 +825,22 @@ Partial Public Class frmPrincipal
                         End If
                     End Sub
 
-            AddHandler c.bky.SelectedIndexChanged, AddressOf c.blm
-            AddHandler c.bkq.SelectedIndexChanged, AddressOf c.bln
-            BuscadorPalabras.Activar(c.bkp, AddressOf c.blo)
-            AddHandler btnLimpiar.Click, AddressOf c.blp
-            AddHandler c.bko.CellEndEdit, AddressOf c.bll
-            AddHandler btnTodas.Click, AddressOf c.blq
-            AddHandler btnBorrar.Click, AddressOf c.blr
-            AddHandler btnAplicar.Click, AddressOf c.bls
-            AddHandler dlg.Shown, AddressOf c.blu
+            AddHandler c.cboLista.SelectedIndexChanged, AddressOf c.CboListaCambio
+            AddHandler c.cboAgrupar.SelectedIndexChanged, AddressOf c.CboAgruparCambio
+            BuscadorPalabras.Activar(c.txtBuscar, AddressOf c.BusquedaCambiada)
+            AddHandler btnLimpiar.Click, AddressOf c.LimpiarBusqueda
+            AddHandler c.grilla.CellEndEdit, AddressOf c.GrillaCellEndEdit
+            AddHandler btnTodas.Click, AddressOf c.AplicarATodasLasFilas
+            AddHandler btnBorrar.Click, AddressOf c.BorrarEscrito
+            AddHandler btnAplicar.Click, AddressOf c.AplicarEnBase
+            AddHandler dlg.Shown, AddressOf c.DialogoMostrado
 
             ' The grid is added first so it fills what the bars leave.
-            dlg.Controls.Add(c.bko)
+            dlg.Controls.Add(c.grilla)
             dlg.Controls.Add(pie)
             dlg.Controls.Add(filtros)
             dlg.ShowDialog(Me)
-            If c.blg.estado.preciosCambiados Then CargarGrilla(nombreGrilla, "Productos")
+            If c.contexto.estado.preciosCambiados Then CargarGrilla(nombreGrilla, "Productos")
         End Using
     End Sub
 End Class
