@@ -385,186 +385,186 @@ Partial Public Class frmPrincipal
         End Sub
     End Class
 
-    Friend NotInheritable Class ft
+    Friend NotInheritable Class EventosCardModulo
         ''' <summary>
-        ''' The handlers come in pairs. bmn, bmr, bmv and bmz pass True to bmk, while bmp, bmt, bmx
-        ''' and bnb pass False. bnd, bnf, bnh and bnj all call bml.
+        ''' The handlers come in pairs. The MouseEnter ones (Card, Imagen, Titulo, Descripcion) pass True
+        ''' to accionHover, while the MouseLeave ones pass False. The four Click handlers all call accion.
         ''' </summary>
-        Public bmj As TableLayoutPanel
-        Public bmk As Action(Of Boolean)
-        Public bml As Action
+        Public card As TableLayoutPanel
+        Public accionHover As Action(Of Boolean)
+        Public accion As Action
 
-        Friend Sub bmm(activo As Boolean)
-            bmj.BackColor = If(activo, Color.FromArgb(240, 255, 250), Color.White)
+        Friend Sub PintarHover(activo As Boolean)
+            card.BackColor = If(activo, Color.FromArgb(240, 255, 250), Color.White)
         End Sub
 
-        Friend Sub bmn(a0 As Object, a1 As EventArgs)
-            bmo()
+        Friend Sub CardMouseEnter(s As Object, e As EventArgs)
+            EntrarCard()
         End Sub
 
-        Friend Sub bmo()
-            bmk.Invoke(True)
+        Friend Sub EntrarCard()
+            accionHover.Invoke(True)
         End Sub
 
-        Friend Sub bmp(a0 As Object, a1 As EventArgs)
-            bmq()
+        Friend Sub CardMouseLeave(s As Object, e As EventArgs)
+            SalirCard()
         End Sub
 
-        Friend Sub bmq()
-            bmk.Invoke(False)
+        Friend Sub SalirCard()
+            accionHover.Invoke(False)
         End Sub
 
-        Friend Sub bmr(a0 As Object, a1 As EventArgs)
-            bms()
+        Friend Sub ImagenMouseEnter(s As Object, e As EventArgs)
+            EntrarImagen()
         End Sub
 
-        Friend Sub bms()
-            bmk.Invoke(True)
+        Friend Sub EntrarImagen()
+            accionHover.Invoke(True)
         End Sub
 
-        Friend Sub bmt(a0 As Object, a1 As EventArgs)
-            bmu()
+        Friend Sub ImagenMouseLeave(s As Object, e As EventArgs)
+            SalirImagen()
         End Sub
 
-        Friend Sub bmu()
-            bmk.Invoke(False)
+        Friend Sub SalirImagen()
+            accionHover.Invoke(False)
         End Sub
 
-        Friend Sub bmv(a0 As Object, a1 As EventArgs)
-            bmw()
+        Friend Sub TituloMouseEnter(s As Object, e As EventArgs)
+            EntrarTitulo()
         End Sub
 
-        Friend Sub bmw()
-            bmk.Invoke(True)
+        Friend Sub EntrarTitulo()
+            accionHover.Invoke(True)
         End Sub
 
-        Friend Sub bmx(a0 As Object, a1 As EventArgs)
-            bmy()
+        Friend Sub TituloMouseLeave(s As Object, e As EventArgs)
+            SalirTitulo()
         End Sub
 
-        Friend Sub bmy()
-            bmk.Invoke(False)
+        Friend Sub SalirTitulo()
+            accionHover.Invoke(False)
         End Sub
 
-        Friend Sub bmz(a0 As Object, a1 As EventArgs)
-            bna()
+        Friend Sub DescripcionMouseEnter(s As Object, e As EventArgs)
+            EntrarDescripcion()
         End Sub
 
-        Friend Sub bna()
-            bmk.Invoke(True)
+        Friend Sub EntrarDescripcion()
+            accionHover.Invoke(True)
         End Sub
 
-        Friend Sub bnb(a0 As Object, a1 As EventArgs)
-            bnc()
+        Friend Sub DescripcionMouseLeave(s As Object, e As EventArgs)
+            SalirDescripcion()
         End Sub
 
-        Friend Sub bnc()
-            bmk.Invoke(False)
+        Friend Sub SalirDescripcion()
+            accionHover.Invoke(False)
         End Sub
 
-        Friend Sub bnd(a0 As Object, a1 As EventArgs)
-            bne()
+        Friend Sub CardClick(s As Object, e As EventArgs)
+            ClicCard()
         End Sub
 
-        Friend Sub bne()
-            bml.Invoke()
+        Friend Sub ClicCard()
+            accion.Invoke()
         End Sub
 
-        Friend Sub bnf(a0 As Object, a1 As EventArgs)
-            bng()
+        Friend Sub ImagenClick(s As Object, e As EventArgs)
+            ClicImagen()
         End Sub
 
-        Friend Sub bng()
-            bml.Invoke()
+        Friend Sub ClicImagen()
+            accion.Invoke()
         End Sub
 
-        Friend Sub bnh(a0 As Object, a1 As EventArgs)
-            bni()
+        Friend Sub TituloClick(s As Object, e As EventArgs)
+            ClicTitulo()
         End Sub
 
-        Friend Sub bni()
-            bml.Invoke()
+        Friend Sub ClicTitulo()
+            accion.Invoke()
         End Sub
 
-        Friend Sub bnj(a0 As Object, a1 As EventArgs)
-            bnk()
+        Friend Sub DescripcionClick(s As Object, e As EventArgs)
+            ClicDescripcion()
         End Sub
 
-        Friend Sub bnk()
-            bml.Invoke()
+        Friend Sub ClicDescripcion()
+            accion.Invoke()
         End Sub
     End Class
 
-    Friend NotInheritable Class fu
-        Public bnl As Action
+    Friend NotInheritable Class EventosBtnAccesoRapido
+        Public accion As Action
 
-        Friend Sub bnm(a0 As Object, a1 As EventArgs)
-            bnn()
+        Friend Sub BtnClick(s As Object, e As EventArgs)
+            ClicBoton()
         End Sub
 
-        Friend Sub bnn()
-            bnl.Invoke()
+        Friend Sub ClicBoton()
+            accion.Invoke()
         End Sub
     End Class
 
-    Friend NotInheritable Class fv
+    Friend NotInheritable Class EventosCardValor
         ''' <summary>
-        ''' The handlers alternate as well: bnr, bnv and bnz pass True to bnp, while bnt, bnx and
-        ''' bob pass False.
+        ''' The handlers alternate as well: CardMouseEnter, TituloMouseEnter and SubtituloMouseEnter pass
+        ''' True to accionHover, while CardMouseLeave, TituloMouseLeave and SubtituloMouseLeave pass False.
         ''' </summary>
-        Public bno As TableLayoutPanel
-        Public bnp As Action(Of Boolean)
+        Public card As TableLayoutPanel
+        Public accionHover As Action(Of Boolean)
 
-        Friend Sub bnq(activo As Boolean)
-            bno.BackColor = If(activo, Color.FromArgb(240, 255, 250), Color.White)
+        Friend Sub PintarHover(activo As Boolean)
+            card.BackColor = If(activo, Color.FromArgb(240, 255, 250), Color.White)
         End Sub
 
-        Friend Sub bnr(a0 As Object, a1 As EventArgs)
-            bns()
+        Friend Sub CardMouseEnter(s As Object, e As EventArgs)
+            EntrarCard()
         End Sub
 
-        Friend Sub bns()
-            bnp.Invoke(True)
+        Friend Sub EntrarCard()
+            accionHover.Invoke(True)
         End Sub
 
-        Friend Sub bnt(a0 As Object, a1 As EventArgs)
-            bnu()
+        Friend Sub CardMouseLeave(s As Object, e As EventArgs)
+            SalirCard()
         End Sub
 
-        Friend Sub bnu()
-            bnp.Invoke(False)
+        Friend Sub SalirCard()
+            accionHover.Invoke(False)
         End Sub
 
-        Friend Sub bnv(a0 As Object, a1 As EventArgs)
-            bnw()
+        Friend Sub TituloMouseEnter(s As Object, e As EventArgs)
+            EntrarTitulo()
         End Sub
 
-        Friend Sub bnw()
-            bnp.Invoke(True)
+        Friend Sub EntrarTitulo()
+            accionHover.Invoke(True)
         End Sub
 
-        Friend Sub bnx(a0 As Object, a1 As EventArgs)
-            bny()
+        Friend Sub TituloMouseLeave(s As Object, e As EventArgs)
+            SalirTitulo()
         End Sub
 
-        Friend Sub bny()
-            bnp.Invoke(False)
+        Friend Sub SalirTitulo()
+            accionHover.Invoke(False)
         End Sub
 
-        Friend Sub bnz(a0 As Object, a1 As EventArgs)
-            boa()
+        Friend Sub SubtituloMouseEnter(s As Object, e As EventArgs)
+            EntrarSubtitulo()
         End Sub
 
-        Friend Sub boa()
-            bnp.Invoke(True)
+        Friend Sub EntrarSubtitulo()
+            accionHover.Invoke(True)
         End Sub
 
-        Friend Sub bob(a0 As Object, a1 As EventArgs)
-            boc()
+        Friend Sub SubtituloMouseLeave(s As Object, e As EventArgs)
+            SalirSubtitulo()
         End Sub
 
-        Friend Sub boc()
-            bnp.Invoke(False)
+        Friend Sub SalirSubtitulo()
+            accionHover.Invoke(False)
         End Sub
     End Class
 
