@@ -83,7 +83,7 @@ Partial Public Class frmPrincipal
             .BackColor = Color.FromArgb(245, 248, 250)
         }
         ' Fila superior extra (solo Productos y Proveedores)
-        Dim pnlGiftcardLabel As Panel = Nothing
+        Dim pnlFilaSuperior As Panel = Nothing
         ' Buttons wrap onto more rows when the bar is narrower than they are, so none is left out
         ' of view (AutoScroll is off).
         Dim flw As New FlowLayoutPanel With {
@@ -365,15 +365,15 @@ Partial Public Class frmPrincipal
 
             ' En Productos y Proveedores, el buscador va en un panel separado arriba de todo
             If entidad = "Productos" OrElse entidad = "Proveedores" Then
-                ' pnlGiftcardLabel is created only here, so it is non-Nothing exactly for
+                ' pnlFilaSuperior is created only here, so it is non-Nothing exactly for
                 ' Productos and Proveedores. The status combo, the Excel/PDF row and the counter
                 ' test it to choose between this row and the action bar.
-                pnlGiftcardLabel = New Panel With {
+                pnlFilaSuperior = New Panel With {
                     .Dock = DockStyle.Top, .Height = 46,
                     .BackColor = Color.FromArgb(245, 248, 250)
                 }
                 pnlFiltros.Dock = DockStyle.Right
-                pnlGiftcardLabel.Controls.Add(pnlFiltros)
+                pnlFilaSuperior.Controls.Add(pnlFiltros)
             Else
                 ' Para otras entidades, va en la barra de acciones
                 pnlBarra.Controls.Add(pnlFiltros)
@@ -410,8 +410,8 @@ Partial Public Class frmPrincipal
             cboEstadoGrilla(nombre) = cbo
             ' Para Productos y Proveedores, va en el panel de arriba
             ' Para otras entidades, va en la barra de acciones
-            If pnlGiftcardLabel IsNot Nothing Then
-                pnlGiftcardLabel.Controls.Add(pnlEstado)
+            If pnlFilaSuperior IsNot Nothing Then
+                pnlFilaSuperior.Controls.Add(pnlEstado)
             Else
                 ' In the action bar this panel is added after the search panel, and both dock
                 ' Right. The status combo therefore sits at the far right, with the search to its
@@ -434,8 +434,8 @@ Partial Public Class frmPrincipal
             flwExcelPdf.Controls.Add(btnPdf)
 
             ' Va en el panel de arriba; si no existe, los botones vuelven a la barra
-            If pnlGiftcardLabel IsNot Nothing Then
-                pnlGiftcardLabel.Controls.Add(flwExcelPdf)
+            If pnlFilaSuperior IsNot Nothing Then
+                pnlFilaSuperior.Controls.Add(flwExcelPdf)
             Else
                 flw.Controls.Add(btnXls)
                 flw.Controls.Add(btnPdf)
@@ -457,8 +457,8 @@ Partial Public Class frmPrincipal
             ' Guardar el label para actualizarlo con el conteo real
             lblConteoProductos(nombre) = lblConteo
             ' Va en el panel de arriba; si no existe, en la barra de acciones
-            If pnlGiftcardLabel IsNot Nothing Then
-                pnlGiftcardLabel.Controls.Add(lblConteo)
+            If pnlFilaSuperior IsNot Nothing Then
+                pnlFilaSuperior.Controls.Add(lblConteo)
             Else
                 pnlBarra.Controls.Add(lblConteo)
             End If
@@ -486,7 +486,7 @@ Partial Public Class frmPrincipal
         ' ── Turnos: buscador avanzado en la barra de acciones ──────────────
         If entidad = "Turnos" Then
             Dim nombreTurnos As String = nombre
-            Dim clrAmarillo = Color.FromArgb(59, 130, 246)
+            Dim clrAzul = Color.FromArgb(59, 130, 246)
 
             Dim pnlBuscadorTurnos As New Panel With {
                 .Width = 540, .Dock = DockStyle.Right,
@@ -519,7 +519,7 @@ Partial Public Class frmPrincipal
             }
             Dim btnBuscarTurnos As New Button With {
                 .Text = "Buscar", .Dock = DockStyle.Fill,
-                .BackColor = clrAmarillo, .ForeColor = Color.White,
+                .BackColor = clrAzul, .ForeColor = Color.White,
                 .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 8.5F),
                 .Margin = New Padding(0)
             }
@@ -565,7 +565,7 @@ Partial Public Class frmPrincipal
         ' ── Recordatorios: buscador avanzado en la barra de acciones ────────
         If entidad = "Recordatorios" Then
             Dim nombreRec As String = nombre
-            Dim clrAmarillo = Color.FromArgb(59, 130, 246)
+            Dim clrAzul = Color.FromArgb(59, 130, 246)
             Dim pnlBuscadorRec As New Panel With {
                 .Width = 540, .Dock = DockStyle.Right,
                 .BackColor = Color.FromArgb(245, 248, 250)
@@ -594,7 +594,7 @@ Partial Public Class frmPrincipal
             }
             Dim btnBuscarRec As New Button With {
                 .Text = "Buscar", .Dock = DockStyle.Fill,
-                .BackColor = clrAmarillo, .ForeColor = Color.White,
+                .BackColor = clrAzul, .ForeColor = Color.White,
                 .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 8.5F),
                 .Margin = New Padding(0)
             }
@@ -629,7 +629,7 @@ Partial Public Class frmPrincipal
         ' ── Pedidos: buscador avanzado en la barra de acciones ─────────────
         If entidad = "Pedidos" Then
             Dim nombrePed As String = nombre
-            Dim clrAmarillo = Color.FromArgb(59, 130, 246)
+            Dim clrAzul = Color.FromArgb(59, 130, 246)
             Dim pnlBuscadorPed As New Panel With {
                 .Width = 540, .Dock = DockStyle.Right,
                 .BackColor = Color.FromArgb(245, 248, 250)
@@ -658,7 +658,7 @@ Partial Public Class frmPrincipal
             }
             Dim btnBuscarPed As New Button With {
                 .Text = "Buscar", .Dock = DockStyle.Fill,
-                .BackColor = clrAmarillo, .ForeColor = Color.White,
+                .BackColor = clrAzul, .ForeColor = Color.White,
                 .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 8.5F),
                 .Margin = New Padding(0)
             }
@@ -733,8 +733,8 @@ Partial Public Class frmPrincipal
         ' This row is added before pnlBarra, and both dock Top. The last added is laid out first,
         ' so the action bar sits above this row, and the grid, added earlier with Fill, takes the
         ' space left over.
-        If pnlGiftcardLabel IsNot Nothing Then
-            tab.Controls.Add(pnlGiftcardLabel)
+        If pnlFilaSuperior IsNot Nothing Then
+            tab.Controls.Add(pnlFilaSuperior)
         End If
         tab.Controls.Add(pnlBarra)
         tabs.TabPages.Add(tab)
