@@ -78,21 +78,21 @@ Public Class BaseDatos
 
         If Not match.Success Then Return False
 
-        Dim tablaNodo As String = match.Groups(1).Value
-        Dim columnaNodo As String = match.Groups(2).Value
+        Dim tablaCondicion As String = match.Groups(1).Value
+        Dim columnaCondicion As String = match.Groups(2).Value
         Dim tablaAlter As String = match.Groups(3).Value
         Dim columnaAlter As String = match.Groups(4).Value
         Dim definicionOriginal As String = match.Groups(5).Value.Trim()
 
         ' If the IF part and the ALTER part name different tables or columns, the statement is
         ' consumed and nothing runs.
-        If Not String.Equals(tablaNodo, tablaAlter, System.StringComparison.OrdinalIgnoreCase) Then Return True
-        If Not String.Equals(columnaNodo, columnaAlter, System.StringComparison.OrdinalIgnoreCase) Then Return True
+        If Not String.Equals(tablaCondicion, tablaAlter, System.StringComparison.OrdinalIgnoreCase) Then Return True
+        If Not String.Equals(columnaCondicion, columnaAlter, System.StringComparison.OrdinalIgnoreCase) Then Return True
 
-        Dim columnas = ObtenerTabla("PRAGMA table_info(" & tablaNodo & ")")
+        Dim columnas = ObtenerTabla("PRAGMA table_info(" & tablaCondicion & ")")
         Dim existe As Boolean = False
         For Each fila As DataRow In columnas.Rows
-            If String.Equals(CStr(fila("name")), columnaNodo, System.StringComparison.OrdinalIgnoreCase) Then
+            If String.Equals(CStr(fila("name")), columnaCondicion, System.StringComparison.OrdinalIgnoreCase) Then
                 existe = True
                 Exit For
             End If
@@ -106,7 +106,7 @@ Public Class BaseDatos
         Dim definicion As String = If(definicionOriginal.IndexOf("VARBINARY", StringComparison.OrdinalIgnoreCase) >= 0, "BLOB", "TEXT")
         ' This statement does not match the IF pattern, so the recursive call goes straight to
         ' execution.
-        EjecutarSQL("ALTER TABLE " & tablaNodo & " ADD COLUMN " & columnaNodo & " " & definicion)
+        EjecutarSQL("ALTER TABLE " & tablaCondicion & " ADD COLUMN " & columnaCondicion & " " & definicion)
         Return True
     End Function
 
@@ -798,7 +798,7 @@ Public Class BaseDatos
     ''' case-sensitive, so a query written any other way passes through unchanged.
     ''' </summary>
     Private Shared Function ConvertirSql(sql As String) As String
-        Dim convertido As Object = sql
+        Dim convertido As String = sql
 
         ' SQL Server usa "SELECT TOP n". SQLite usa LIMIT al final de la consulta.
         ' "SELECT DISTINCT TOP n" keeps its DISTINCT.

@@ -40,7 +40,7 @@ Public Class CalculadoraFormulaProveedor
             Return False
         End If
 
-        Dim resultado As Object = costoBase
+        Dim resultado As Decimal = costoBase
         For Each item As OperacionFormula In operaciones
             Dim operador = NormalizarOperador(item.Operador)
 
@@ -107,7 +107,7 @@ Public Class CalculadoraFormulaProveedor
             Return False
         End If
 
-        Dim resultado As Object = totalLista
+        Dim resultado As Decimal = totalLista
 
         ' The order must be reversed because percentage and fixed steps do not commute.
         For i As Integer = operaciones.Count - 1 To 0 Step -1
