@@ -257,7 +257,7 @@ Public NotInheritable Class ImpresionTabla
         For Each r As DataGridViewRow In grilla.Rows
             ' Rows hidden by the on-screen filter and the placeholder new row are skipped.
             If r.IsNewRow OrElse Not r.Visible Then Continue For
-            Dim almac(cols.Count - 1) As String
+            Dim textos(cols.Count - 1) As String
             For i = 0 To cols.Count - 1
                 ' Cells are read by the column's Index in the grid, while cols itself is in
                 ' display order.
@@ -267,7 +267,7 @@ Public NotInheritable Class ImpresionTabla
                     _cols(i).Numerica = True
                     _cols(i).Decimales = EsTipoDecimal(v.GetType())
                 End If
-                almac(i) = TextoCelda(v, cols(i))
+                textos(i) = TextoCelda(v, cols(i))
                 ' Totals add the raw values, not the formatted text, so the grid's Format
                 ' never changes the sum. tieneNum keeps a column with only empty cells from
                 ' getting a 0 total.
@@ -275,7 +275,7 @@ Public NotInheritable Class ImpresionTabla
                     totNum(i) += Convert.ToDecimal(v) : tieneNum(i) = True
                 End If
             Next
-            _filas.Add(almac)
+            _filas.Add(textos)
         Next
 
         ' Totales: sólo columnas numéricas que lleven montos (no códigos, % ni números de comprobante).
@@ -335,11 +335,11 @@ Public NotInheritable Class ImpresionTabla
         Dim n = _cols.Count
         ' More columns get a smaller font: over 12 columns use 7 pt, 9 to 12 use 7.5 pt, and
         ' up to 8 use 8.5 pt.
-        Dim tamFuerza = If(n > 12, 7.0!, If(n > 8, 7.5!, 8.5!))
+        Dim tamFuente = If(n > 12, 7.0!, If(n > 8, 7.5!, 8.5!))
         If _fuente IsNot Nothing Then _fuente.Dispose()
         If _fuenteBold IsNot Nothing Then _fuenteBold.Dispose()
-        _fuente = New Font("Segoe UI", tamFuerza)
-        _fuenteBold = New Font("Segoe UI", tamFuerza, FontStyle.Bold)
+        _fuente = New Font("Segoe UI", tamFuente)
+        _fuenteBold = New Font("Segoe UI", tamFuente, FontStyle.Bold)
 
         Dim total As Single = 0
         For i = 0 To n - 1

@@ -191,7 +191,7 @@ Public Module TemaPribera
         ' Fondo claro: botón clásico.
         Dim esClasico As Boolean = Luminancia(fondo) >= 0.86F
         ' Fondo de color con letra clara.
-        Dim esNarrativo As Boolean = Not esClasico AndAlso Luminancia(btn.ForeColor) >= 0.8F
+        Dim esDeColor As Boolean = Not esClasico AndAlso Luminancia(btn.ForeColor) >= 0.8F
         ' Un botón plano sin borde.
         Dim sinBordeBase As Boolean = (btn.FlatStyle = FlatStyle.Flat) AndAlso btn.FlatAppearance.BorderSize = 0
         ' Un botón que se confunde con su entorno conserva su color.
@@ -222,9 +222,9 @@ Public Module TemaPribera
                 btn.FlatAppearance.BorderSize = 0
             End If
             colorIcono = btn.ForeColor
-        ElseIf EsPeligro(texto) AndAlso (esNarrativo OrElse esClasico) Then
+        ElseIf EsPeligro(texto) AndAlso (esDeColor OrElse esClasico) Then
             ' Acción destructiva: blanco con letra roja.
-            est.Normalizado = esNarrativo
+            est.Normalizado = esDeColor
             btn.BackColor = Color.White
             btn.ForeColor = ColorRojo
             btn.FlatAppearance.BorderSize = 1
@@ -232,7 +232,7 @@ Public Module TemaPribera
             btn.FlatAppearance.MouseOverBackColor = Color.FromArgb(254, 242, 242)
             btn.FlatAppearance.MouseDownBackColor = Color.FromArgb(254, 226, 226)
             colorIcono = ColorRojo
-        ElseIf esNarrativo AndAlso EsSecundario(texto) AndAlso Not EsAccionPrincipal(btn) Then
+        ElseIf esDeColor AndAlso EsSecundario(texto) AndAlso Not EsAccionPrincipal(btn) Then
             ' Acción secundaria pintada de color: pasa a blanco, el icono
             ' conserva el color de la acción.
             est.Normalizado = True
@@ -245,7 +245,7 @@ Public Module TemaPribera
             btn.FlatAppearance.BorderColor = Color.Empty
             btn.FlatAppearance.MouseOverBackColor = Color.Empty
             btn.FlatAppearance.MouseDownBackColor = Color.Empty
-        ElseIf esNarrativo Then
+        ElseIf esDeColor Then
             ' Botón de color: se lleva al tono de la paleta.
             Dim colorTono As Color = NormalizarColor(fondo)
             ' Every palette colour maps to itself in NormalizarColor, so a button already in a
@@ -706,30 +706,30 @@ Public Module TemaPribera
         Dim rt As New Rectangle(ti, btn.Padding.Top, Math.Max(1, btn.Width - ti - td), Math.Max(1, btn.Height - btn.Padding.Top - btn.Padding.Bottom))
         ' With UseMnemonic, an ampersand marks an access key and is not drawn. Otherwise it is
         ' drawn literally.
-        Dim mapT = If(btn.UseMnemonic, TextFormatFlags.HidePrefix, TextFormatFlags.NoPrefix)
+        Dim flagsMnemonico = If(btn.UseMnemonic, TextFormatFlags.HidePrefix, TextFormatFlags.NoPrefix)
         Dim texto = TextoAMostrar(btn)
         ' Only a line feed switches the text to word wrapping.
         Dim multilinea = texto.IndexOf(Chr(10)) >= 0
-        Dim fl As TextFormatFlags = mapT Or TextFormatFlags.NoPadding Or TextFormatFlags.EndEllipsis Or
+        Dim fl As TextFormatFlags = flagsMnemonico Or TextFormatFlags.NoPadding Or TextFormatFlags.EndEllipsis Or
                       If(multilinea, TextFormatFlags.WordBreak, TextFormatFlags.SingleLine)
-        Dim falco = TextFormatFlags.HorizontalCenter
+        Dim alineacionH = TextFormatFlags.HorizontalCenter
         ' Only the horizontal part of TextAlign is used. Vertical placement is always centred.
         Select Case btn.TextAlign
             Case ContentAlignment.TopLeft, ContentAlignment.MiddleLeft, ContentAlignment.BottomLeft
-                falco = TextFormatFlags.Default
+                alineacionH = TextFormatFlags.Default
             Case ContentAlignment.TopRight, ContentAlignment.MiddleRight, ContentAlignment.BottomRight
-                falco = TextFormatFlags.Right
+                alineacionH = TextFormatFlags.Right
         End Select
 
         Dim img = btn.Image
-        Dim texty = Not String.IsNullOrEmpty(texto)
+        Dim hayTexto = Not String.IsNullOrEmpty(texto)
         If img Is Nothing Then
-            DibujarTextoBoton(g, texto, btn.Font, rt, tinta, fondo, fl Or falco, multilinea)
+            DibujarTextoBoton(g, texto, btn.Font, rt, tinta, fondo, fl Or alineacionH, multilinea)
             Exit Sub
         End If
 
         Dim iconoArriba = btn.TextImageRelation = TextImageRelation.ImageAboveText
-        If Not texty Then
+        If Not hayTexto Then
             Dim x = rt.Left + (rt.Width - img.Width) \ 2
             DibujarImagenBoton(g, btn, img, x, (btn.Height - img.Height) \ 2, fondo)
             Exit Sub
@@ -751,12 +751,12 @@ Public Module TemaPribera
         ' after the icon and the gap.
         Dim disp = Math.Max(1, rt.Width - img.Width - gap)
         Dim anchoT = Math.Min(disp, TextRenderer.MeasureText(g, texto, btn.Font, New Size(disp, Integer.MaxValue), fl).Width)
-        Dim anchoT2 = img.Width + gap + anchoT
+        Dim anchoBloque = img.Width + gap + anchoT
         Dim x0 = rt.Left
         ' Example: with rt 100 wide, a 16-pixel icon and text 40 wide, the block is 63 wide and
         ' starts 18 pixels into rt.
-        If falco = TextFormatFlags.HorizontalCenter Then x0 = rt.Left + Math.Max(0, (rt.Width - anchoT2) \ 2)
-        If falco = TextFormatFlags.Right Then x0 = Math.Max(rt.Left, rt.Right - anchoT2)
+        If alineacionH = TextFormatFlags.HorizontalCenter Then x0 = rt.Left + Math.Max(0, (rt.Width - anchoBloque) \ 2)
+        If alineacionH = TextFormatFlags.Right Then x0 = Math.Max(rt.Left, rt.Right - anchoBloque)
         DibujarImagenBoton(g, btn, img, x0, (btn.Height - img.Height) \ 2, fondo)
         ' The text rectangle reaches 2 pixels past the content area.
         Dim rr = New Rectangle(x0 + img.Width + gap, rt.Top, Math.Max(1, rt.Right - (x0 + img.Width + gap) + 2), rt.Height)
@@ -852,32 +852,32 @@ Public Module TemaPribera
         btn.FlatAppearance.BorderSize = 1
 
         ' Colores del botón y del icono.
-        Dim textoclaro As Color
+        Dim colorIcono As Color
         If relevante Then
             btn.BackColor = colorBase
             btn.ForeColor = Color.White
             btn.FlatAppearance.BorderColor = colorBase
             btn.FlatAppearance.MouseOverBackColor = MezclarColor(colorBase, Color.White, 0.14F)
             btn.FlatAppearance.MouseDownBackColor = MezclarColor(colorBase, Color.Black, 0.12F)
-            textoclaro = Color.White
+            colorIcono = Color.White
         ElseIf peligroso Then
             btn.BackColor = Color.White
             btn.ForeColor = ColorRojo
             btn.FlatAppearance.BorderColor = Color.FromArgb(240, 199, 199)
             btn.FlatAppearance.MouseOverBackColor = Color.FromArgb(254, 242, 242)
             btn.FlatAppearance.MouseDownBackColor = Color.FromArgb(254, 226, 226)
-            textoclaro = ColorRojo
+            colorIcono = ColorRojo
         Else
             btn.BackColor = Color.White
             btn.ForeColor = ColorOscuro
             btn.FlatAppearance.BorderColor = ColorBordeSuave
             btn.FlatAppearance.MouseOverBackColor = Color.FromArgb(241, 245, 249)
             btn.FlatAppearance.MouseDownBackColor = Color.FromArgb(226, 232, 240)
-            textoclaro = If(accion = "excel", Color.FromArgb(33, 115, 70), ColorMarca)
+            colorIcono = If(accion = "excel", Color.FromArgb(33, 115, 70), ColorMarca)
         End If
 
         ' El icono a la izquierda del texto.
-        btn.Image = IconoBarra(accion, icono, textoclaro)
+        btn.Image = IconoBarra(accion, icono, colorIcono)
         btn.ImageAlign = ContentAlignment.MiddleLeft
         btn.TextAlign = ContentAlignment.MiddleLeft
         btn.TextImageRelation = TextImageRelation.ImageBeforeText
@@ -948,23 +948,23 @@ Public Module TemaPribera
 
         For Each ctl As Control In flow.Controls
             Dim grupo = 3 ' Acciones propias de cada pantalla.
-            Dim sub1 As Integer = 0
+            Dim subOrden As Integer = 0
             Select Case ClaveAccionBarra(ctl.Text)
                 Case "actualizar" : grupo = 0
-                Case "ver" : grupo = 1 : sub1 = 0
-                Case "nuevo" : grupo = 1 : sub1 = 1
-                Case "editar" : grupo = 1 : sub1 = 2
-                Case "eliminar" : grupo = 1 : sub1 = 3
-                Case "marcartodos" : grupo = 2 : sub1 = 0
-                Case "eliminarsel" : grupo = 2 : sub1 = 1
-                Case "excel" : grupo = 4 : sub1 = 0
-                Case "imprimir" : grupo = 4 : sub1 = 1
+                Case "ver" : grupo = 1 : subOrden = 0
+                Case "nuevo" : grupo = 1 : subOrden = 1
+                Case "editar" : grupo = 1 : subOrden = 2
+                Case "eliminar" : grupo = 1 : subOrden = 3
+                Case "marcartodos" : grupo = 2 : subOrden = 0
+                Case "eliminarsel" : grupo = 2 : subOrden = 1
+                Case "excel" : grupo = 4 : subOrden = 0
+                Case "imprimir" : grupo = 4 : subOrden = 1
             End Select
             ' The sort key is the group, then the sub-order times 1000 plus the original position,
             ' so buttons of equal rank keep their order while there are fewer than 1000. Example:
             ' Nuevo at position 4 gets (1, 1004) and Ver at position 7 gets (1, 7), so Ver comes
             ' first.
-            botones.Add(Tuple.Create(grupo, sub1 * 1000 + i, ctl))
+            botones.Add(Tuple.Create(grupo, subOrden * 1000 + i, ctl))
             i = i + 1
         Next
 
