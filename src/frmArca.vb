@@ -172,7 +172,7 @@ Public Class frmArca
     End Sub
 
     Private Sub CargarConfig()
-        Dim config As Object = ArcaConfig.Cargar()
+        Dim config As ArcaConfig = ArcaConfig.Cargar()
         cboAmbiente.SelectedIndex = If(config.EsProduccion, 1, 0)
         txtCuit.Text = config.Cuit
         ' A NumericUpDown throws when given a value below Minimum (1), so a stored 0 is raised to
@@ -227,7 +227,7 @@ Public Class frmArca
 
     Private Sub GuardarConfig(sender As Object, e As EventArgs)
         Try
-            Dim config As Object = LeerConfig()
+            Dim config As ArcaConfig = LeerConfig()
             ' If Validar throws, Guardar is skipped, so a rejected configuration is never written.
             config.Validar()
             config.Guardar()
@@ -262,7 +262,7 @@ Public Class frmArca
                            Dim servicio As New ArcaFacturacionService(LeerConfig())
                            ' The request is read inside the action, so a bad number in the invoice
                            ' fields is caught by EjecutarAccion and shown like any service error.
-                           Dim autorizacion As Object = servicio.SolicitarCAE(LeerSolicitud())
+                           Dim autorizacion As ArcaFacturaResultado = servicio.SolicitarCAE(LeerSolicitud())
                            txtResultado.Text = "Resultado: " & autorizacion.Resultado & vbCrLf &
                                                "Comprobante: " & autorizacion.PuntoVenta & "-" & autorizacion.ComprobanteNumero & vbCrLf &
                                                "CAE: " & autorizacion.CAE & vbCrLf &

@@ -51,7 +51,7 @@ Public Class frmEdicion
         Dim campoActual = _campos.FirstOrDefault(Function(c) c.Nombre = nombre AndAlso c.Tipo = TipoCampo.FechaHora)
 
         If campoActual IsNot Nothing Then
-            Dim pnl = TryCast(ctrl, Control)
+            Dim pnl = ctrl
             Dim datePicker As DateTimePicker = Nothing
             Dim timePicker As DateTimePicker = Nothing
 
@@ -135,7 +135,7 @@ Public Class frmEdicion
         Dim fila = 0
         ' 0 means the next field goes in the left label/control pair (columns 0-1) and 1 means the
         ' right pair (columns 2-3). columnaBase = slotDerecha * 2 turns this into column 0 or 2.
-        Dim slotDerecha As Object = 0
+        Dim slotDerecha As Integer = 0
 
         For Each campo In _campos
             If campo.Tipo = TipoCampo.Seccion Then
@@ -144,7 +144,7 @@ Public Class frmEdicion
 
                 tablaCampos.RowStyles.Add(New RowStyle(SizeType.Absolute, 34))
                 Dim encabezado = CrearEncabezadoSeccion(campo.Etiqueta)
-                tablaCampos.Controls.Add(encabezado, 0, CInt(fila))
+                tablaCampos.Controls.Add(encabezado, 0, fila)
                 tablaCampos.SetColumnSpan(encabezado, If(UsarDosColumnas(), 4, 2))
                 fila = fila + 1
             ElseIf campo.Tipo = TipoCampo.Ayuda Then
@@ -158,7 +158,7 @@ Public Class frmEdicion
                     .ForeColor = Color.FromArgb(200, 40, 40),
                     .Font = New Font("Segoe UI", 8.5!, FontStyle.Italic)
                 }
-                tablaCampos.Controls.Add(ayuda, 0, CInt(fila))
+                tablaCampos.Controls.Add(ayuda, 0, fila)
                 tablaCampos.SetColumnSpan(ayuda, If(UsarDosColumnas(), 4, 2))
                 fila = fila + 1
             Else
@@ -193,8 +193,8 @@ Public Class frmEdicion
 
                 If UsarDosColumnas() Then
                     If ocupaFilaCompleta Then
-                        tablaCampos.Controls.Add(etiqueta, 0, CInt(fila))
-                        tablaCampos.Controls.Add(controlLayout, 1, CInt(fila))
+                        tablaCampos.Controls.Add(etiqueta, 0, fila)
+                        tablaCampos.Controls.Add(controlLayout, 1, fila)
                         tablaCampos.SetColumnSpan(controlLayout, 3)
                         fila = fila + 1
                         slotDerecha = 0
@@ -830,10 +830,10 @@ Public Class frmEdicion
     ''' because it shares the left field's row.
     ''' </summary>
     Private Function CalcularAlto() As Integer
-        Dim alto As Object = 188
+        Dim alto As Integer = 188
 
         If UsarDosColumnas() Then
-            Dim slotDerecha As Object = 0
+            Dim slotDerecha As Integer = 0
             For Each campo In _campos
                 If campo.Tipo = TipoCampo.Seccion Then
                     If slotDerecha <> 0 Then slotDerecha = 0

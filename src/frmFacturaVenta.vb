@@ -114,8 +114,8 @@ Public Class frmFacturaVenta
 
         ' _sinArca ignores the authorization row for type, letter and number. It always shows "X"
         ' and uses the sale id as the number.
-        Dim tipo As Object = If(_sinArca, "Comprobante interno", TipoComprobanteTexto(ValorFila(factura, "TipoComprobante", "")))
-        Dim letra As Object = If(_sinArca, "X", LetraComprobante(ValorFila(factura, "TipoComprobante", "")))
+        Dim tipo As String = If(_sinArca, "Comprobante interno", TipoComprobanteTexto(ValorFila(factura, "TipoComprobante", "")))
+        Dim letra As String = If(_sinArca, "X", LetraComprobante(ValorFila(factura, "TipoComprobante", "")))
         panel.Controls.Add(LabelCaja(letra, 526, 26, 58, 58, 24.0F, FontStyle.Bold, ContentAlignment.MiddleCenter))
         panel.Controls.Add(LabelTexto(tipo, 596, 32, 160, 22, 10.0F, FontStyle.Bold, ContentAlignment.MiddleLeft))
         ' The point of sale comes from the authorization row first, then from the company
@@ -143,7 +143,7 @@ Public Class frmFacturaVenta
         ' The header starts at 374 and is 28 tall, so the first row goes at 406. Rows are 28
         ' apart: twelve rows end at 742, just above the sections at 760. Each further row moves
         ' everything below the detail down by 28 and makes the panel taller by the same amount.
-        Dim y As Object = 406
+        Dim y As Integer = 406
         ' With no stored lines, one "Venta" row is drawn with quantity 1. Its price and subtotal
         ' are both the sale's Subtotal.
         If detalleTabla.Rows.Count = 0 Then
@@ -155,7 +155,7 @@ Public Class frmFacturaVenta
                 y += 28
             Next
         End If
-        Dim desplazamiento As Integer = Math.Max(0, CInt(y) - 742)
+        Dim desplazamiento As Integer = Math.Max(0, y - 742)
         Dim primerControlPie As Integer = panel.Controls.Count
 
         panel.Controls.Add(LabelSeccion("Totales", 500, 760, 220))
@@ -256,7 +256,7 @@ Public Class frmFacturaVenta
     ''' header cells.
     ''' </summary>
     Private Sub CrearFilaDetalle(panel As Panel, y As Integer, desc As String, cant As Decimal, precio As Decimal, subtotal As Decimal)
-        Dim x As Object = 42
+        Dim x As Integer = 42
         panel.Controls.Add(LabelCaja(desc, x, y, 390, 28, 9.0F, FontStyle.Regular, ContentAlignment.MiddleLeft))
         panel.Controls.Add(LabelCaja(cant.ToString("N2"), x + 390, y, 80, 28, 9.0F, FontStyle.Regular, ContentAlignment.MiddleCenter))
         panel.Controls.Add(LabelCaja("$ " & precio.ToString("N2"), x + 470, y, 120, 28, 9.0F, FontStyle.Regular, ContentAlignment.MiddleRight))
@@ -342,9 +342,9 @@ Public Class frmFacturaVenta
             ' The smaller of the two ratios fits the whole panel inside the margins without
             ' distortion. Example: margins of 650x900 for the 790x1040 panel give ratios 0.823 and
             ' 0.865. The scale is 0.823, which draws 650x855.
-            Dim escala As Object = Math.Min(CDbl(e.MarginBounds.Width) / CDbl(imagen.Width), CDbl(e.MarginBounds.Height) / CDbl(imagen.Height))
-            Dim w As Object = CInt(imagen.Width * escala)
-            Dim h As Object = CInt(imagen.Height * escala)
+            Dim escala As Double = Math.Min(CDbl(e.MarginBounds.Width) / CDbl(imagen.Width), CDbl(e.MarginBounds.Height) / CDbl(imagen.Height))
+            Dim w As Integer = CInt(imagen.Width * escala)
+            Dim h As Integer = CInt(imagen.Height * escala)
             e.Graphics.DrawImage(imagen, e.MarginBounds.Left, e.MarginBounds.Top, w, h)
         End Using
         e.HasMorePages = False
