@@ -193,13 +193,13 @@ Partial Public Class frmConfigEmpresa
                 ' releases it.
                 Using img As Image = Image.FromFile(dlg.FileName)
                     ' Redimensionar si es muy grande (máx 300x120)
-                    Using reescaled As Image = RedimensionarImagen(img, 300, 120)
-                        ' The PictureBox gets its own copy because reescaled is disposed when this
+                    Using redimensionada As Image = RedimensionarImagen(img, 300, 120)
+                        ' The PictureBox gets its own copy because redimensionada is disposed when this
                         ' Using block ends.
-                        picLogo.Image = New Bitmap(reescaled)
+                        picLogo.Image = New Bitmap(redimensionada)
                         ' Guardar como bytes PNG
                         Using ms As New MemoryStream()
-                            reescaled.Save(ms, ImageFormat.Png)
+                            redimensionada.Save(ms, ImageFormat.Png)
                             ' The logo is always stored as PNG, whatever format the source file
                             ' had.
                             _logoBytes = ms.ToArray()
