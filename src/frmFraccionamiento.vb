@@ -5,8 +5,8 @@
 ''' </summary>
 Public Class frmFraccionamiento
 
-    Private ReadOnly cAm As Color = Color.FromArgb(21, 101, 192)
-    Private ReadOnly cAmD As Color = Color.White
+    Private ReadOnly cAzul As Color = Color.FromArgb(21, 101, 192)
+    Private ReadOnly cTextoTitulo As Color = Color.White
     Private ReadOnly cVerde As Color = Color.FromArgb(34, 150, 90)
     Private ReadOnly cSec As Color = Color.FromArgb(107, 114, 128)
     Private ReadOnly cBorde As Color = Color.FromArgb(226, 232, 240)
@@ -25,8 +25,8 @@ Public Class frmFraccionamiento
     End Sub
 
     Private Sub Construir()
-        Dim p As New Panel With {.Dock = DockStyle.Top, .Height = 46, .BackColor = cAm}
-        p.Controls.Add(New Label With {.Text = "Fraccionar bolsas", .Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 13, FontStyle.Bold), .ForeColor = cAmD, .TextAlign = ContentAlignment.MiddleLeft, .Padding = New Padding(16, 0, 0, 0)})
+        Dim p As New Panel With {.Dock = DockStyle.Top, .Height = 46, .BackColor = cAzul}
+        p.Controls.Add(New Label With {.Text = "Fraccionar bolsas", .Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 13, FontStyle.Bold), .ForeColor = cTextoTitulo, .TextAlign = ContentAlignment.MiddleLeft, .Padding = New Padding(16, 0, 0, 0)})
 
         Dim bar As New Panel With {.Dock = DockStyle.Top, .Height = 52, .BackColor = Color.White, .Padding = New Padding(12, 8, 12, 8)}
         Dim sep As New Panel With {.Dock = DockStyle.Bottom, .Height = 1, .BackColor = cBorde}
@@ -123,8 +123,8 @@ Public Class frmFraccionamiento
             fr.MaximizeBox = False : fr.MinimizeBox = False : fr.BackColor = Color.White
             fr.Font = New Font("Segoe UI", 9.5F)
 
-            Dim h As New Panel With {.Dock = DockStyle.Top, .Height = 40, .BackColor = cAm}
-            h.Controls.Add(New Label With {.Text = "Fraccionar una bolsa", .Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 11, FontStyle.Bold), .ForeColor = cAmD, .TextAlign = ContentAlignment.MiddleLeft, .Padding = New Padding(14, 0, 0, 0)})
+            Dim h As New Panel With {.Dock = DockStyle.Top, .Height = 40, .BackColor = cAzul}
+            h.Controls.Add(New Label With {.Text = "Fraccionar una bolsa", .Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 11, FontStyle.Bold), .ForeColor = cTextoTitulo, .TextAlign = ContentAlignment.MiddleLeft, .Padding = New Padding(14, 0, 0, 0)})
 
             ' ── Cuerpo: labels a la izquierda, controles a la derecha ──
             Dim c As New Panel With {.Dock = DockStyle.Fill, .BackColor = Color.White, .Padding = New Padding(16, 10, 16, 0)}
@@ -149,11 +149,11 @@ Public Class frmFraccionamiento
 
             addLbl("Fraccionar en (kg c/u)")
             Dim nFrac As New NumericUpDown With {.Location = New Point(FLABEL, y), .Width = 120, .DecimalPlaces = 3, .Increment = 0.5D, .Minimum = 0.001D, .Maximum = 9999, .Value = 1, .Font = New Font("Segoe UI", 10)}
-            Dim bS As New Button With {.Text = "½", .Location = New Point(FLABEL + 126, y), .Size = New Size(34, 26), .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
-            Dim bE As New Button With {.Text = "1", .Location = New Point(FLABEL + 162, y), .Size = New Size(34, 26), .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
-            AddHandler bS.Click, Sub() nFrac.Value = 0.5D
-            AddHandler bE.Click, Sub() nFrac.Value = 1D
-            c.Controls.Add(nFrac) : c.Controls.Add(bS) : c.Controls.Add(bE) : y += 36
+            Dim bMedioKg As New Button With {.Text = "½", .Location = New Point(FLABEL + 126, y), .Size = New Size(34, 26), .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
+            Dim bUnKg As New Button With {.Text = "1", .Location = New Point(FLABEL + 162, y), .Size = New Size(34, 26), .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
+            AddHandler bMedioKg.Click, Sub() nFrac.Value = 0.5D
+            AddHandler bUnKg.Click, Sub() nFrac.Value = 1D
+            c.Controls.Add(nFrac) : c.Controls.Add(bMedioKg) : c.Controls.Add(bUnKg) : y += 36
 
             addLbl("Cantidad de bolsas")
             Dim nBol As New NumericUpDown With {.Location = New Point(FLABEL, y), .Width = 120, .DecimalPlaces = 0, .Minimum = 1, .Maximum = 100000, .Value = 1, .Font = New Font("Segoe UI", 10)}
@@ -168,8 +168,8 @@ Public Class frmFraccionamiento
             c.Controls.Add(nPrecio) : y += 40
 
             ' Resumen (ocupa varias líneas, Height generoso para que no se corte)
-            Dim lR As New Label With {.Location = New Point(0, y), .AutoSize = False, .Width = FLABEL + FCONTROL, .Height = 58, .Font = New Font("Segoe UI", 9, FontStyle.Bold), .ForeColor = cVerde}
-            c.Controls.Add(lR)
+            Dim lResumen As New Label With {.Location = New Point(0, y), .AutoSize = False, .Width = FLABEL + FCONTROL, .Height = 58, .Font = New Font("Segoe UI", 9, FontStyle.Bold), .ForeColor = cVerde}
+            c.Controls.Add(lResumen)
 
             Dim getItem As Func(Of DataRowView) = Function() TryCast(cbProd.SelectedItem, DataRowView)
             Dim dec As Func(Of Object, Decimal) = Function(o As Object) As Decimal
@@ -225,7 +225,7 @@ Public Class frmFraccionamiento
                                               Dim venc As String = ""
                                               Dim f As DateTime
                                               If it IsNot Nothing AndAlso Not IsDBNull(it("FechaVencimiento")) AndAlso Convert.ToBoolean(it("TieneVencimiento")) AndAlso DateTime.TryParse(Convert.ToString(it("FechaVencimiento")), f) Then venc = vbCrLf & "Vencimiento (heredado): " & f.ToString("dd/MM/yyyy")
-                                              lR.Text = "Vas a crear " & totalUnid & " unidad(es) de " & nFrac.Value.ToString("0.###") & " kg." & vbCrLf &
+                                              lResumen.Text = "Vas a crear " & totalUnid & " unidad(es) de " & nFrac.Value.ToString("0.###") & " kg." & vbCrLf &
                                                 "Quedan " & quedan & " bolsa(s) (tenés " & stockBol & ")." & venc
                                           End Sub
 
