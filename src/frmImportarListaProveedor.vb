@@ -787,11 +787,11 @@ Public Class frmImportarListaProveedor
         Dim iStock = If(usaColumnaRaza, 6, 5)
         Dim codigo As String = Texto(Celda(row, 0), "")
         Dim producto As String = Texto(Celda(row, 1), "")
-        Dim raza As String = Texto(Celda(row, CInt(iRaza)), "")
-        Dim peso As Decimal = Numero(Celda(row, CInt(iPeso)))
-        Dim rubro As String = Texto(Celda(row, CInt(iRubro)), "")
-        Dim costo As Decimal = Numero(Celda(row, CInt(iCosto)))
-        Dim stock As Integer = Entero(Celda(row, CInt(iStock)))
+        Dim raza As String = Texto(Celda(row, iRaza), "")
+        Dim peso As Decimal = Numero(Celda(row, iPeso))
+        Dim rubro As String = Texto(Celda(row, iRubro), "")
+        Dim costo As Decimal = Numero(Celda(row, iCosto))
+        Dim stock As Integer = Entero(Celda(row, iStock))
         If producto = "" Then
             producto = codigo
             codigo = ""
@@ -834,11 +834,11 @@ Public Class frmImportarListaProveedor
         If costo <= 0 Then Return Nothing
         If codigoOtro = "" AndAlso descripcion = "" AndAlso ultimoNombre = "" Then Return Nothing
         If descripcion <> "" Then ultimoNombre = descripcion
-        Dim producto As Object = If(descripcion <> "", descripcion, ultimoNombre)
+        Dim producto As String = If(descripcion <> "", descripcion, ultimoNombre)
         If unidadRaw <> "" Then producto = producto & " " & unidadRaw
         Return New ItemImportacion With {
             .Codigo = codigoOtro,
-            .Descripcion = Convert.ToString(producto).Trim(),
+            .Descripcion = producto.Trim(),
             .Peso = peso,
             .Unidad = If(unidadRaw = "", "Unidad", unidadRaw),
             .Costo = costo,
@@ -935,7 +935,7 @@ Public Class frmImportarListaProveedor
     ''' </summary>
     Private Sub CompletarProductoExistente(item As ItemImportacion, proveedorId As Integer)
         If item Is Nothing Then Return
-        Dim descripcionBuscada As Object = DescripcionConRaza(item.Descripcion, item.Raza)
+        Dim descripcionBuscada As String = DescripcionConRaza(item.Descripcion, item.Raza)
         Dim dt = BaseDatos.ObtenerTabla(
             "SELECT TOP 1 Id FROM Productos " &
             "WHERE ProveedorId=@ProveedorId AND (Codigo=@Codigo OR Descripcion=@Descripcion) " &
