@@ -81,31 +81,31 @@ Public Class frmIngresoMercaderia
         panTop.Controls.Add(New Label With {.Text = "Ingreso de mercadería", .Dock = DockStyle.Fill, .ForeColor = Color.White, .Font = New Font("Segoe UI Semibold", 14, FontStyle.Bold), .TextAlign = ContentAlignment.MiddleLeft, .Padding = New Padding(16, 0, 0, 0)})
 
         ' Encabezado compacto
-        Dim pan3 As New Panel With {.Dock = DockStyle.Top, .Height = 82, .BackColor = Color.White, .Padding = New Padding(14, 8, 14, 8)}
-        pan3.Controls.Add(New Label With {.Text = "Proveedor:", .AutoSize = True, .Location = New Point(0, 12), .ForeColor = cSec, .Font = New Font("Segoe UI Semibold", 9.0F)})
+        Dim panEncabezado As New Panel With {.Dock = DockStyle.Top, .Height = 82, .BackColor = Color.White, .Padding = New Padding(14, 8, 14, 8)}
+        panEncabezado.Controls.Add(New Label With {.Text = "Proveedor:", .AutoSize = True, .Location = New Point(0, 12), .ForeColor = cSec, .Font = New Font("Segoe UI Semibold", 9.0F)})
         cboProveedor = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDown, .AutoCompleteMode = AutoCompleteMode.SuggestAppend, .AutoCompleteSource = AutoCompleteSource.ListItems, .Location = New Point(90, 9), .Width = 260, .Font = New Font("Segoe UI", 9.5F)}
         ' The handler is attached before CargarDatos binds the DataSource, so binding already
         ' triggers a product load.
         AddHandler cboProveedor.SelectedIndexChanged, AddressOf ProveedorCambiado
-        pan3.Controls.Add(cboProveedor)
-        pan3.Controls.Add(New Label With {.Text = "Sucursal:", .AutoSize = True, .Location = New Point(372, 12), .ForeColor = cSec, .Font = New Font("Segoe UI Semibold", 9.0F)})
+        panEncabezado.Controls.Add(cboProveedor)
+        panEncabezado.Controls.Add(New Label With {.Text = "Sucursal:", .AutoSize = True, .Location = New Point(372, 12), .ForeColor = cSec, .Font = New Font("Segoe UI Semibold", 9.0F)})
         cboSucursal = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(442, 9), .Width = 220, .Font = New Font("Segoe UI", 9.5F)}
         AddHandler cboSucursal.SelectedIndexChanged, AddressOf SucursalCambiada
-        pan3.Controls.Add(cboSucursal)
-        pan3.Controls.Add(New Label With {.Text = "N° Factura:", .AutoSize = True, .Location = New Point(0, 50), .ForeColor = cSec, .Font = New Font("Segoe UI Semibold", 9.0F)})
+        panEncabezado.Controls.Add(cboSucursal)
+        panEncabezado.Controls.Add(New Label With {.Text = "N° Factura:", .AutoSize = True, .Location = New Point(0, 50), .ForeColor = cSec, .Font = New Font("Segoe UI Semibold", 9.0F)})
         txtNroFactura = New TextBox With {.Location = New Point(90, 47), .Width = 180, .Font = New Font("Segoe UI", 9.5F)}
-        pan3.Controls.Add(txtNroFactura)
-        pan3.Controls.Add(New Label With {.Text = "Fecha factura:", .AutoSize = True, .Location = New Point(292, 50), .ForeColor = cSec, .Font = New Font("Segoe UI Semibold", 9.0F)})
+        panEncabezado.Controls.Add(txtNroFactura)
+        panEncabezado.Controls.Add(New Label With {.Text = "Fecha factura:", .AutoSize = True, .Location = New Point(292, 50), .ForeColor = cSec, .Font = New Font("Segoe UI Semibold", 9.0F)})
         dtpFechaFactura = New DateTimePicker With {.Location = New Point(392, 47), .Width = 140, .Format = DateTimePickerFormat.Short, .Font = New Font("Segoe UI", 9.5F)}
-        pan3.Controls.Add(dtpFechaFactura)
+        panEncabezado.Controls.Add(dtpFechaFactura)
         chkAplicarFormula = New CheckBox With {.Text = "Aplicar fórmula del proveedor", .Location = New Point(700, 40), .AutoSize = True, .Checked = True, .ForeColor = cAzul, .Font = New Font("Segoe UI Semibold", 9.0F)}
         ' Toggling recalculates every row, because Costo Bien and every price built on it change.
         AddHandler chkAplicarFormula.CheckedChanged, Sub() RecalcularTodasLasFilas()
         _tips.SetToolTip(chkAplicarFormula, "Tildado: el Costo Bien se calcula aplicando la fórmula/acuerdo del proveedor al Costo." & vbCrLf &
             "Destildado: el Costo Bien es el Costo puro (sin acuerdo)." & vbCrLf &
             "Los precios (P. Venta y Reventa) se calculan sobre el Costo Bien.")
-        pan3.Controls.Add(chkAplicarFormula)
-        pan3.Controls.Add(New Label With {.Text = "Tildado = costo con el acuerdo del proveedor. Destildado = costo puro.", .Location = New Point(700, 60), .AutoSize = True, .ForeColor = Color.FromArgb(120, 130, 145), .Font = New Font("Segoe UI", 7.75F, FontStyle.Italic)})
+        panEncabezado.Controls.Add(chkAplicarFormula)
+        panEncabezado.Controls.Add(New Label With {.Text = "Tildado = costo con el acuerdo del proveedor. Destildado = costo puro.", .Location = New Point(700, 60), .AutoSize = True, .ForeColor = Color.FromArgb(120, 130, 145), .Font = New Font("Segoe UI", 7.75F, FontStyle.Italic)})
 
         ' Contenido
         Dim contenedor As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2, .RowCount = 1, .Padding = New Padding(12), .BackColor = Color.FromArgb(248, 250, 252)}
@@ -206,7 +206,7 @@ Public Class frmIngresoMercaderia
         contenedor.Controls.Add(panDer, 1, 0)
 
         Me.Controls.Add(contenedor)
-        Me.Controls.Add(pan3)
+        Me.Controls.Add(panEncabezado)
         Me.Controls.Add(panTop)
     End Sub
 
@@ -831,8 +831,8 @@ Public Class frmIngresoMercaderia
                     ' Read after both inserts, so the pool row always exists here. The value is
                     ' the stock before this receipt and feeds StockAnterior/StockNuevo in
                     ' MovimientosStock.
-                    Dim rStr = BaseDatos.ObtenerValorTx(conn, tx, "SELECT StockActual FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S", BaseDatos.Param("@P", prodId), BaseDatos.Param("@S", sucCentral))
-                    stockAnt = If(rStr Is Nothing OrElse rStr Is DBNull.Value, 0, Convert.ToInt32(rStr))
+                    Dim vStockAnt = BaseDatos.ObtenerValorTx(conn, tx, "SELECT StockActual FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S", BaseDatos.Param("@P", prodId), BaseDatos.Param("@S", sucCentral))
+                    stockAnt = If(vStockAnt Is Nothing OrElse vStockAnt Is DBNull.Value, 0, Convert.ToInt32(vStockAnt))
 
                     ' 1) Costo canónico (Productos.Costo). SIEMPRE se actualiza, también en "Actualizar precios".
                     BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE Productos SET Costo=@C WHERE Id=@P", BaseDatos.Param("@C", costo), BaseDatos.Param("@P", prodId))
