@@ -627,8 +627,8 @@ Public Class frmListaPrecios
                 If num = "" Then num = Convert.ToString(fila("Telefono")).Trim()
                 Dim nom As String = Convert.ToString(fila("Nombre")).Trim()
                 Dim ape As String = Convert.ToString(fila("Apellido")).Trim()
-                Dim cIt As String = (ape & ", " & nom).Trim(","c, " "c)
-                contactos.Add(New ContactoWsp With {.Nombre = cIt, .PrimerNombre = nom, .Numero = num})
+                Dim nombreCompleto As String = (ape & ", " & nom).Trim(","c, " "c)
+                contactos.Add(New ContactoWsp With {.Nombre = nombreCompleto, .PrimerNombre = nom, .Numero = num})
             Next
         Catch : End Try
 
@@ -952,7 +952,7 @@ Public Class frmListaPrecios
                                             Dim tmp As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                                             For Each kvCampo As KeyValuePair(Of String, TextBox) In campos : tmp(kvCampo.Key) = kvCampo.Value.Text.Trim() : Next
                                             tmp("Pass") = campos("Pass").Text
-                                            If Convert.ToString(tmp("User")).Trim() = "" OrElse Convert.ToString(tmp("Pass")) = "" Then
+                                            If tmp("User").Trim() = "" OrElse tmp("Pass") = "" Then
                                                 MessageBox.Show("Cargá tu email y la clave antes de probar.", "Probar", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                                 Exit Sub
                                             End If
@@ -1026,7 +1026,7 @@ Public Class frmListaPrecios
             Exit Sub
         End If
         Dim cfg As Dictionary(Of String, String) = LeerCfgMail()
-        If Not cfg.ContainsKey("Host") OrElse Not cfg.ContainsKey("User") OrElse Convert.ToString(cfg("User")).Trim() = "" Then
+        If Not cfg.ContainsKey("Host") OrElse Not cfg.ContainsKey("User") OrElse cfg("User").Trim() = "" Then
             MessageBox.Show("Primero configurá el email (botón 'Configurar mail').", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             ConfigurarMail()
             Exit Sub
@@ -1068,7 +1068,7 @@ Public Class frmListaPrecios
             Dim host As String = If(cfg.ContainsKey("Host"), cfg("Host"), "")
             Dim port As Integer = 587
             Integer.TryParse(If(cfg.ContainsKey("Port"), cfg("Port"), "587"), port)
-            Dim ssl As Boolean = Not (cfg.ContainsKey("Ssl") AndAlso Convert.ToString(cfg("Ssl")).Trim().ToLowerInvariant().StartsWith("n"))
+            Dim ssl As Boolean = Not (cfg.ContainsKey("Ssl") AndAlso cfg("Ssl").Trim().ToLowerInvariant().StartsWith("n"))
             Dim user As String = If(cfg.ContainsKey("User"), cfg("User"), "")
             Dim pass As String = If(cfg.ContainsKey("Pass"), cfg("Pass"), "")
             Dim fromName As String = If(cfg.ContainsKey("FromName"), cfg("FromName"), TituloEmpresa())
@@ -1114,26 +1114,26 @@ Public Class frmListaPrecios
                 .Location = New Point(16, 16), .Size = New Size(508, 150), .ForeColor = Color.FromArgb(30, 41, 59)}
             dlg.Controls.Add(texto)
 
-            Dim btnV As New Button With {.Text = "1.  Abrir Verificación en 2 pasos", .Location = New Point(16, 176), .Size = New Size(508, 34),
+            Dim btnVerificacion As New Button With {.Text = "1.  Abrir Verificación en 2 pasos", .Location = New Point(16, 176), .Size = New Size(508, 34),
                                          .BackColor = cAzul, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand,
                                          .TextAlign = ContentAlignment.MiddleLeft, .Padding = New Padding(10, 0, 0, 0)}
-            btnV.FlatAppearance.BorderSize = 0
-            AddHandler btnV.Click, Sub()
+            btnVerificacion.FlatAppearance.BorderSize = 0
+            AddHandler btnVerificacion.Click, Sub()
                                        Try : Process.Start(New ProcessStartInfo("https://myaccount.google.com/signinoptions/two-step-verification") With {.UseShellExecute = True}) : Catch : End Try
                                    End Sub
 
-            Dim btnC As New Button With {.Text = "2.  Abrir Claves de aplicación", .Location = New Point(16, 216), .Size = New Size(508, 34),
+            Dim btnClaves As New Button With {.Text = "2.  Abrir Claves de aplicación", .Location = New Point(16, 216), .Size = New Size(508, 34),
                                          .BackColor = cAzul, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand,
                                          .TextAlign = ContentAlignment.MiddleLeft, .Padding = New Padding(10, 0, 0, 0)}
-            btnC.FlatAppearance.BorderSize = 0
-            AddHandler btnC.Click, Sub()
+            btnClaves.FlatAppearance.BorderSize = 0
+            AddHandler btnClaves.Click, Sub()
                                        Try : Process.Start(New ProcessStartInfo("https://myaccount.google.com/apppasswords") With {.UseShellExecute = True}) : Catch : End Try
                                    End Sub
 
             Dim btnX As New Button With {.Text = "Cerrar", .DialogResult = DialogResult.OK, .Location = New Point(424, 268), .Size = New Size(100, 32),
                                          .BackColor = Color.White, .ForeColor = cSec, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
             btnX.FlatAppearance.BorderColor = cBorde
-            dlg.Controls.Add(btnV) : dlg.Controls.Add(btnC) : dlg.Controls.Add(btnX)
+            dlg.Controls.Add(btnVerificacion) : dlg.Controls.Add(btnClaves) : dlg.Controls.Add(btnX)
             dlg.AcceptButton = btnX
             dlg.ShowDialog(Me)
         End Using
