@@ -184,9 +184,9 @@ Public Class frmLogin
         cont.Controls.Add(txt)
         AddHandler cont.Paint, Sub(s, e)
                                    e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-                                   Using g As Drawing2D.GraphicsPath = RutaRedondeada(New Rectangle(0, 0, cont.Width - 1, cont.Height - 1), 12)
+                                   Using ruta As Drawing2D.GraphicsPath = RutaRedondeada(New Rectangle(0, 0, cont.Width - 1, cont.Height - 1), 12)
                                        Using p As New System.Drawing.Pen(If(cont.ContainsFocus, cMarca, cBordeInput), If(cont.ContainsFocus, 1.6F, 1.2F))
-                                           e.Graphics.DrawPath(p, g)
+                                           e.Graphics.DrawPath(p, ruta)
                                        End Using
                                    End Using
                                End Sub
@@ -209,14 +209,14 @@ Public Class frmLogin
 
     Private Sub RedondearControl(c As Control, radio As Integer)
         If c.Width <= 0 OrElse c.Height <= 0 Then Return
-        Using g As Drawing2D.GraphicsPath = RutaRedondeada(New Rectangle(0, 0, c.Width, c.Height), radio)
-            c.Region = New Region(g)
+        Using ruta As Drawing2D.GraphicsPath = RutaRedondeada(New Rectangle(0, 0, c.Width, c.Height), radio)
+            c.Region = New Region(ruta)
         End Using
     End Sub
 
     Private Sub AplicarBordesRedondeados(radio As Integer)
-        Using g As Drawing2D.GraphicsPath = RutaRedondeada(New Rectangle(0, 0, Me.Width, Me.Height), radio)
-            Me.Region = New Region(g)
+        Using ruta As Drawing2D.GraphicsPath = RutaRedondeada(New Rectangle(0, 0, Me.Width, Me.Height), radio)
+            Me.Region = New Region(ruta)
         End Using
     End Sub
 
