@@ -75,11 +75,10 @@ Partial Public Class frmManual
             .Font = New Font("Segoe UI Semibold", 15, FontStyle.Bold),
             .TextAlign = ContentAlignment.MiddleLeft
         }, 0, 0)
-        ' Same RGB as cVerde.
         tblHeader.Controls.Add(New Label() With {
             .Text = "v1.1.1",
             .Dock = DockStyle.Fill,
-            .ForeColor = Color.FromArgb(29, 158, 117),
+            .ForeColor = cVerde,
             .Font = New Font("Segoe UI Semibold", 10, FontStyle.Bold),
             .TextAlign = ContentAlignment.MiddleRight
         }, 1, 0)
