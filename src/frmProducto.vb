@@ -454,7 +454,7 @@ Public Class frmProducto
     ' True si el rubro elegido es Juguetes (case-insensitive, contiene "juguete").
     Private Function EsRubroJuguete() As Boolean
         If cboCategoria Is Nothing Then Return False
-        Dim rubro As String = Convert.ToString(cboCategoria.Text)
+        Dim rubro As String = cboCategoria.Text
         ' This matches any category containing "juguete" in any case, for example "Juguetes" or
         ' "Juguetería".
         Return Not String.IsNullOrEmpty(rubro) AndAlso rubro.ToLowerInvariant().Contains("juguete")
@@ -869,11 +869,11 @@ Public Class frmProducto
            Not dgvStockSuc.Columns.Contains("Precio") OrElse Not dgvStockSuc.Columns.Contains("%") Then Exit Sub
         For Each row As DataGridViewRow In dgvStockSuc.Rows
             If row.IsNewRow Then Continue For
-            Dim link As Decimal = LeerDecimalCelda(row, "%")
+            Dim pctSucursal As Decimal = LeerDecimalCelda(row, "%")
             ' Rows with % 0 keep their current price. For example, Costo Bien 145,94 at 30% gives
             ' 145,94 × 1,30 = 189,722, which rounds to 189,72.
-            If link <> 0D Then
-                row.Cells("Precio").Value = Math.Round(_costoBien * (1D + link / 100D), 2)
+            If pctSucursal <> 0D Then
+                row.Cells("Precio").Value = Math.Round(_costoBien * (1D + pctSucursal / 100D), 2)
             End If
         Next
     End Sub
@@ -883,10 +883,10 @@ Public Class frmProducto
         ' A header click reports RowIndex -1, and only the % column drives the price.
         If e.RowIndex < 0 OrElse dgvStockSuc.Columns(e.ColumnIndex).Name <> "%" Then Exit Sub
         Dim row = dgvStockSuc.Rows(e.RowIndex)
-        Dim link As Decimal = LeerDecimalCelda(row, "%")
+        Dim pctSucursal As Decimal = LeerDecimalCelda(row, "%")
         ' Setting a row's % to 0 or a negative value leaves its last price in place.
-        If link <> 0D Then
-            row.Cells("Precio").Value = Math.Round(_costoBien * (1D + link / 100D), 2)
+        If pctSucursal <> 0D Then
+            row.Cells("Precio").Value = Math.Round(_costoBien * (1D + pctSucursal / 100D), 2)
         End If
     End Sub
 
@@ -1114,7 +1114,7 @@ Public Class frmProducto
             ' reads as 0.
             Dim pctV As Decimal = LeerDecimalCelda(row, "%")
             ' El precio de venta (calculado) se recalcula; el "%" es lo que se edita.
-            Dim pctV2 As Decimal = If(pctV <> 0D, Math.Round(_costoBien * (1D + pctV / 100D), 2), LeerDecimalCelda(row, "Precio"))
+            Dim precioV As Decimal = If(pctV <> 0D, Math.Round(_costoBien * (1D + pctV / 100D), 2), LeerDecimalCelda(row, "Precio"))
 
             Dim prevStk As Integer = If(Not IsDBNull(row.Cells("Prev").Value) AndAlso row.Cells("Prev").Value IsNot Nothing,
                                         Convert.ToInt32(row.Cells("Prev").Value), stkLocked)
@@ -1129,7 +1129,7 @@ Public Class frmProducto
                 BaseDatos.Param("@M", minV),
                 BaseDatos.Param("@C", criV),
                 BaseDatos.Param("@Pc", pctV),
-                BaseDatos.Param("@Pr", pctV2),
+                BaseDatos.Param("@Pr", precioV),
                 BaseDatos.Param("@P", prodId), BaseDatos.Param("@S", sucId))
         Next
     End Sub
