@@ -584,10 +584,10 @@ Public Class frmVenta
     End Function
 
     Private Function PrecioGuardadoOCalculado(producto As DataRow, lista As DataRow, columnaPrecio As String) As Decimal
-        Dim preciosGuardados = ValorDecimal(producto(columnaPrecio))
+        Dim precioGuardado = ValorDecimal(producto(columnaPrecio))
         ' A stored price of 0 or less counts as "not set", so the price is computed from cost
         ' and the list.
-        If preciosGuardados > 0 Then Return preciosGuardados
+        If precioGuardado > 0 Then Return precioGuardado
         Return PrecioCalculadoLista(producto, lista)
     End Function
 
