@@ -48,7 +48,7 @@ Partial Public Class frmVentaPos
         topBar.Controls.Add(btnQuitarCli)
         topBar.Controls.Add(New Label() With {.Text = "Mascota:", .AutoSize = True, .Location = New Point(438, 54), .ForeColor = cSec, .Font = New Font("Segoe UI Semibold", 9)})
         Dim btnSuelen As New Button() With {.Text = "🛒  Suele comprar", .Location = New Point(738, 8), .Width = 170, .Height = 28,
-                                            .BackColor = Color.FromArgb(34, 150, 90), .ForeColor = Color.White,
+                                            .BackColor = cVerde, .ForeColor = Color.White,
                                             .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand, .Font = New Font("Segoe UI Semibold", 9)}
         btnSuelen.FlatAppearance.BorderSize = 0
         AddHandler btnSuelen.Click, Sub() MostrarHistorialCompras()
@@ -66,7 +66,7 @@ Partial Public Class frmVentaPos
         ' Botón "Actualizar" (arriba): refresca el panel, por si cambian los combos o productos
         ' (los carga otro operador o se modificaron desde otra ventana).
         btnActualizar = New Button() With {.Text = "🔄  Actualizar", .Location = New Point(1133, 8), .Width = 150, .Height = 28,
-                                           .BackColor = Color.FromArgb(100, 116, 139), .ForeColor = Color.White,
+                                           .BackColor = cSec, .ForeColor = Color.White,
                                            .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand, .Font = New Font("Segoe UI Semibold", 9)}
         btnActualizar.FlatAppearance.BorderSize = 0
         AddHandler btnActualizar.Click, Sub() ActualizarDesdeBase()
@@ -282,7 +282,7 @@ Partial Public Class frmVentaPos
         dgv.Columns.Add(New DataGridViewButtonColumn() With {.Name = "Quitar", .HeaderText = "", .Text = "✕", .UseColumnTextForButtonValue = True, .FillWeight = 7})
         dgv.Columns("Cantidad").DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
         dgv.Columns("Stock").DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
-        dgv.Columns("Stock").DefaultCellStyle.ForeColor = Color.FromArgb(100, 116, 139)   ' stock = dato de apoyo, tono neutro
+        dgv.Columns("Stock").DefaultCellStyle.ForeColor = cSec   ' stock = dato de apoyo, tono neutro
         dgv.Columns("Precio").DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
         dgv.Columns("Subtotal").DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
         ' CellValueChanged fires when an edit is committed, not on every keystroke. It also fires

@@ -7,13 +7,13 @@ Partial Public Class frmVentaPos
 
     Private Sub CargarDatos()
         Try
-            Dim o As Object = BaseDatos.ObtenerValor(
+            Dim idVarios As Object = BaseDatos.ObtenerValor(
                 "SELECT TOP 1 Id FROM Productos WHERE Codigo='VARIOS'")
             ' Both Ids stay 0 when the code is missing or the query fails.
-            If o IsNot Nothing AndAlso o IsNot DBNull.Value Then _prodVariosId = Convert.ToInt32(o)
-            Dim p As Object = BaseDatos.ObtenerValor(
+            If idVarios IsNot Nothing AndAlso idVarios IsNot DBNull.Value Then _prodVariosId = Convert.ToInt32(idVarios)
+            Dim idBano As Object = BaseDatos.ObtenerValor(
                 "SELECT TOP 1 Id FROM Productos WHERE Codigo='BANOPELU'")
-            If p IsNot Nothing AndAlso p IsNot DBNull.Value Then _prodBanoId = Convert.ToInt32(p)
+            If idBano IsNot Nothing AndAlso idBano IsNot DBNull.Value Then _prodBanoId = Convert.ToInt32(idBano)
         Catch : End Try
 
         ' ── Cargar sucursales ─────────────────────────────────────────────────
@@ -84,17 +84,17 @@ Partial Public Class frmVentaPos
         If _sucStockPoolId > 0 Then Return _sucStockPoolId
         Try
             ' 1) La sucursal llamada "Casa Central" (la oficina compartida).
-            Dim iD = BaseDatos.ObtenerValor(
+            Dim idCasaCentral = BaseDatos.ObtenerValor(
                 "SELECT TOP 1 Id FROM Sucursales WHERE Activa=1 AND LOWER(Nombre) LIKE '%casa central%' ORDER BY Id")
-            If iD IsNot Nothing AndAlso Not IsDBNull(iD) Then _sucStockPoolId = Convert.ToInt32(iD)
+            If idCasaCentral IsNot Nothing AndAlso Not IsDBNull(idCasaCentral) Then _sucStockPoolId = Convert.ToInt32(idCasaCentral)
         Catch
         End Try
         If _sucStockPoolId <= 0 Then
             Try
                 ' 2) Si no existe ninguna Casa Central, la primera sucursal activa.
-                Dim i2 = BaseDatos.ObtenerValor(
+                Dim idPrimera = BaseDatos.ObtenerValor(
                     "SELECT TOP 1 Id FROM Sucursales WHERE Activa=1 ORDER BY Id")
-                If i2 IsNot Nothing AndAlso Not IsDBNull(i2) Then _sucStockPoolId = Convert.ToInt32(i2)
+                If idPrimera IsNot Nothing AndAlso Not IsDBNull(idPrimera) Then _sucStockPoolId = Convert.ToInt32(idPrimera)
             Catch
             End Try
         End If
@@ -285,7 +285,7 @@ Partial Public Class frmVentaPos
     Private Sub MostrarBotonActualizarNormal()
         If btnActualizar Is Nothing Then Return
         btnActualizar.Text = "🔄  Actualizar"
-        btnActualizar.BackColor = Color.FromArgb(100, 116, 139)
+        btnActualizar.BackColor = cSec
     End Sub
 
     ' Revisa si hay cambios nuevos en la base respecto de la última recarga.
@@ -353,7 +353,7 @@ Partial Public Class frmVentaPos
                      .OrderBy(Function(p) BuscadorPalabras.MejorScore(p.Descripcion, f))
             End If
             ' A single AddRange inside BeginUpdate avoids repainting for each item.
-            Dim arr As Object() = DirectCast(q.Cast(Of Object)().ToArray(), Object())
+            Dim arr As Object() = q.Cast(Of Object)().ToArray()
             lstProductos.Items.AddRange(arr)
         Finally
             lstProductos.EndUpdate()

@@ -61,7 +61,7 @@ Partial Public Class frmVentaPos
             dlg.BackColor = Color.White
             dlg.Font = New Font("Segoe UI", 9.5F)
 
-            Dim pnlTitulo As New Panel With {.Dock = DockStyle.Top, .Height = 52, .BackColor = Color.FromArgb(8, 37, 67)}
+            Dim pnlTitulo As New Panel With {.Dock = DockStyle.Top, .Height = 52, .BackColor = cAzulOsc}
             pnlTitulo.Controls.Add(New Label With {
                 .Text = "  🛒  Suele comprar" & If(nombreCli <> "", "   —   " & nombreCli, ""),
                 .Dock = DockStyle.Fill,
@@ -329,7 +329,7 @@ Partial Public Class frmVentaPos
         tabla.Rows.Add(0, "— Sin mascota —")
         If clienteId.HasValue Then
             Try
-                Dim dt As Object = BaseDatos.ObtenerTabla("SELECT Id, Nombre AS Texto FROM Mascotas WHERE ClienteId=@c AND Activa=1 ORDER BY Nombre", New SQLiteParameter() {BaseDatos.Param("@c", clienteId.Value)})
+                Dim dt As DataTable = BaseDatos.ObtenerTabla("SELECT Id, Nombre AS Texto FROM Mascotas WHERE ClienteId=@c AND Activa=1 ORDER BY Nombre", New SQLiteParameter() {BaseDatos.Param("@c", clienteId.Value)})
                 For Each fila As DataRow In dt.Rows
                     tabla.Rows.Add(Convert.ToInt32(fila("Id")), Convert.ToString(fila("Texto")))
                 Next
