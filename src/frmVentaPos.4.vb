@@ -231,17 +231,17 @@ Partial Public Class frmVentaPos
         ' opens.
         If prods.Count = 0 Then MessageBox.Show("No hay productos cargados en esta sucursal.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information) : Return
 
-        Dim col As Color = Color.FromArgb(185, 45, 45)   ' rojo "devolución"
+        Dim colorDevolucion As Color = Color.FromArgb(185, 45, 45)   ' rojo "devolución"
 
         ' === Picker: producto que entra de vuelta al stock ===
         Dim seleccionado As ProdPos = Nothing
         Dim cant As Integer = 1
-        Dim formularioPasoPrecio As Decimal = 0D
+        Dim precioADescontar As Decimal = 0D
         Using f As New Form() With {
             .Text = "Cambio de mercadería", .ShowIcon = False,
             .StartPosition = FormStartPosition.CenterParent, .FormBorderStyle = FormBorderStyle.Sizable,
             .ClientSize = New Size(540, 560), .BackColor = Color.White, .Font = New Font("Segoe UI", 9.5!)}
-            Dim pnlSup = New Panel() With {.Dock = DockStyle.Top, .Height = 58, .BackColor = col}
+            Dim pnlSup = New Panel() With {.Dock = DockStyle.Top, .Height = 58, .BackColor = colorDevolucion}
             pnlSup.Controls.Add(New Label() With {
                 .Text = "  ↩ Producto que DEVUELVE el cliente" & vbCrLf &
                         "  Vuelve al stock y su valor se descuenta de esta venta.",
@@ -285,7 +285,7 @@ Partial Public Class frmVentaPos
                 .Location = New Point(10, 72), .AutoSize = True, .ForeColor = cSec,
                 .Font = New Font("Segoe UI", 8.25!, FontStyle.Italic)})
 
-            Dim btnAgregar = New Button() With {.Text = "Agregar", .Location = New Point(296, 30), .Width = 110, .Height = 34, .BackColor = col, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 10.5!, FontStyle.Bold)}
+            Dim btnAgregar = New Button() With {.Text = "Agregar", .Location = New Point(296, 30), .Width = 110, .Height = 34, .BackColor = colorDevolucion, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 10.5!, FontStyle.Bold)}
             btnAgregar.FlatAppearance.BorderSize = 0
             Dim btnCancelar = New Button() With {.Text = "Cancelar", .Location = New Point(414, 30), .Width = 100, .Height = 34, .FlatStyle = FlatStyle.Flat}
             pnlAbajo.Controls.Add(btnAgregar) : pnlAbajo.Controls.Add(btnCancelar)
@@ -309,7 +309,7 @@ Partial Public Class frmVentaPos
                                           ' The box has no decimals and ranges over 1..999, so
                                           ' CInt never rounds.
                                           cant = CInt(nudCant.Value)
-                                          formularioPasoPrecio = nudPrecio.Value
+                                          precioADescontar = nudPrecio.Value
                                           ' Setting DialogResult on a modal form closes it.
                                           f.DialogResult = DialogResult.OK
                                       End Sub
@@ -348,14 +348,14 @@ Partial Public Class frmVentaPos
         Dim n As New ItemPos With {
             .RefId = seleccionado.Id, .EsServicio = False, .EsDevolucion = True,
             .ClaveOverride = "D" & _manualSeq, .Descripcion = desc,
-            .Precio = formularioPasoPrecio, .Costo = seleccionado.Costo, .Cantidad = -cant}
+            .Precio = precioADescontar, .Costo = seleccionado.Costo, .Cantidad = -cant}
         _carrito.Add(n)
         Dim i As Integer = dgv.Rows.Add()
         With dgv.Rows(i)
             .Cells("Producto").Value = desc : .Cells("Producto").Tag = n.Clave : .Cells("Cantidad").Value = cant
             ' The value to discount may be 0, which shows as "-$0.00".
-            .Cells("Stock").Value = "vuelve" : .Cells("Precio").Value = "-$" & formularioPasoPrecio.ToString("N2")
-            .Cells("Subtotal").Value = "-$" & (formularioPasoPrecio * cant).ToString("N2") : .Cells("Quitar").Value = "✕"
+            .Cells("Stock").Value = "vuelve" : .Cells("Precio").Value = "-$" & precioADescontar.ToString("N2")
+            .Cells("Subtotal").Value = "-$" & (precioADescontar * cant).ToString("N2") : .Cells("Quitar").Value = "✕"
             ' Resalta la fila de la devolución en la grilla para que se distinga
             ' de un ítem vendido (monto a descontar del total).
             .DefaultCellStyle.ForeColor = Color.FromArgb(185, 28, 28)
@@ -363,7 +363,7 @@ Partial Public Class frmVentaPos
         End With
         If dgv.Rows.Count > 0 Then dgv.ClearSelection() : dgv.Rows(dgv.Rows.Count - 1).Selected = True : dgv.FirstDisplayedScrollingRowIndex = dgv.Rows.Count - 1
         ' The summary line is written only if the label exists.
-        If lblUltimoItem IsNot Nothing Then lblUltimoItem.Text = "↩ Devuelve: " & seleccionado.Descripcion & "   ·   vuelve al stock y se descuenta $" & (formularioPasoPrecio * cant).ToString("N2")
+        If lblUltimoItem IsNot Nothing Then lblUltimoItem.Text = "↩ Devuelve: " & seleccionado.Descripcion & "   ·   vuelve al stock y se descuenta $" & (precioADescontar * cant).ToString("N2")
         ActualizarTotal()
     End Sub
 

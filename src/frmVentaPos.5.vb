@@ -197,15 +197,15 @@ Partial Public Class frmVentaPos
         ' lines. The key is also stored in the Producto cell's Tag so the grid row can be found
         ' again.
         Dim key As String = (If(p.EsServicio, "S", "P")) & p.Id.ToString()
-        Dim ex = _carrito.FirstOrDefault(Function(x) x.Clave = key)
+        Dim existente = _carrito.FirstOrDefault(Function(x) x.Clave = key)
         ' Adding the same item again raises its quantity by one instead of adding a second row.
         ' The grid row is found by the Tag key, not by its position.
-        If ex IsNot Nothing Then
-            ex.Cantidad += 1
+        If existente IsNot Nothing Then
+            existente.Cantidad += 1
             For Each r As DataGridViewRow In dgv.Rows
                 If Convert.ToString(r.Cells("Producto").Tag) = key Then
-                    r.Cells("Cantidad").Value = ex.Cantidad
-                    r.Cells("Subtotal").Value = "$" & ex.Subtotal.ToString("N2")
+                    r.Cells("Cantidad").Value = existente.Cantidad
+                    r.Cells("Subtotal").Value = "$" & existente.Subtotal.ToString("N2")
                 End If
             Next
         Else
@@ -272,18 +272,18 @@ Partial Public Class frmVentaPos
     End Sub
 
     Private Sub ActualizarTotal()
-        Dim sub1 As Decimal = _carrito.Sum(Function(x) x.Subtotal)
-        Dim desc As Decimal = DescuentoValor(sub1)
+        Dim subtotal As Decimal = _carrito.Sum(Function(x) x.Subtotal)
+        Dim desc As Decimal = DescuentoValor(subtotal)
         ' The discount is taken from the subtotal and the result is floored at zero. Surcharges
         ' are then applied to that base. For example, a subtotal of 1000 with a discount of 100
         ' gives a base of 900, and both surcharges are calculated on 900.
-        Dim baseC As Decimal = sub1 - desc : If baseC < 0 Then baseC = 0D
+        Dim baseC As Decimal = subtotal - desc : If baseC < 0 Then baseC = 0D
         Dim rec As Decimal = RecargoManualValor(baseC)
         Dim recT As Decimal = RecargoFormaPago(baseC) + rec
 
         ' Desglose de precios en una sola línea
         Dim partes As New List(Of String)
-        partes.Add("Subtotal: $ " & sub1.ToString("N2"))
+        partes.Add("Subtotal: $ " & subtotal.ToString("N2"))
         If desc > 0D Then partes.Add("−Desc: $ " & desc.ToString("N2"))
         ' A negative discount raises the base and is shown as a positive adjustment.
         If desc < 0D Then partes.Add("+Ajuste: $ " & Math.Abs(desc).ToString("N2"))

@@ -105,16 +105,16 @@ Partial Public Class frmVentaPos
             If sumaMixto <= 0 Then _
                 MessageBox.Show("Ingresá al menos un monto en el pago dividido.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information) : Return
         End If
-        Dim ventaId As Integer, sub_ As Decimal, desc As Decimal, recargo As Decimal, total As Decimal, sucursalId As Object, sucursalStock As Object, clienteIdParam, clienteTextParam, mascotaIdParam As Object, fechaSnapshot As DateTime, formaPago As String, pagadoCC As Decimal
+        Dim ventaId As Integer, subtotal As Decimal, desc As Decimal, recargo As Decimal, total As Decimal, sucursalId As Object, sucursalStock As Object, clienteIdParam, clienteTextParam, mascotaIdParam As Object, fechaSnapshot As DateTime, formaPago As String, pagadoCC As Decimal
         Try
             ' Return rows have negative quantities, so their negative subtotals already reduce
             ' this sum. The check above keeps it at zero or more.
-            sub_ = _carrito.Sum(Function(x) x.Subtotal)   ' las filas negativas (devoluciones) ya se restaron
-            desc = DescuentoValor(sub_)
+            subtotal = _carrito.Sum(Function(x) x.Subtotal)   ' las filas negativas (devoluciones) ya se restaron
+            desc = DescuentoValor(subtotal)
             ' The discount is taken first and the base is clamped at zero, so surcharges never
             ' apply to a negative amount. For example, a subtotal of 1000 with a 10% discount
             ' gives a base of 900, and a 5% manual surcharge then adds 45, for a total of 945.
-            Dim baseImp As Decimal = sub_ - desc : If baseImp < 0 Then baseImp = 0
+            Dim baseImp As Decimal = subtotal - desc : If baseImp < 0 Then baseImp = 0
             recargo = RecargoFormaPago(baseImp) + RecargoManualValor(baseImp)
             total = baseImp + recargo
             pagadoCC = 0
@@ -174,7 +174,7 @@ Partial Public Class frmVentaPos
                                             BaseDatos.Param("@Cli", clienteIdParam), BaseDatos.Param("@Man", clienteTextParam),
                                             BaseDatos.Param("@Mas", mascotaIdParam), BaseDatos.Param("@U", Sesion.UsuarioId),
                                             BaseDatos.Param("@S", sucursalId), BaseDatos.Param("@FP", formaPago),
-                                            BaseDatos.Param("@Sub", sub_), BaseDatos.Param("@Desc", desc),
+                                            BaseDatos.Param("@Sub", subtotal), BaseDatos.Param("@Desc", desc),
                                             BaseDatos.Param("@Rec", recargo), BaseDatos.Param("@Tot", total),
                                             BaseDatos.Param("@Cc", pagadoCC), BaseDatos.Param("@Dom", chkDomicilio.Checked),
                                             BaseDatos.Param("@Fecha", fechaSnapshot))
@@ -226,7 +226,7 @@ Partial Public Class frmVentaPos
                 Dim clienteTxt As String = If(txtCliente Is Nothing, "", txtCliente.Text.Trim())
                 If clienteTxt = "" Then clienteTxt = "Consumidor Final"
                 ' The ticket gets a copy of the cart, because the reset below clears _carrito.
-                ImprimirTicketVenta(ventaId, _carrito.ToList(), sub_, desc, recargo, total, formaPago, clienteTxt, fechaSnapshot)
+                ImprimirTicketVenta(ventaId, _carrito.ToList(), subtotal, desc, recargo, total, formaPago, clienteTxt, fechaSnapshot)
             End If
             RaiseEvent VentaRegistrada()
             ' The reset runs only after a sale completes. An exception skips it, so the cart stays
@@ -309,19 +309,19 @@ Partial Public Class frmVentaPos
                         End If
                         Dim margenInf = e.MarginBounds.Bottom - 5
                         While paginaIndex < items.Count
-                            Dim i = items(paginaIndex)
+                            Dim item = items(paginaIndex)
                             ' When the next row does not fit 5 units above the bottom margin, the
                             ' index is not advanced, so that item opens the next page.
                             If y + 3.5F > margenInf Then e.HasMorePages = True : Return
-                            If i.Cantidad < 0 Then
-                                g.DrawString("DEV. " & If(i.Descripcion, ""), fBase, bN, xI, y)
+                            If item.Cantidad < 0 Then
+                                g.DrawString("DEV. " & If(item.Descripcion, ""), fBase, bN, xI, y)
                             Else
-                                g.DrawString(If(i.Descripcion, ""), fBase, bN, xI, y)
+                                g.DrawString(If(item.Descripcion, ""), fBase, bN, xI, y)
                             End If
                             ' A quantity of exactly -1 prints as "Dev.". Any other quantity prints
                             ' as "x" followed by the number.
-                            g.DrawString(If(i.Cantidad = -1, "Dev.", "x" & CStr(i.Cantidad)), fBase, bN, xP, y)
-                            DibujarDerecha(g, "$" & CStr(i.Subtotal.ToString("N2")), fBase, bN, xIm, CInt(y)) : y += 3.5F : paginaIndex += 1
+                            g.DrawString(If(item.Cantidad = -1, "Dev.", "x" & CStr(item.Cantidad)), fBase, bN, xP, y)
+                            DibujarDerecha(g, "$" & item.Subtotal.ToString("N2"), fBase, bN, xIm, CInt(y)) : y += 3.5F : paginaIndex += 1
                         End While
                         ' The totals block is drawn only on the page that printed the last item.
                         If paginaIndex >= items.Count Then
