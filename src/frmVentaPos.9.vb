@@ -17,13 +17,13 @@ Partial Public Class frmVentaPos
     ''' This holds the result of the exchange dialog. It is only built when the clerk confirms a
     ''' product, a value above zero and a quantity of at least 1.
     ''' </summary>
-    Private Class _FormCambio
+    Private Class ResultadoCambio
         Public Devuelto As ProdPos
         Public Cantidad As Integer
         Public NuevoPrecio As Decimal
     End Class
 
-    Private Function _FormularioCambio(existentes As List(Of ProdPos)) As _FormCambio
+    Private Function FormularioCambio(existentes As List(Of ProdPos)) As ResultadoCambio
         ' The lambdas below capture these and fill them only after validation passes. They are
         ' read only when the dialog returns OK.
         Dim resDevuelto As ProdPos = Nothing
@@ -52,7 +52,7 @@ Partial Public Class frmVentaPos
         BuscadorPalabras.InstalarPlaceholder(txtBuscar, "Buscar...")
         Dim lstBuscar As New ListBox With {.Location = New Point(15, 94), .Size = New Size(390, 110), .IntegralHeight = False, .DisplayMember = "Descripcion"}
 
-        Dim _recargar As Action(Of String) = Sub(f2)
+        Dim recargar As Action(Of String) = Sub(f2)
                                                  ' BeginUpdate and EndUpdate stop the list from
                                                  ' repainting for each item while it is refilled on
                                                  ' every keystroke.
@@ -65,8 +65,8 @@ Partial Public Class frmVentaPos
                                              End Sub
         ' The first load passes an empty filter so every product shows before the placeholder text
         ' is touched.
-        _recargar.Invoke("")
-        AddHandler txtBuscar.TextChanged, Sub() _recargar.Invoke(BuscadorPalabras.TextoBusqueda(txtBuscar))
+        recargar.Invoke("")
+        AddHandler txtBuscar.TextChanged, Sub() recargar.Invoke(BuscadorPalabras.TextoBusqueda(txtBuscar))
 
         Dim lblNuevoPrecio As New Label With {.Text = "Valor total:", .Location = New Point(15, 330), .AutoSize = True}
         Dim nudPrecio As New NumericUpDown With {.Location = New Point(15, 350), .Size = New Size(130, 0), .Minimum = 0D, .Maximum = 9999999, .DecimalPlaces = 2, .Increment = 10, .ThousandsSeparator = True, .TextAlign = HorizontalAlignment.Right, .Value = 0D}
@@ -127,7 +127,7 @@ Partial Public Class frmVentaPos
         Dim fuenteTitulo As Font = lblTitulo.Font
         f.Dispose()
         fuenteTitulo.Dispose()
-        If aceptado Then Return New _FormCambio With {.Devuelto = resDevuelto, .Cantidad = resCantidad, .NuevoPrecio = resPrecio}
+        If aceptado Then Return New ResultadoCambio With {.Devuelto = resDevuelto, .Cantidad = resCantidad, .NuevoPrecio = resPrecio}
         Return Nothing
     End Function
 
@@ -138,7 +138,7 @@ Partial Public Class frmVentaPos
     ''' <summary>
     ''' This returns the chosen product, or Nothing if the dialog is cancelled.
     ''' </summary>
-    Private Function _ElegirProducto(lista As List(Of ProdPos)) As ProdPos
+    Private Function ElegirProducto(lista As List(Of ProdPos)) As ProdPos
         Dim elegido As ProdPos = Nothing
 
         Dim f As New Form With {
@@ -156,7 +156,7 @@ Partial Public Class frmVentaPos
         Dim btnCancelar As New Button With {.Text = "Cancelar", .Location = New Point(225, 262), .Size = New Size(85, 0), .AutoSize = True}
         Dim btnAceptar As New Button With {.Text = "Aceptar", .Location = New Point(315, 262), .Size = New Size(90, 0), .AutoSize = True}
 
-        Dim _recargar As Action(Of String) = Sub(f2)
+        Dim recargar As Action(Of String) = Sub(f2)
                                                  lstBuscar.BeginUpdate()
                                                  lstBuscar.Items.Clear()
                                                  For Each p2 In lista
@@ -167,9 +167,9 @@ Partial Public Class frmVentaPos
                                                  Next
                                                  lstBuscar.EndUpdate()
                                              End Sub
-        _recargar.Invoke("")
+        recargar.Invoke("")
         ' The text is trimmed, so typing only spaces still shows every product.
-        AddHandler txtBuscar.TextChanged, Sub() _recargar.Invoke(txtBuscar.Text.Trim())
+        AddHandler txtBuscar.TextChanged, Sub() recargar.Invoke(txtBuscar.Text.Trim())
 
         Dim seleccionar As Action = Sub()
                                         ' With nothing selected, Aceptar and double-click do
