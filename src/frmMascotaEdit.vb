@@ -189,11 +189,11 @@ Public Class frmMascotaEdit
                 ' The source image is disposed once the resized copy exists. pic shows only the
                 ' new Bitmap, so the chosen file is not held open.
                 Using orig = Image.FromFile(ofd.FileName)
-                    Dim red = Redimensionar(orig, 500, 500)
-                    pic.Image = red
+                    Dim imgRedim = Redimensionar(orig, 500, 500)
+                    pic.Image = imgRedim
                     Using ms = New IO.MemoryStream()
                         ' Every photo is re-encoded as JPEG, whatever its source format.
-                        red.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+                        imgRedim.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
                         _foto = ms.ToArray()
                     End Using
                 End Using
