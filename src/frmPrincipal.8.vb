@@ -21,7 +21,7 @@ Partial Public Class frmPrincipal
         ' An unbounded size keeps MeasureText from wrapping.
         Dim medida As New Size(Integer.MaxValue, Integer.MaxValue)
         ' Measuring and drawing share these flags so measured widths match the drawn text.
-        Const futuro = TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding
+        Const formatoMedida = TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding
         Dim izq As Integer = h.Padding.Left   ' extremo izquierdo del resumen
         Dim der As Integer = h.Width - h.Padding.Right   ' límite derecho
         Dim alto As Integer = h.Height
@@ -32,7 +32,7 @@ Partial Public Class frmPrincipal
         If titContador <> "" Then
             Dim colorCont As Color = Color.FromArgb(241, 245, 249)
             Using fCont As New Font("Segoe UI Semibold", 8.5!)
-                Dim tCont As Size = TextRenderer.MeasureText(titContador, fCont, medida, futuro)
+                Dim tCont As Size = TextRenderer.MeasureText(titContador, fCont, medida, formatoMedida)
                 ' The pill is the text width plus 22 px, 11 px each side, and 24 px tall, centered
                 ' vertically. A radius of 12 is half that height, so the ends are fully round. For
                 ' example, with a 40 px text and der at 500, the pill starts at 438 and is 62 px
@@ -78,12 +78,12 @@ Partial Public Class frmPrincipal
         ' Index 0 is the counter, which is drawn alone without a title/value split. Blocks start
         ' at 1.
         For k As Integer = 1 To pares.Count - 1
-            Dim top As String = pares(k)
+            Dim segmento As String = pares(k)
             ' With no colon, or a colon at position 0, the title is empty and the whole segment
             ' becomes the value.
-            Dim dp As Integer = top.IndexOf(":"c)
-            Dim titulo As String = If(dp > 0, top.Substring(0, dp).Trim(), "")
-            Dim val As String = If(dp > 0, top.Substring(dp + 1).Trim(), top)
+            Dim dp As Integer = segmento.IndexOf(":"c)
+            Dim titulo As String = If(dp > 0, segmento.Substring(0, dp).Trim(), "")
+            Dim val As String = If(dp > 0, segmento.Substring(dp + 1).Trim(), segmento)
             titulos.Add(titulo.ToUpperInvariant())   ' los títulos van en mayúsculas
             vals.Add(val)
             pintColor.Add(ColorImporteResumen(titulo, val))
@@ -92,50 +92,50 @@ Partial Public Class frmPrincipal
         ' Tres niveles de tamaño: se usa el primero en el que todo el resumen cabe en el
         ' ancho disponible; en el último nivel se pintan los bloques que entren.
         Dim tamanos As Single() = {11.0F, 10.0F, 9.0F}
-        Dim tamanosVal As Single() = {7.5F, 7.25F, 7.0F}
-        ' These values are used as the air on each side of every gridline, not as a block count.
-        Dim maxBloques As Integer() = {18, 13, 9}
+        Dim tamanosTitulo As Single() = {7.5F, 7.25F, 7.0F}
+        ' These values are the air on each side of every gridline, one per size level.
+        Dim aireBloques As Integer() = {18, 13, 9}
         For niv As Integer = 0 To 2
             ' The counter font is one point smaller than the value font at every level.
-            Using fT As New Font("Segoe UI Semibold", tamanos(niv) - 1.0F)   ' contador: fuente-1
+            Using fContador As New Font("Segoe UI Semibold", tamanos(niv) - 1.0F)   ' contador: fuente-1
                 Using fV As New Font("Segoe UI Semibold", tamanos(niv))   ' valor a todo color
-                    Using fN As New Font("Segoe UI", tamanosVal(niv))   ' título del bloque (gris)
-                        Dim nMax As Integer = maxBloques(niv)
+                    Using fTitulo As New Font("Segoe UI", tamanosTitulo(niv))   ' título del bloque (gris)
+                        Dim aire As Integer = aireBloques(niv)
                         ' Ancho del contador (primer ítem)
-                        Dim wContador As Integer = TextRenderer.MeasureText(pares(0), fT, medida, futuro).Width
+                        Dim wContador As Integer = TextRenderer.MeasureText(pares(0), fContador, medida, formatoMedida).Width
                         Dim anchosValor As New List(Of Integer)
                         ' For example, at level 0 (18 px of air), a 60 px counter and cells of 50
                         ' and 70 give 60 + (37 + 50) + (37 + 70) = 254 px.
                         Dim anchoTotal As Integer = wContador
                         For j As Integer = 0 To vals.Count - 1
-                            Dim wCelda As Integer = Math.Max(TextRenderer.MeasureText(vals(j), fV, medida, futuro).Width, TextRenderer.MeasureText(titulos(j), fN, medida, futuro).Width)
+                            Dim wCelda As Integer = Math.Max(TextRenderer.MeasureText(vals(j), fV, medida, formatoMedida).Width, TextRenderer.MeasureText(titulos(j), fTitulo, medida, formatoMedida).Width)
                             anchosValor.Add(wCelda)
-                            ' aire a ambos lados (2·nMax) + 1 px del gridline
-                            anchoTotal += 2 * nMax + 1 + wCelda
+                            ' aire a ambos lados (2·aire) + 1 px del gridline
+                            anchoTotal += 2 * aire + 1 + wCelda
                         Next
                         ' The last level draws whether or not everything fits. The check inside
                         ' the loop then cuts off the blocks that overflow.
                         If anchoTotal <= r.Width OrElse niv = 2 Then
-                            Dim altoVal As Integer = TextRenderer.MeasureText("0", fV, medida, futuro).Height
-                            Dim altoT As Integer = TextRenderer.MeasureText("0", fN, medida, futuro).Height
+                            Dim altoVal As Integer = TextRenderer.MeasureText("0", fV, medida, formatoMedida).Height
+                            Dim altoT As Integer = TextRenderer.MeasureText("0", fTitulo, medida, formatoMedida).Height
                             ' Bloque centrado verticalmente: título y valor apilados
                             Dim yT As Integer = ((alto - (altoT + 2 + altoVal)) \ 2)
                             Dim yV As Integer = yT + altoT + 2
                             Dim x As Integer = r.Left
                             ' 1er bloque = contador, centrado en vertical
-                            TextRenderer.DrawText(g, pares(0), fT, New Rectangle(x, 0, Math.Max(1, Math.Min(wContador, r.Right - x)), alto), lblInformeTotales.ForeColor, h.BackColor, TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPadding)
+                            TextRenderer.DrawText(g, pares(0), fContador, New Rectangle(x, 0, Math.Max(1, Math.Min(wContador, r.Right - x)), alto), lblInformeTotales.ForeColor, h.BackColor, TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPadding)
                             x += wContador
                             Using pGrid As New Pen(Color.FromArgb(226, 232, 240))
                                 For j As Integer = 0 To vals.Count - 1
                                     ' Exit Sub ends the whole paint, so once one block lacks room
                                     ' for its two margins plus 20 px, that block and every later
                                     ' one are dropped. No partial line follows.
-                                    If x + nMax * 2 + 20 >= r.Right Then Exit Sub
-                                    x += nMax   ' aire al borde derecho del anterior
+                                    If x + aire * 2 + 20 >= r.Right Then Exit Sub
+                                    x += aire   ' aire al borde derecho del anterior
                                     g.DrawLine(pGrid, x, (alto - 26) \ 2, x, (alto + 26) \ 2)
-                                    x += 1 + nMax   ' + 1 px del gridline + aire al borde izquierdo
+                                    x += 1 + aire   ' + 1 px del gridline + aire al borde izquierdo
                                     Dim w As Integer = Math.Min(anchosValor(j), r.Right - x)
-                                    TextRenderer.DrawText(g, titulos(j), fN, New Rectangle(x, yT, w, altoT), Color.FromArgb(100, 116, 139), h.BackColor, TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding)
+                                    TextRenderer.DrawText(g, titulos(j), fTitulo, New Rectangle(x, yT, w, altoT), Color.FromArgb(100, 116, 139), h.BackColor, TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding)
                                     TextRenderer.DrawText(g, vals(j), fV, New Rectangle(x, yV, w, altoVal), pintColor(j), h.BackColor, TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding)
                                     ' The advance uses the full measured width even when w was
                                     ' clamped for drawing.
@@ -194,7 +194,7 @@ Partial Public Class frmPrincipal
         Dim medida As New Size(Integer.MaxValue, Integer.MaxValue)
         ' Order matters: index 3 is the one colored by sign below, and only the first two show
         ' when nVis is 2.
-        Dim bonos As Label() = {lblKpiVentas, lblKpiTotal, lblKpiCosto, lblKpiGanancia}
+        Dim lblsKpi As Label() = {lblKpiVentas, lblKpiTotal, lblKpiCosto, lblKpiGanancia}
         Dim x As Integer = 22   ' margen inicial
 
         Using fT As New Font("Segoe UI Semibold", 7.5!)
@@ -206,9 +206,9 @@ Partial Public Class frmPrincipal
                     ' resumen de arriba sólo se muestran los dos primeros indicadores.
                     Dim yT As Integer = Math.Max(2, (h.Height - (altoT + 3 + altoV)) \ 2)
                     Dim yV As Integer = yT + altoT + 3
-                    Dim nVis As Integer = If(CostosEnResumenArriba(), bonos.Length, 2)
+                    Dim nVis As Integer = If(CostosEnResumenArriba(), lblsKpi.Length, 2)
                     For k As Integer = 0 To nVis - 1
-                        Dim lblValor As Label = bonos(k)
+                        Dim lblValor As Label = lblsKpi(k)
                         Dim titulo As String = TituloDeKpi(lblValor).ToUpperInvariant()
                         Dim valor As String = If(lblValor.Text, "")
                         Dim w As Integer = Math.Max(TextRenderer.MeasureText(titulo, fT, medida, TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding).Width, TextRenderer.MeasureText(valor, fV, medida, TextFormatFlags.NoPrefix Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding).Width)
@@ -308,9 +308,9 @@ Partial Public Class frmPrincipal
             ' This parses the raw cell value with the current culture. Anything that fails keeps
             ' the default color, and zero counts as green.
             If Decimal.TryParse(Convert.ToString(e.Value), num) Then
-                Dim costo = If(num < 0, Color.FromArgb(220, 38, 38), Color.FromArgb(22, 130, 71))
-                e.CellStyle.ForeColor = costo
-                e.CellStyle.SelectionForeColor = costo   ' el color se mantiene al resaltar la fila
+                Dim colorSigno = If(num < 0, Color.FromArgb(220, 38, 38), Color.FromArgb(22, 130, 71))
+                e.CellStyle.ForeColor = colorSigno
+                e.CellStyle.SelectionForeColor = colorSigno   ' el color se mantiene al resaltar la fila
             End If
         End If
     End Sub
