@@ -15,13 +15,13 @@ Partial Public Class frmPrincipal
     '  - Informe con una columna VentaId -> venta puntual.
     '  - Informe agrupado -> las ventas que originaron esa fila.
     Private Sub VerDetalleVentaInforme()
-        Dim g As Object
+        Dim g As DataGridView
         If Not grillas.ContainsKey("Informes") Then Return
         g = grillas("Informes")
         If g.CurrentRow Is Nothing Then Return
 
         ' Informe plano (Ventas/Items): si trae VentaId, un doble clic ve esa venta.
-        If CBool(g.Columns.Contains("VentaId")) AndAlso g.CurrentRow.Cells("VentaId").Value IsNot Nothing _
+        If g.Columns.Contains("VentaId") AndAlso g.CurrentRow.Cells("VentaId").Value IsNot Nothing _
            AndAlso Not IsDBNull(g.CurrentRow.Cells("VentaId").Value) Then
             VerDetalleVenta(Convert.ToInt32(g.CurrentRow.Cells("VentaId").Value))
             Return
