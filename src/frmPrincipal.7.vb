@@ -116,20 +116,20 @@ Partial Public Class frmPrincipal
         AddHandler linkToggleFiltros.Click, AddressOf ToggleFiltros
 
         ' ── Helper: fila flow ──────────────────────────────────────
-        Dim fHdr = Function() As TableLayoutPanel
-                       Dim r As New TableLayoutPanel With {
-                           .Dock = DockStyle.Fill, .RowCount = 1, .BackColor = cPanel}
-                       Return r
-                   End Function
+        Dim nuevaFila = Function() As TableLayoutPanel
+                            Dim r As New TableLayoutPanel With {
+                                .Dock = DockStyle.Fill, .RowCount = 1, .BackColor = cPanel}
+                            Return r
+                        End Function
         ' Celda lista
-        Dim lst = Sub(fi As TableLayoutPanel, ct As Control, ml As Integer)
-                      ' ml is the gap to the right of the control. The 2 px top and bottom margins
-                      ' keep it centred in the 36 px row.
-                      ct.Margin = New Padding(0, 2, ml, 2) : fi.Controls.Add(ct)
-                  End Sub
+        Dim agregarCelda = Sub(fi As TableLayoutPanel, ct As Control, ml As Integer)
+                               ' ml is the gap to the right of the control. The 2 px top and bottom margins
+                               ' keep it centred in the 36 px row.
+                               ct.Margin = New Padding(0, 2, ml, 2) : fi.Controls.Add(ct)
+                           End Sub
         ' Cierre de fila: una columna de ancho automático por control
         Dim cerrarFila = Sub(fi As TableLayoutPanel)
-                             ' This must run after the row's last lst call: ColumnCount and the
+                             ' This must run after the row's last agregarCelda call: ColumnCount and the
                              ' AutoSize styles only cover the controls present at that moment.
                              fi.ColumnCount = fi.Controls.Count
                              For ci As Integer = 1 To fi.Controls.Count
@@ -150,59 +150,59 @@ Partial Public Class frmPrincipal
 
         ' Fila B1: izquierda (armado) / derecha (botones fijos, acoplados a la derecha)
         Dim pnlFilaB1 As New Panel With {.Dock = DockStyle.Fill, .BackColor = cPanel, .Margin = New Padding(0)}
-        Dim grpArmado As TableLayoutPanel = fHdr()
-        Dim tBtnsInf As TableLayoutPanel = fHdr()
+        Dim grpArmado As TableLayoutPanel = nuevaFila()
+        Dim tBtnsInf As TableLayoutPanel = nuevaFila()
         ' The button group docks right and shrinks to its buttons, and grpArmado fills the
         ' remaining width.
         tBtnsInf.Dock = DockStyle.Right
         tBtnsInf.AutoSize = True
         tBtnsInf.AutoSizeMode = AutoSizeMode.GrowAndShrink
 
-        lst(grpArmado, lbs("Informe:"), 0)
+        agregarCelda(grpArmado, lbs("Informe:"), 0)
         cboInformeTipo.DropDownStyle = ComboBoxStyle.DropDownList : cboInformeTipo.Width = 230
         cboInformeTipo.Font = fuenteSmallBold
         ' Both handlers run on every selection change, in the order attached.
         AddHandler cboInformeTipo.SelectedIndexChanged, AddressOf ActualizarVisibilidadReporte
         AddHandler cboInformeTipo.SelectedIndexChanged, AddressOf ActualizarEstilosReporteInforme
-        lst(grpArmado, cboInformeTipo, 6)
-        lst(grpArmado, lbs("Producto:"), 18)
+        agregarCelda(grpArmado, cboInformeTipo, 6)
+        agregarCelda(grpArmado, lbs("Producto:"), 18)
         txtInformeProducto.Width = 200 : txtInformeProducto.Font = fuenteSmallBold
         txtInformeProducto.BorderStyle = BorderStyle.FixedSingle
         AddHandler txtInformeProducto.KeyDown, AddressOf txtInformeProducto_KeyDown
-        lst(grpArmado, txtInformeProducto, 6)
+        agregarCelda(grpArmado, txtInformeProducto, 6)
         Dim btnBuscarProd As New Button() : btnBuscarProd.Text = "Buscar producto…"
         TemaPribera.EstiloBtnBarra(btnBuscarProd, "manual", cAzulO, False)
         AddHandler btnBuscarProd.Click, Sub() ElegirProductoParaInforme()
-        lst(grpArmado, btnBuscarProd, 6)
+        agregarCelda(grpArmado, btnBuscarProd, 6)
         cerrarFila(grpArmado)
 
         Dim btnBuscar As New Button() : btnBuscar.Text = "Buscar"
         TemaPribera.EstiloBtnBarra(btnBuscar, "actualizar", cAzulO, True) 'principal visual
         AddHandler btnBuscar.Click, AddressOf btnInformeBuscar_Click
-        lst(tBtnsInf, btnBuscar, 12)   ' lst ya agrega el control al panel
+        agregarCelda(tBtnsInf, btnBuscar, 12)   ' agregarCelda ya agrega el control al panel
 
         Dim btnLimpiar As New Button() : btnLimpiar.Text = "Limpiar"
         TemaPribera.EstiloBtnBarra(btnLimpiar, "salir", cAzulO, False)
         AddHandler btnLimpiar.Click, AddressOf btnInformeLimpiar_Click
-        lst(tBtnsInf, btnLimpiar, 6)
+        agregarCelda(tBtnsInf, btnLimpiar, 6)
 
         ' The spacer splits search and clear from export, print and help.
-        lst(tBtnsInf, spc(), 12)
+        agregarCelda(tBtnsInf, spc(), 12)
 
         Dim btnExportar As New Button() : btnExportar.Text = "Excel"
         TemaPribera.EstiloBtnBarra(btnExportar, "backup", cAzulO, False)
         AddHandler btnExportar.Click, Sub() ExportarGrilla("Informes")
-        lst(tBtnsInf, btnExportar, 12)
+        agregarCelda(tBtnsInf, btnExportar, 12)
 
         Dim btnImprimirI As New Button() : btnImprimirI.Text = "Imprimir"
         TemaPribera.EstiloBtnBarra(btnImprimirI, "manual", cAzulO, False)
         AddHandler btnImprimirI.Click, Sub() ImprimirGrilla("Informes")
-        lst(tBtnsInf, btnImprimirI, 6)
+        agregarCelda(tBtnsInf, btnImprimirI, 6)
 
         Dim btnAyudaI As New Button() : btnAyudaI.Text = "¿Qué estoy viendo?"
         TemaPribera.EstiloBtnBarra(btnAyudaI, "manual", cAzulO, False)
         AddHandler btnAyudaI.Click, Sub() MostrarConsultaInforme()
-        lst(tBtnsInf, btnAyudaI, 6)
+        agregarCelda(tBtnsInf, btnAyudaI, 6)
         cerrarFila(tBtnsInf)
         ' grpArmado is added first, so the right-docked group is laid out before it and the Fill
         ' row keeps only the space that is left.
@@ -210,28 +210,28 @@ Partial Public Class frmPrincipal
         pnlFilaB1.Controls.Add(tBtnsInf)
 
         ' ── Fila B2: Fecha / período
-        Dim rB2 = fHdr()
+        Dim rB2 = nuevaFila()
         chkInformeFecha.Text = "Fecha" : chkInformeFecha.Checked = True
         chkInformeFecha.AutoSize = True : chkInformeFecha.Font = fuenteSmall : chkInformeFecha.ForeColor = cGris
-        lst(rB2, chkInformeFecha, 0)
+        agregarCelda(rB2, chkInformeFecha, 0)
 
         dtpInformeDesde.Format = DateTimePickerFormat.Custom : dtpInformeDesde.CustomFormat = "dd/MM/yyyy"
         ' The default period is one month back. AddMonths clamps to the month's end, so 31/03
         ' gives 28/02, or 29/02 in a leap year.
         dtpInformeDesde.Value = DateTime.Today.AddMonths(-1) : dtpInformeDesde.Width = 110
         dtpInformeDesde.Font = fuenteSmallBold
-        lst(rB2, dtpInformeDesde, 8)
-        lst(rB2, New Label With {.Text = "→", .AutoSize = True, .Font = fuenteSmallBold, .ForeColor = cGris, .BackColor = cPanel}, 4)
+        agregarCelda(rB2, dtpInformeDesde, 8)
+        agregarCelda(rB2, New Label With {.Text = "→", .AutoSize = True, .Font = fuenteSmallBold, .ForeColor = cGris, .BackColor = cPanel}, 4)
         dtpInformeHasta.Format = DateTimePickerFormat.Custom : dtpInformeHasta.CustomFormat = "dd/MM/yyyy"
         dtpInformeHasta.Value = DateTime.Today : dtpInformeHasta.Width = 110
         dtpInformeHasta.Font = fuenteSmallBold
-        lst(rB2, dtpInformeHasta, 4)
+        agregarCelda(rB2, dtpInformeHasta, 4)
 
-        lst(rB2, CrearBtnRangoFecha("Hoy", 0), 14)
-        lst(rB2, CrearBtnRangoFecha("Semana", 1), 4)
-        lst(rB2, CrearBtnRangoFecha("Mes", 2), 4)
-        lst(rB2, CrearBtnRangoFecha("Mes pasado", 3), 4)
-        lst(rB2, CrearBtnRangoFecha("Año", 4), 4)
+        agregarCelda(rB2, CrearBtnRangoFecha("Hoy", 0), 14)
+        agregarCelda(rB2, CrearBtnRangoFecha("Semana", 1), 4)
+        agregarCelda(rB2, CrearBtnRangoFecha("Mes", 2), 4)
+        agregarCelda(rB2, CrearBtnRangoFecha("Mes pasado", 3), 4)
+        agregarCelda(rB2, CrearBtnRangoFecha("Año", 4), 4)
 
         ' These handlers are attached after the checkbox and both dates get their defaults, so
         ' building the tab never raises ActualizarPeriodoInforme.
@@ -240,15 +240,15 @@ Partial Public Class frmPrincipal
         AddHandler dtpInformeHasta.ValueChanged, AddressOf ActualizarPeriodoInforme
 
         ' Tipo de servicio
-        lst(rB2, lbs("Tipo de servicio:"), 22)
+        agregarCelda(rB2, lbs("Tipo de servicio:"), 22)
         cboInformeTipoServ.DropDownStyle = ComboBoxStyle.DropDownList : cboInformeTipoServ.Width = 170
         cboInformeTipoServ.Font = fuenteSmallBold
-        lst(rB2, cboInformeTipoServ, 6)
+        agregarCelda(rB2, cboInformeTipoServ, 6)
 
         cerrarFila(rB2)
 
         ' ── Fila B3: Agrupar por (armado del reporte)
-        Dim rB4 = fHdr()
+        Dim rB4 = nuevaFila()
         ' DropDownList limits each filter to the items CargarCombosInforme loads.
         For Each cbo As ComboBox In New ComboBox() {cboInformeSucursal, cboInformeCliente, cboInformeRubro, cboInformeProveedor, cboInformePrecio}
             cbo.DropDownStyle = ComboBoxStyle.DropDownList : cbo.Font = fuenteSmallBold
@@ -256,17 +256,17 @@ Partial Public Class frmPrincipal
         cboInformeSucursal.Width = 140 : cboInformeCliente.Width = 170 : cboInformeRubro.Width = 140
         cboInformeProveedor.Width = 140 : cboInformePrecio.Width = 150
         CargarCombosInforme()
-        lst(rB4, lbs("Sucursal:"), 0) : lst(rB4, cboInformeSucursal, 6)
-        lst(rB4, lbs("Cliente:"), 18) : lst(rB4, cboInformeCliente, 6)
-        lst(rB4, lbs("Rubro:"), 18) : lst(rB4, cboInformeRubro, 6)
-        lst(rB4, lbs("Proveedor:"), 18) : lst(rB4, cboInformeProveedor, 6)
-        lst(rB4, lbs("Forma pago:"), 18) : lst(rB4, cboInformePrecio, 6)
+        agregarCelda(rB4, lbs("Sucursal:"), 0) : agregarCelda(rB4, cboInformeSucursal, 6)
+        agregarCelda(rB4, lbs("Cliente:"), 18) : agregarCelda(rB4, cboInformeCliente, 6)
+        agregarCelda(rB4, lbs("Rubro:"), 18) : agregarCelda(rB4, cboInformeRubro, 6)
+        agregarCelda(rB4, lbs("Proveedor:"), 18) : agregarCelda(rB4, cboInformeProveedor, 6)
+        agregarCelda(rB4, lbs("Forma pago:"), 18) : agregarCelda(rB4, cboInformePrecio, 6)
         cerrarFila(rB4)
 
         ' ── Fila B4: Reporte (chips)
-        Dim rB5 = fHdr()
+        Dim rB5 = nuevaFila()
 
-        lst(rB5, lbs("Reporte:"), 0)
+        agregarCelda(rB5, lbs("Reporte:"), 0)
         ' The Tag, not the caption, identifies the report. All chips share btnInformeAccion_Click,
         ' so the Tag is what tells them apart.
         Dim chipMk = Function(txt As String, tag As String) As Button
@@ -275,12 +275,12 @@ Partial Public Class frmPrincipal
                          AddHandler b.Click, AddressOf btnInformeAccion_Click
                          _chipsReporte.Add(b) : Return b
                      End Function
-        lst(rB5, chipMk("Por forma de pago", "FormaPago"), 8)
-        lst(rB5, chipMk("Por rubro", "Rubro"), 6)
-        lst(rB5, chipMk("Por proveedor", "Proveedor"), 6)
-        lst(rB5, chipMk("Por tipo de servicio", "TipoServicio"), 6)
-        lst(rB5, chipMk("Por día", "Dia"), 6)
-        lst(rB5, chipMk("Ranking de productos", "Producto"), 6)
+        agregarCelda(rB5, chipMk("Por forma de pago", "FormaPago"), 8)
+        agregarCelda(rB5, chipMk("Por rubro", "Rubro"), 6)
+        agregarCelda(rB5, chipMk("Por proveedor", "Proveedor"), 6)
+        agregarCelda(rB5, chipMk("Por tipo de servicio", "TipoServicio"), 6)
+        agregarCelda(rB5, chipMk("Por día", "Dia"), 6)
+        agregarCelda(rB5, chipMk("Ranking de productos", "Producto"), 6)
 
         ' Informes adicionales
         Dim btnKilos As New Button() : btnKilos.Text = "Kilos comprados x proveedor" : btnKilos.Tag = "KilosCompras"
@@ -295,9 +295,9 @@ Partial Public Class frmPrincipal
         ' The spacer follows the button's visibility, so no stray gap shows when the button is
         ' hidden.
         pnlInformesExtra.Visible = btnKilos.Visible
-        lst(rB5, pnlInformesExtra, 12)
+        agregarCelda(rB5, pnlInformesExtra, 12)
         ' KILOS va en la fila Reporte, separado por el espaciador
-        lst(rB5, btnKilos, 12)
+        agregarCelda(rB5, btnKilos, 12)
         cerrarFila(rB5)
 
         ' ═══════════════════════════════════════════════════════════════
