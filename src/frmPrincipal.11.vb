@@ -36,13 +36,13 @@ Partial Public Class frmPrincipal
             f &= " AND v.ClienteId=@ClienteId"
             p.Add(BaseDatos.Param("@ClienteId", Convert.ToInt32(cboInformeCliente.SelectedValue)))
         End If
-        Dim soloCasaCentral As Boolean = False
+        Dim otraSucursal As Boolean = False
         If cboInformeSucursal.SelectedValue IsNot Nothing AndAlso cboInformeSucursal.SelectedValue IsNot DBNull.Value Then
             f &= " AND v.SucursalId=@SucursalId"
             p.Add(BaseDatos.Param("@SucursalId", Convert.ToInt32(cboInformeSucursal.SelectedValue)))
             ' True only when a branch other than the main one is chosen; then the expenses and
             ' drop-box section is not read at all.
-            soloCasaCentral = (Convert.ToInt32(cboInformeSucursal.SelectedValue) <> SucursalCasaCentralId())
+            otraSucursal = (Convert.ToInt32(cboInformeSucursal.SelectedValue) <> SucursalCasaCentralId())
         End If
         Dim filtroProducto As String = If(txtInformeProducto Is Nothing, "", txtInformeProducto.Text.Trim())
         If filtroProducto <> "" Then
@@ -81,7 +81,7 @@ Partial Public Class frmPrincipal
         ' se leen salvo que el informe esté filtrado por una sucursal distinta de
         ' la casa central. El neto se calcula sobre el total de ventas+NC.
         Dim dtG As DataTable = Nothing
-        If Not soloCasaCentral Then
+        If Not otraSucursal Then
             Try
                 Dim pG As New List(Of SQLite.SQLiteParameter)
                 ' Expenses share only the payment method and date range with the sales; the
