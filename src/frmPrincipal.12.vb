@@ -98,7 +98,7 @@ Partial Public Class frmPrincipal
 
         Try
             ' Ventas del período que no están anuladas.
-            Dim tEventos = BaseDatos.ObtenerTabla(
+            Dim tVentas = BaseDatos.ObtenerTabla(
                 "SELECT v.Id AS VentaId, v.Fecha, COALESCE(c.Apellido + ', ' + c.Nombre, v.ClienteManual, 'Consumidor final') AS Cliente, " &
                 "ISNULL(v.FormaPago,'') AS [Forma de pago], v.Total, ISNULL(v.Estado,'') AS Estado " &
                 "FROM Ventas v LEFT JOIN Clientes c ON c.Id=v.ClienteId " &
@@ -109,7 +109,7 @@ Partial Public Class frmPrincipal
             ' Los datos se asignan con un BindingContext nuevo, para no compartir la
             ' "moneda" (currency manager) con otras grillas: así nunca hay interferencia.
             dgvMovimientos.BindingContext = New BindingContext()
-            dgvMovimientos.DataSource = tEventos
+            dgvMovimientos.DataSource = tVentas
 
             ' VentaId stays a column, only hidden, because the double-click handler reads the sale
             ' number from it.
@@ -126,7 +126,7 @@ Partial Public Class frmPrincipal
 
             ' Total del período y lo cobrado en efectivo (según "Forma de pago").
             Dim totalVentas As Decimal = 0
-            For Each v As DataRow In tEventos.Rows
+            For Each v As DataRow In tVentas.Rows
                 ' Rows with a null Total are skipped in both sums but still counted in the sale
                 ' count shown in the footer.
                 If Not IsDBNull(v("Total")) Then
@@ -134,13 +134,13 @@ Partial Public Class frmPrincipal
                     totalVentas += vt
                     ' The payment method must equal "Efectivo" after trimming, ignoring case. Any
                     ' other value adds to totalVentas but not to cash.
-                    If tEventos.Columns.Contains("Forma de pago") AndAlso
+                    If tVentas.Columns.Contains("Forma de pago") AndAlso
                        String.Equals(Convert.ToString(v("Forma de pago")).Trim(), "Efectivo", StringComparison.OrdinalIgnoreCase) Then
                         totalEfectivo += vt
                     End If
                 End If
             Next
-            lblMovimientos.Text = tEventos.Rows.Count.ToString() & " ventas     ·     Total: $ " & totalVentas.ToString("N2") & "    "
+            lblMovimientos.Text = tVentas.Rows.Count.ToString() & " ventas     ·     Total: $ " & totalVentas.ToString("N2") & "    "
         Catch ex As Exception
             MessageBox.Show("No se pudieron cargar las ventas: " & ex.Message, titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
@@ -282,13 +282,13 @@ Partial Public Class frmPrincipal
             ' With no matching sale, cliente, fecha and the other header texts stay empty and
             ' total stays 0.
             If tCV.Rows.Count > 0 Then
-                Dim rCli = tCV.Rows(0)
-                cliente = Convert.ToString(rCli("Cliente"))
-                formaPago = Convert.ToString(rCli("FormaPago"))
-                fecha = If(IsDBNull(rCli("Fecha")), "", Convert.ToDateTime(rCli("Fecha")).ToString("dd/MM/yyyy HH:mm"))
-                usuario = Convert.ToString(rCli("Usuario"))
-                sucursal = Convert.ToString(rCli("Sucursal"))
-                total = If(IsDBNull(rCli("Total")), 0D, Convert.ToDecimal(rCli("Total")))
+                Dim rVenta = tCV.Rows(0)
+                cliente = Convert.ToString(rVenta("Cliente"))
+                formaPago = Convert.ToString(rVenta("FormaPago"))
+                fecha = If(IsDBNull(rVenta("Fecha")), "", Convert.ToDateTime(rVenta("Fecha")).ToString("dd/MM/yyyy HH:mm"))
+                usuario = Convert.ToString(rVenta("Usuario"))
+                sucursal = Convert.ToString(rVenta("Sucursal"))
+                total = If(IsDBNull(rVenta("Total")), 0D, Convert.ToDecimal(rVenta("Total")))
             End If
         Catch ex As Exception
             MessageBox.Show("No se pudo cargar la venta: " & ex.Message, "Detalle de venta", MessageBoxButtons.OK, MessageBoxIcon.Error)
