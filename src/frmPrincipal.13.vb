@@ -37,12 +37,12 @@ Partial Public Class frmPrincipal
     ' se construye en su primer acceso (queda en _grillasPendientes).
 
     Private Sub InformesGrillaPaint(sender As Object, e As PaintEventArgs)
-        Dim dgv As Object = DirectCast(sender, DataGridView)
+        Dim dgv As DataGridView = DirectCast(sender, DataGridView)
         ' The message is drawn only on an empty grid.
         If dgv.Rows.Count > 0 Then Return
-        Dim mensaje As Object = "No hay registros para los filtros seleccionados"
+        Dim mensaje As String = "No hay registros para los filtros seleccionados"
         Using fuente As New Font("Segoe UI", 11.0F, FontStyle.Italic)
-            Dim tam As Object = e.Graphics.MeasureString(mensaje, fuente)
+            Dim tam As SizeF = e.Graphics.MeasureString(mensaje, fuente)
             ' The text is centered, but kept at least 10 px from the left and 50 px from the top,
             ' so it stays clear of the headers.
             Dim x As Single = Math.Max(10.0F, (dgv.Width - tam.Width) / 2.0F)
@@ -147,7 +147,7 @@ Partial Public Class frmPrincipal
 
     Private Sub CargarComboInforme(combo As ComboBox, datos As DataTable, permiteTodos As Boolean)
         If permiteTodos Then
-            Dim fila As Object = datos.NewRow()
+            Dim fila As DataRow = datos.NewRow()
             fila("Id") = DBNull.Value
             fila("Texto") = "Todos"
             datos.Rows.InsertAt(fila, 0)
@@ -301,7 +301,7 @@ Partial Public Class frmPrincipal
                 Using img As Image = Image.FromStream(ms)
                     ' The image is copied into a new Bitmap because Image.FromStream needs its
                     ' stream open for the image's lifetime, and this stream closes here.
-                    Return New Bitmap(CType(img, Image))
+                    Return New Bitmap(img)
                 End Using
             End Using
         Catch
