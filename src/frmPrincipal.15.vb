@@ -69,9 +69,9 @@ Partial Public Class frmPrincipal
             Case Else
                 sql = "SELECT * FROM " & origen
         End Select
-        ' The calendar steps below cast this value with CType, so for Pedidos, vw_AgendaTurnos and
-        ' vw_RecordatoriosPendientes it must be a DataTable, or they throw InvalidCastException.
-        Dim dt As Object = BaseDatos.ObtenerTabla(sql, parametros.ToArray())
+        ' The calendar steps below for Pedidos, vw_AgendaTurnos and vw_RecordatoriosPendientes
+        ' take this same DataTable.
+        Dim dt As DataTable = BaseDatos.ObtenerTabla(sql, parametros.ToArray())
         ' The advanced search of Agenda, Pedidos and Recordatorios filters the grid's rows; the
         ' reloaded rows keep its filter.
         Dim filtroBusqueda As String = If(origen = "vw_AgendaTurnos" OrElse origen = "Pedidos" OrElse origen = "vw_RecordatoriosPendientes", TablaDeGrilla(nombre)?.DefaultView.RowFilter, Nothing)
@@ -106,21 +106,21 @@ Partial Public Class frmPrincipal
             FormatearGrillaPedidos(grillas(nombre))
             ' The calendar is built from the same table bound to the grid, so both show the same
             ' rows.
-            RenderizarCalendarioPedidos(nombre, CType(dt, DataTable))
+            RenderizarCalendarioPedidos(nombre, dt)
         End If
         If origen = "vw_AgendaTurnos" Then
             FormatearGrillaAgenda(grillas(nombre))
-            RenderizarCalendarioAgenda(nombre, CType(dt, DataTable))
+            RenderizarCalendarioAgenda(nombre, dt)
         End If
         If origen = "vw_RecordatoriosPendientes" Then
-            RenderizarCalendarioRecordatorios(nombre, CType(dt, DataTable))
+            RenderizarCalendarioRecordatorios(nombre, dt)
         End If
         If grillas(nombre).Columns.Contains("Activo") Then grillas(nombre).Columns("Activo").HeaderText = "Activo"
         If grillas(nombre).Columns.Contains("Activa") Then grillas(nombre).Columns("Activa").HeaderText = "Activa"
         ' Refiltering runs last so the current filter applies to the newly bound data after all
         ' formatting.
         RefiltrarGrilla(nombre)
-        If filtroBusqueda IsNot Nothing Then CType(dt, DataTable).DefaultView.RowFilter = filtroBusqueda
+        If filtroBusqueda IsNot Nothing Then dt.DefaultView.RowFilter = filtroBusqueda
     End Sub
 
     Private Function CrearCalendarioPedidos(nombre As String) As Control
