@@ -17,7 +17,7 @@ Partial Public Class frmPrincipal
         Dim finDt As DateTime
         ' A time that does not parse leaves its side blank. If only Fin parses, the text starts
         ' with " - ".
-        Dim horario As Object = If(DateTime.TryParse(inicioItem, inicioDt), inicioDt.ToString("HH:mm"), "")
+        Dim horario As String = If(DateTime.TryParse(inicioItem, inicioDt), inicioDt.ToString("HH:mm"), "")
         If DateTime.TryParse(finItem, finDt) Then horario &= " - " & finDt.ToString("HH:mm")
 
         Dim tarjeta As New TableLayoutPanel() With {
@@ -45,7 +45,7 @@ Partial Public Class frmPrincipal
         datosCita.RowStyles.Add(New RowStyle(SizeType.Absolute, 22))
         datosCita.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
 
-        Dim estado As Object = ValorFila(row, "Estado", "")
+        Dim estado As String = ValorFila(row, "Estado", "")
         datosCita.Controls.Add(New Label() With {
         .Text = horario & "  " & ValorFila(row, "Cliente", "Sin cliente"),
         .Dock = DockStyle.Fill,
@@ -122,9 +122,9 @@ Partial Public Class frmPrincipal
     Private Function CrearTarjetaAgenda(row As DataRow, nombre As String) As Control
 
         Dim citaId As Integer = Convert.ToInt32(row("Id"))
-        Dim estado As Object = ValorFila(row, "Estado", "")
+        Dim estado As String = ValorFila(row, "Estado", "")
         Dim inicioItem = ValorFila(row, "Inicio", "")
-        Dim horario As Object = ""
+        Dim horario As String = ""
         Dim inicioDt As DateTime
         If DateTime.TryParse(inicioItem, inicioDt) Then horario = inicioDt.ToString("HH:mm")
         Dim clienteTxt = ValorFila(row, "Cliente", "Sin cliente")
