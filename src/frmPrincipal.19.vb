@@ -9,7 +9,7 @@ Partial Public Class frmPrincipal
     Private Sub VerHistoricoProductoSeleccionado(nombreGrilla As String)
         ' An unknown grid name exits silently.
         If Not grillas.ContainsKey(nombreGrilla) Then Exit Sub
-        Dim g As Object = grillas(nombreGrilla)
+        Dim g As DataGridView = grillas(nombreGrilla)
         ' The current row, the Id column and a non-null Id must all exist before the value can be
         ' converted.
         If g.CurrentRow Is Nothing OrElse Not g.Columns.Contains("Id") OrElse g.CurrentRow.Cells("Id").Value Is Nothing OrElse IsDBNull(g.CurrentRow.Cells("Id").Value) Then
@@ -31,10 +31,10 @@ Partial Public Class frmPrincipal
         Dim dgv As New DataGridView() With {.Dock = DockStyle.Fill, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .ReadOnly = True, .RowHeadersVisible = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill, .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .BackgroundColor = Color.White, .BorderStyle = BorderStyle.None}
         EstiloGrillaPetShop(dgv)
 
-        Dim negro As Color = Color.FromArgb(100, 116, 139)
+        Dim gris As Color = Color.FromArgb(100, 116, 139)
         ' ── Barra de filtros ──
         Dim filtros As New FlowLayoutPanel() With {.Dock = DockStyle.Top, .Height = 44, .BackColor = Color.White, .WrapContents = False, .Padding = New Padding(8, 8, 8, 4)}
-        Dim lb As Func(Of String, Label) = Function(t) New Label() With {.Text = t, .AutoSize = True, .ForeColor = negro, .Margin = New Padding(0, 8, 4, 0)}
+        Dim lb As Func(Of String, Label) = Function(t) New Label() With {.Text = t, .AutoSize = True, .ForeColor = gris, .Margin = New Padding(0, 8, 4, 0)}
 
         Dim dtpDesde As New DateTimePicker() With {.Format = DateTimePickerFormat.Short, .Width = 110, .Margin = New Padding(0, 4, 0, 0)}
         dtpDesde.Value = Date.Today.AddYears(-1)
@@ -45,7 +45,7 @@ Partial Public Class frmPrincipal
         cboTipo.SelectedIndex = 0
         Dim cboSuc As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 160, .Margin = New Padding(0, 4, 0, 0)}
         Try
-            Dim dtS As Object = BaseDatos.ObtenerTabla("SELECT Id, Nombre FROM Sucursales WHERE Activa=1 ORDER BY Nombre")
+            Dim dtS As DataTable = BaseDatos.ObtenerTabla("SELECT Id, Nombre FROM Sucursales WHERE Activa=1 ORDER BY Nombre")
             ' The "(Todas)" row is placed first so the combo opens on it. Any error here leaves
             ' the combo empty instead of failing the window.
             Dim f = dtS.NewRow() : f("Id") = 0 : f("Nombre") = "(Todas)" : dtS.Rows.InsertAt(f, 0)
@@ -181,12 +181,12 @@ Partial Public Class frmPrincipal
         End Try
         ' Added after MinDate and MaxDate are set, so setting them does not trigger a load before
         ' the grid exists.
-        AddHandler dtpStockFecha.ValueChanged, Sub(a0, a1) CargarStockExistencias()
+        AddHandler dtpStockFecha.ValueChanged, Sub(s, e) CargarStockExistencias()
         pnlSuperior.Controls.Add(dtpStockFecha)
         Dim btnHoy As New Button() With {.Text = "Hoy", .Location = New Point(568, 9), .Size = New Size(52, 30), .FlatStyle = FlatStyle.Flat, .BackColor = Color.White, .ForeColor = Color.FromArgb(20, 85, 115)}
         ' If the picker already shows today, ValueChanged does not fire and the grid is not
         ' reloaded.
-        AddHandler btnHoy.Click, Sub(a0, a1) dtpStockFecha.Value = Date.Today
+        AddHandler btnHoy.Click, Sub(s, e) dtpStockFecha.Value = Date.Today
         pnlSuperior.Controls.Add(btnHoy)
         If Permisos.Puede("btn:Stock:Mover") Then
             Dim btnMover As New Button With {.Text = "Mover stock", .Location = New Point(628, 8), .Size = New Size(124, 30),
@@ -280,7 +280,7 @@ Partial Public Class frmPrincipal
             ' 10 March, @Corte is 11 March 00:00. A movement at 10 March 18:00 stays in the stock,
             ' while one at 11 March 09:00 is reverted. Price history rows use Fecha < @Corte, so a
             ' price set on 10 March applies, and the highest Id wins when dates tie.
-            Dim dt As Object = BaseDatos.ObtenerTabla(sql, BaseDatos.Param("@Corte", desde))
+            Dim dt As DataTable = BaseDatos.ObtenerTabla(sql, BaseDatos.Param("@Corte", desde))
             ' Computed by the DataTable, not by SQL. For example, 12 units at 150.50 give 1806.00.
             ' The Contains check keeps a second add from throwing.
             If Not dt.Columns.Contains("Costo total") Then dt.Columns.Add("Costo total", GetType(Decimal), "[Cantidad] * [Costo bien]")
@@ -309,13 +309,13 @@ Partial Public Class frmPrincipal
     Private Sub AplicarFiltroStockLista()
         If dgvStockLista Is Nothing OrElse txtStockListaBuscar Is Nothing Then Exit Sub
         ' This exits when the grid has no table bound, for example after a failed first load.
-        Dim dv As Object = TryCast(dgvStockLista.DataSource, DataTable)
-        If dv Is Nothing Then Exit Sub
+        Dim dt As DataTable = TryCast(dgvStockLista.DataSource, DataTable)
+        If dt Is Nothing Then Exit Sub
         ' The "[" replacement must run before "%" and "*", or it would re-escape the brackets
         ' those two add. Quotes are doubled so the text cannot close the RowFilter literal.
         Dim txt As String = txtStockListaBuscar.Text.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
         If txt = "" Then
-            dv.DefaultView.RowFilter = ""
+            dt.DefaultView.RowFilter = ""
             ' Totals are recalculated after every filter change, including a cleared one.
             RecalcularTotalesStock()
             Exit Sub
@@ -324,9 +324,9 @@ Partial Public Class frmPrincipal
         For Each cn As String In {"Producto", "Rubro", "Proveedor"}
             ' Converting to System.String lets LIKE work whatever the column type is. A row
             ' matches when any one of the three columns contains the text.
-            If dv.Columns.Contains(cn) Then filtros.Add("Convert([" & cn & "],'System.String') LIKE '%" & txt & "%'")
+            If dt.Columns.Contains(cn) Then filtros.Add("Convert([" & cn & "],'System.String') LIKE '%" & txt & "%'")
         Next
-        If filtros.Count > 0 Then dv.DefaultView.RowFilter = String.Join(" OR ", filtros)
+        If filtros.Count > 0 Then dt.DefaultView.RowFilter = String.Join(" OR ", filtros)
         RecalcularTotalesStock()
     End Sub
 
