@@ -18,12 +18,12 @@ Partial Public Class frmPrincipal
         Try
             ' The filter comes from the on-screen search, so these totals match the rows shown,
             ' not the whole table.
-            Dim filtro As String = CStr(dt.DefaultView.RowFilter)
-            Dim s1 = dt.Compute("SUM([Costo total])", filtro)
-            Dim s2 = dt.Compute("SUM([Venta total])", filtro)
+            Dim filtro As String = dt.DefaultView.RowFilter
+            Dim sumaCosto = dt.Compute("SUM([Costo total])", filtro)
+            Dim sumaVenta = dt.Compute("SUM([Venta total])", filtro)
             ' SUM over no rows gives DBNull, which is shown as 0.
-            Dim costo As Decimal = If(s1 Is Nothing OrElse s1 Is DBNull.Value, 0D, Convert.ToDecimal(s1))
-            Dim venta As Decimal = If(s2 Is Nothing OrElse s2 Is DBNull.Value, 0D, Convert.ToDecimal(s2))
+            Dim costo As Decimal = If(sumaCosto Is Nothing OrElse sumaCosto Is DBNull.Value, 0D, Convert.ToDecimal(sumaCosto))
+            Dim venta As Decimal = If(sumaVenta Is Nothing OrElse sumaVenta Is DBNull.Value, 0D, Convert.ToDecimal(sumaVenta))
             lblStockTotCosto.Text = "$ " & costo.ToString("N2")
             lblStockTotVenta.Text = "$ " & venta.ToString("N2")
             ' Margin is markup over cost: cost 100 and sale 130 gives 30.0 %. With zero cost no
@@ -117,8 +117,8 @@ Partial Public Class frmPrincipal
         ' If the category query fails, only the "all" entry remains and the filter cannot be used.
         cboStockRubro.Items.Add("(Todos los rubros)")
         Try
-            Dim rr = BaseDatos.ObtenerTabla("SELECT Nombre FROM Categorias WHERE Activa=1 ORDER BY Nombre")
-            For Each r As DataRow In rr.Rows
+            Dim rubros = BaseDatos.ObtenerTabla("SELECT Nombre FROM Categorias WHERE Activa=1 ORDER BY Nombre")
+            For Each r As DataRow In rubros.Rows
                 cboStockRubro.Items.Add(Convert.ToString(r("Nombre")))
             Next
         Catch
@@ -127,16 +127,16 @@ Partial Public Class frmPrincipal
         cboStockTipo.Items.AddRange(New Object() {"(Todos)", "Entrada", "Salida", "Ajuste", "Venta"})
         cboStockTipo.SelectedIndex = 0
         Try
-            Dim tp = BaseDatos.ObtenerTabla("SELECT Id, Descripcion AS Texto FROM Productos WHERE Activo=1 ORDER BY Descripcion")
+            Dim productos = BaseDatos.ObtenerTabla("SELECT Id, Descripcion AS Texto FROM Productos WHERE Activo=1 ORDER BY Descripcion")
             ' This row gives "all" the Id 0, which the loader and the history button treat as no
             ' product.
-            Dim rowTodos = tp.NewRow()
+            Dim rowTodos = productos.NewRow()
             rowTodos("Id") = 0
             rowTodos("Texto") = "(Todos los productos)"
-            tp.Rows.InsertAt(rowTodos, 0)
+            productos.Rows.InsertAt(rowTodos, 0)
             cboStockProducto.DisplayMember = "Texto"
             cboStockProducto.ValueMember = "Id"
-            cboStockProducto.DataSource = tp
+            cboStockProducto.DataSource = productos
             cboStockProducto.SelectedIndex = 0
         Catch
         End Try
@@ -161,10 +161,10 @@ Partial Public Class frmPrincipal
             .BorderStyle = BorderStyle.None
         }
         EstiloGrillaPetShop(dgvStock)
-        AddHandler dgvStock.CellDoubleClick, Sub(s3, e3)
+        AddHandler dgvStock.CellDoubleClick, Sub(s, e)
                                                  ' A negative row index is a header double click,
                                                  ' which is ignored.
-                                                 If e3.RowIndex < 0 Then Exit Sub
+                                                 If e.RowIndex < 0 Then Exit Sub
                                                  VerHistoricoProductoDesdeStock()
                                              End Sub
 
@@ -325,7 +325,7 @@ Partial Public Class frmPrincipal
         ' The combo is used only when the grid row gave no product id.
         If pid <= 0 AndAlso cboStockProducto IsNot Nothing AndAlso cboStockProducto.SelectedValue IsNot Nothing AndAlso Not IsDBNull(cboStockProducto.SelectedValue) Then
             pid = Convert.ToInt32(cboStockProducto.SelectedValue)
-            If pid > 0 Then nom = Convert.ToString(cboStockProducto.Text)
+            If pid > 0 Then nom = cboStockProducto.Text
         End If
         If pid <= 0 Then
             MessageBox.Show("Elegí un producto: tocá una fila de la lista o usá el filtro ""Producto"".", "Histórico", MessageBoxButtons.OK, MessageBoxIcon.Information)
