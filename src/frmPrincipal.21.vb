@@ -153,7 +153,7 @@ Partial Public Class frmPrincipal
             cuerpo.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
 
             ' ----- Columna izquierda: lista de grupos + botones ABM -----
-            Dim ipIzq As New Panel() With {.Dock = DockStyle.Fill, .Margin = New Padding(0, 0, 10, 0)}
+            Dim panelIzq As New Panel() With {.Dock = DockStyle.Fill, .Margin = New Padding(0, 0, 10, 0)}
 
             Dim lTituloIzq As New Label() With {.Dock = DockStyle.Top, .Height = 26, .Text = "Grupos", .Font = New Font("Segoe UI Semibold", 10.5F, FontStyle.Bold), .ForeColor = Color.FromArgb(0, 120, 190)}
 
@@ -161,27 +161,27 @@ Partial Public Class frmPrincipal
             EstiloGrillaPetShop(estado.GrillaGrupos)
 
             Dim panelABM As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .Height = 44, .Padding = New Padding(0, 6, 0, 0), .WrapContents = False}
-            Dim brNuevo As New Button() With {.Text = "＋ Nuevo", .Width = 100, .Height = 32, .BackColor = Color.FromArgb(0, 150, 100), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 9, FontStyle.Bold), .Cursor = Cursors.Hand}
-            brNuevo.FlatAppearance.BorderSize = 0
-            Dim brModificar As New Button() With {.Text = "Modificar", .Width = 100, .Height = 32, .BackColor = Color.White, .ForeColor = Color.FromArgb(20, 85, 115), .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
-            brModificar.FlatAppearance.BorderColor = Color.FromArgb(20, 85, 115)
-            Dim brEliminar As New Button() With {.Text = "Eliminar", .Width = 100, .Height = 32, .BackColor = Color.White, .ForeColor = Color.FromArgb(170, 60, 60), .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
-            brEliminar.FlatAppearance.BorderColor = Color.FromArgb(170, 60, 60)
-            panelABM.Controls.Add(brNuevo)
-            panelABM.Controls.Add(brModificar)
-            panelABM.Controls.Add(brEliminar)
-            estado.BtnNuevo = brNuevo
-            estado.BtnModificar = brModificar
-            estado.BtnEliminar = brEliminar
+            Dim btnNuevo As New Button() With {.Text = "＋ Nuevo", .Width = 100, .Height = 32, .BackColor = Color.FromArgb(0, 150, 100), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 9, FontStyle.Bold), .Cursor = Cursors.Hand}
+            btnNuevo.FlatAppearance.BorderSize = 0
+            Dim btnModificar As New Button() With {.Text = "Modificar", .Width = 100, .Height = 32, .BackColor = Color.White, .ForeColor = Color.FromArgb(20, 85, 115), .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
+            btnModificar.FlatAppearance.BorderColor = Color.FromArgb(20, 85, 115)
+            Dim btnEliminar As New Button() With {.Text = "Eliminar", .Width = 100, .Height = 32, .BackColor = Color.White, .ForeColor = Color.FromArgb(170, 60, 60), .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
+            btnEliminar.FlatAppearance.BorderColor = Color.FromArgb(170, 60, 60)
+            panelABM.Controls.Add(btnNuevo)
+            panelABM.Controls.Add(btnModificar)
+            panelABM.Controls.Add(btnEliminar)
+            estado.BtnNuevo = btnNuevo
+            estado.BtnModificar = btnModificar
+            estado.BtnEliminar = btnEliminar
 
             ' Docking is applied in reverse order of adding, so the Fill grid goes in first and
             ' only gets the space left by the bottom buttons and the top title.
-            ipIzq.Controls.Add(estado.GrillaGrupos)
-            ipIzq.Controls.Add(panelABM)
-            ipIzq.Controls.Add(lTituloIzq)
+            panelIzq.Controls.Add(estado.GrillaGrupos)
+            panelIzq.Controls.Add(panelABM)
+            panelIzq.Controls.Add(lTituloIzq)
 
             ' ----- Columna derecha: elegir cliente por grupo -----
-            Dim ipDer As New Panel() With {.Dock = DockStyle.Fill, .Margin = New Padding(0)}
+            Dim panelDer As New Panel() With {.Dock = DockStyle.Fill, .Margin = New Padding(0)}
 
             estado.LblTituloClientes = New Label() With {.Dock = DockStyle.Top, .Height = 26, .Text = "Clientes del grupo", .Font = New Font("Segoe UI Semibold", 10.5F, FontStyle.Bold), .ForeColor = Color.FromArgb(0, 120, 190), .AutoEllipsis = True}
 
@@ -207,14 +207,14 @@ Partial Public Class frmPrincipal
 
             ' The list is added first so it fills whatever the note, footer, search row and title
             ' leave after they dock.
-            ipDer.Controls.Add(estado.ListaClientes)
-            ipDer.Controls.Add(nota)
-            ipDer.Controls.Add(pieGrupo)
-            ipDer.Controls.Add(fila)
-            ipDer.Controls.Add(estado.LblTituloClientes)
+            panelDer.Controls.Add(estado.ListaClientes)
+            panelDer.Controls.Add(nota)
+            panelDer.Controls.Add(pieGrupo)
+            panelDer.Controls.Add(fila)
+            panelDer.Controls.Add(estado.LblTituloClientes)
 
-            cuerpo.Controls.Add(ipIzq, 0, 0)
-            cuerpo.Controls.Add(ipDer, 1, 0)
+            cuerpo.Controls.Add(panelIzq, 0, 0)
+            cuerpo.Controls.Add(panelDer, 1, 0)
 
             ' Pie: cerrar
             Dim piePrincipal As New Panel() With {.Dock = DockStyle.Bottom, .Height = 48, .Padding = New Padding(10, 8, 10, 8), .BackColor = Color.FromArgb(245, 248, 250)}
