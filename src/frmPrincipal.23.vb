@@ -429,7 +429,7 @@ Partial Public Class frmPrincipal
         Dim nombreCli As String = NombreClienteCc(clienteId)
         Dim accion As String = DialogoPagoCc("Corregir pago N° " & pagoId, nombreCli, SaldoClienteCc(clienteId), datosP, True, montoOriginal)
         ' User and time are read once so the correction and void notes carry the same values.
-        Dim usuario As String = Convert.ToString(Sesion.Nombre)
+        Dim usuario As String = Sesion.Nombre
         Dim cuando As String = Date.Now.ToString("dd/MM/yyyy HH:mm")
         Try
             If accion = "guardar" Then
