@@ -143,12 +143,12 @@ Partial Public Class frmPrincipal
                                      nMonto.Select(0, nMonto.Text.Length)
                                  End Sub
 
-            Dim r2 = fc.ShowDialog(Me)
+            Dim resultado = fc.ShowDialog(Me)
             ' Abort comes only from the "Anular pago" button, which exists only in corrections. It
             ' returns before copying the fields, so d keeps its previous values.
-            If r2 = DialogResult.Abort Then Return "anular"
+            If resultado = DialogResult.Abort Then Return "anular"
             ' Closing the window with the title-bar button also lands here as Cancel.
-            If r2 <> DialogResult.OK Then Return ""
+            If resultado <> DialogResult.OK Then Return ""
             ' d is written only on OK, and the controls are read before the Using block disposes
             ' the form.
             d.Monto = nMonto.Value
@@ -287,7 +287,7 @@ Partial Public Class frmPrincipal
         Try
             ' Expenses with no branch are shown as Casa Central through the @CC fallback in the
             ' join. Tipo values other than 'Buzon', including null, display as "Gasto".
-            Dim dt As Object = BaseDatos.ObtenerTabla("SELECT g.Fecha, ISNULL(s.Nombre,'Casa Central') AS Sucursal, CASE WHEN ISNULL(g.Tipo,'Gasto')='Buzon' THEN 'Buzón' ELSE 'Gasto' END AS Tipo, ISNULL(g.Categoria,'') AS Concepto, ISNULL(g.Descripcion,'') AS Detalle, g.Monto, ISNULL(g.FormaPago,'') AS [Forma de pago], ISNULL(u.Nombre,'') AS Usuario, g.Id FROM Gastos g LEFT JOIN Usuarios u ON u.Id=g.UsuarioId LEFT JOIN Sucursales s ON s.Id=ISNULL(g.SucursalId,@CC) WHERE g.Fecha BETWEEN @D AND @H" & filtroGastos & " ORDER BY g.Fecha DESC",
+            Dim dt As DataTable = BaseDatos.ObtenerTabla("SELECT g.Fecha, ISNULL(s.Nombre,'Casa Central') AS Sucursal, CASE WHEN ISNULL(g.Tipo,'Gasto')='Buzon' THEN 'Buzón' ELSE 'Gasto' END AS Tipo, ISNULL(g.Categoria,'') AS Concepto, ISNULL(g.Descripcion,'') AS Detalle, g.Monto, ISNULL(g.FormaPago,'') AS [Forma de pago], ISNULL(u.Nombre,'') AS Usuario, g.Id FROM Gastos g LEFT JOIN Usuarios u ON u.Id=g.UsuarioId LEFT JOIN Sucursales s ON s.Id=ISNULL(g.SucursalId,@CC) WHERE g.Fecha BETWEEN @D AND @H" & filtroGastos & " ORDER BY g.Fecha DESC",
                 BaseDatos.Param("@D", desde), BaseDatos.Param("@H", hasta), BaseDatos.Param("@CC", SucursalCasaCentralId()))
             dgvGastos.DataSource = dt
             ' Id stays in the data source but is hidden from view.
@@ -302,13 +302,13 @@ Partial Public Class frmPrincipal
 
             ' Cash expenses only, without buzón. A null payment method counts as cash.
             Dim gastos As Decimal = Convert.ToDecimal(If(BaseDatos.ObtenerValor("SELECT ISNULL(SUM(Monto),0) FROM Gastos WHERE ISNULL(Tipo,'Gasto')<>'Buzon' AND ISNULL(FormaPago,'Efectivo')='Efectivo' AND Fecha BETWEEN @D AND @H" & filtroGastos,
-                BaseDatos.Param("@D", desde), BaseDatos.Param("@H", hasta)), CObj(0D)))
+                BaseDatos.Param("@D", desde), BaseDatos.Param("@H", hasta)), 0D))
             ' Buzón is summed separately and is never subtracted from the cash figure.
             Dim buzon As Decimal = Convert.ToDecimal(If(BaseDatos.ObtenerValor("SELECT ISNULL(SUM(Monto),0) FROM Gastos WHERE ISNULL(Tipo,'Gasto')='Buzon' AND ISNULL(FormaPago,'Efectivo')='Efectivo' AND Fecha BETWEEN @D AND @H" & filtroGastos,
-                BaseDatos.Param("@D", desde), BaseDatos.Param("@H", hasta)), CObj(0D)))
+                BaseDatos.Param("@D", desde), BaseDatos.Param("@H", hasta)), 0D))
             ' Cash sales, excluding cancelled ones. Sales are the only total filtered by branch.
             Dim recaudado As Decimal = Convert.ToDecimal(If(BaseDatos.ObtenerValor("SELECT ISNULL(SUM(Total),0) FROM Ventas WHERE FormaPago='Efectivo' AND ISNULL(Estado,'')<>'Anulada' AND Fecha BETWEEN @D AND @H" & filtroVentas,
-                BaseDatos.Param("@D", desde), BaseDatos.Param("@H", hasta)), CObj(0D)))
+                BaseDatos.Param("@D", desde), BaseDatos.Param("@H", hasta)), 0D))
             ' For example, 10,000 collected and 2,500 in expenses give 7,500. Buzón deposits do
             ' not change this figure.
             Dim efectivo As Decimal = recaudado - gastos
