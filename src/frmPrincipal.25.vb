@@ -13,7 +13,7 @@ Partial Public Class frmPrincipal
     Private Sub RegistrarMovimientoCaja(esBuzon As Boolean)
         Dim azulDark = Color.FromArgb(8, 37, 67)
         Dim rojoMov = Color.FromArgb(185, 45, 45)
-        Dim verdeBuzon = Color.FromArgb(21, 101, 192)
+        Dim azulBuzon = Color.FromArgb(21, 101, 192)
         Dim gris = Color.FromArgb(100, 116, 139)
 
         Using f As New Form()
@@ -26,7 +26,7 @@ Partial Public Class frmPrincipal
             f.Font = New Font("Segoe UI", 9.5F)
 
             Dim top = New Panel() With {.Location = New Point(0, 0), .Size = New Size(456, 54),
-            .BackColor = If(esBuzon, verdeBuzon, azulDark)}
+            .BackColor = If(esBuzon, azulBuzon, azulDark)}
             top.Controls.Add(New Label() With {.Text = If(esBuzon, "  📥 Buzón — guardar efectivo de la caja", "  Gasto de caja"),
             .Dock = DockStyle.Fill, .ForeColor = Color.White, .TextAlign = ContentAlignment.MiddleLeft,
             .Font = New Font("Segoe UI Semibold", 12.0F, System.Drawing.FontStyle.Bold)})
@@ -84,7 +84,7 @@ Partial Public Class frmPrincipal
             f.Controls.Add(txtDet)
 
             Dim btnOk = New Button() With {.Text = If(esBuzon, "Guardar en buzón", "Registrar gasto"), .Location = New Point(176, 352),
-            .Width = 170, .Height = 40, .BackColor = If(esBuzon, verdeBuzon, rojoMov), .ForeColor = Color.White,
+            .Width = 170, .Height = 40, .BackColor = If(esBuzon, azulBuzon, rojoMov), .ForeColor = Color.White,
             .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI Semibold", 10.0F, System.Drawing.FontStyle.Bold),
             .Cursor = Cursors.Hand, .DialogResult = DialogResult.OK}
             btnOk.FlatAppearance.BorderSize = 0
