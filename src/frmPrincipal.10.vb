@@ -310,15 +310,15 @@ Partial Public Class frmPrincipal
         grillaD.DataSource = dt
         AddHandler grillaD.CellFormatting, AddressOf ResaltarNotaCredito
         If esVentas Then
-            AddHandler grillaD.CellDoubleClick, Sub(s2, e2)
+            AddHandler grillaD.CellDoubleClick, Sub(s, e)
                                                     ' A double click on the column header comes with
                                                     ' RowIndex -1.
-                                                    If e2.RowIndex < 0 Then Return
+                                                    If e.RowIndex < 0 Then Return
                                                     Dim nid As Integer
                                                     ' Concatenating with "" turns Nothing or DBNull into
                                                     ' text, so TryParse fails instead of throwing. Ids
                                                     ' of zero or less are ignored.
-                                                    If Integer.TryParse("" & grillaD.Rows(e2.RowIndex).Cells("VentaId").Value, nid) AndAlso nid > 0 Then
+                                                    If Integer.TryParse("" & grillaD.Rows(e.RowIndex).Cells("VentaId").Value, nid) AndAlso nid > 0 Then
                                                         VerDetalleVenta(nid)
                                                     End If
                                                 End Sub

@@ -210,12 +210,12 @@ Partial Public Class frmPrincipal
         If nNC > 0 Then txtV &= "     ·     " & nNC.ToString() & " N. crédito: $ " & sumNC.ToString("N2")
         txtV &= "     ·     TOTAL: $ " & totalNeto.ToString("N2") & "    "
         lSubv.Text = txtV
-        AddHandler g.CellDoubleClick, Sub(sender2 As Object, e2 As DataGridViewCellEventArgs)
+        AddHandler g.CellDoubleClick, Sub(sender As Object, e As DataGridViewCellEventArgs)
                                           Dim frmImp As Form = Nothing
                                           Dim chkImp As CheckBox = Nothing
                                           ' Nothing opens when the helper declines the row or
                                           ' returns no window.
-                                          If Not AbrirDetalleVenta(g, e2.RowIndex, frmImp, chkImp) Then Return
+                                          If Not AbrirDetalleVenta(g, e.RowIndex, frmImp, chkImp) Then Return
                                           If frmImp Is Nothing Then Return
                                           frmImp.StartPosition = FormStartPosition.CenterParent
                                           frmImp.ShowDialog(Me)

@@ -145,10 +145,10 @@ Partial Public Class frmPrincipal
         EstiloGrillaPetShop(dgvIngresos)
         AddHandler dgvIngresos.SelectionChanged, AddressOf IngresoSeleccionado
         ' Doble clic abre el detalle del ingreso
-        AddHandler dgvIngresos.CellDoubleClick, Sub(s2, e2)
+        AddHandler dgvIngresos.CellDoubleClick, Sub(s, e)
                                                     ' RowIndex is -1 on the header, so double-clicking a
                                                     ' column header does not open the detail.
-                                                    If e2.RowIndex >= 0 Then VerDetalleIngreso()
+                                                    If e.RowIndex >= 0 Then VerDetalleIngreso()
                                                 End Sub
 
         ' Docking is laid out from the last control added, so the Fill grid is added first and
@@ -174,13 +174,13 @@ Partial Public Class frmPrincipal
             dt.DefaultView.RowFilter = ""
             Return
         End If
-        Dim sub1 As New List(Of String)
+        Dim condiciones As New List(Of String)
         For Each col In {"N° Factura", "Proveedor", "Sucursal", "Usuario"}
             ' Converting to String lets LIKE work on columns that are not text.
-            If dt.Columns.Contains(col) Then sub1.Add("Convert([" & col & "],'System.String') LIKE '%" & t & "%'")
+            If dt.Columns.Contains(col) Then condiciones.Add("Convert([" & col & "],'System.String') LIKE '%" & t & "%'")
         Next
         ' If none of the searched columns exist, the previous RowFilter stays in place.
-        If sub1.Count > 0 Then dt.DefaultView.RowFilter = String.Join(" OR ", sub1)
+        If condiciones.Count > 0 Then dt.DefaultView.RowFilter = String.Join(" OR ", condiciones)
     End Sub
 
     Private Sub CargarIngresos()
