@@ -46,7 +46,7 @@ Partial Public Class frmPrincipal
         Dim sb As New StringBuilder
         ' Any failure leaves the builder empty, so the grid still loads without branch columns.
         Try
-            Dim tSuc As Object = BaseDatos.ObtenerTabla("SELECT Id, Nombre FROM Sucursales WHERE Activa=1 ORDER BY Id")
+            Dim tSuc As DataTable = BaseDatos.ObtenerTabla("SELECT Id, Nombre FROM Sucursales WHERE Activa=1 ORDER BY Id")
             For Each row As DataRow In tSuc.Rows
                 Dim sucId As Integer = Convert.ToInt32(row("Id"))
                 ' Brackets are removed because the name becomes a [ ] column alias, where a
@@ -70,7 +70,7 @@ Partial Public Class frmPrincipal
     Private Function JoinsSucursalesSql() As String
         Dim sb As New StringBuilder
         Try
-            Dim tSuc As Object = BaseDatos.ObtenerTabla("SELECT Id FROM Sucursales WHERE Activa=1 ORDER BY Id")
+            Dim tSuc As DataTable = BaseDatos.ObtenerTabla("SELECT Id FROM Sucursales WHERE Activa=1 ORDER BY Id")
             For Each row As DataRow In tSuc.Rows
                 Dim sucId As Integer = Convert.ToInt32(row("Id"))
                 Dim alias_ As String = "pss" & sucId
@@ -88,7 +88,7 @@ Partial Public Class frmPrincipal
         ' Returns the same cleaned names, in the same Id order, as the branch column headers.
         Dim nombres As New List(Of String)
         Try
-            Dim tSuc As Object = BaseDatos.ObtenerTabla("SELECT Nombre FROM Sucursales WHERE Activa=1 ORDER BY Id")
+            Dim tSuc As DataTable = BaseDatos.ObtenerTabla("SELECT Nombre FROM Sucursales WHERE Activa=1 ORDER BY Id")
             For Each row As DataRow In tSuc.Rows
                 Dim n As String = Convert.ToString(row("Nombre")).Replace("[", "").Replace("]", "").Trim()
                 If n <> "" Then nombres.Add(n)
@@ -103,7 +103,7 @@ Partial Public Class frmPrincipal
         Dim sb As New StringBuilder
         Try
             ' Agreement columns appear in alphabetical order of name, after the branch columns.
-            Dim t As Object = BaseDatos.ObtenerTabla("SELECT Nombre, Porcentaje FROM Acuerdos WHERE Activo=1 ORDER BY Nombre")
+            Dim t As DataTable = BaseDatos.ObtenerTabla("SELECT Nombre, Porcentaje FROM Acuerdos WHERE Activo=1 ORDER BY Nombre")
             For Each row As DataRow In t.Rows
                 Dim nombre As String = Convert.ToString(row("Nombre")).Replace("[", "").Replace("]", "").Trim()
                 If nombre = "" Then Continue For
@@ -125,7 +125,7 @@ Partial Public Class frmPrincipal
     Private Function NombresAcuerdosActivos() As List(Of String)
         Dim nombres As New List(Of String)
         Try
-            Dim t As Object = BaseDatos.ObtenerTabla("SELECT Nombre FROM Acuerdos WHERE Activo=1 ORDER BY Nombre")
+            Dim t As DataTable = BaseDatos.ObtenerTabla("SELECT Nombre FROM Acuerdos WHERE Activo=1 ORDER BY Nombre")
             For Each row As DataRow In t.Rows
                 Dim n As String = Convert.ToString(row("Nombre")).Replace("[", "").Replace("]", "").Trim()
                 If n <> "" Then nombres.Add(n)
