@@ -197,8 +197,8 @@ Partial Public Class frmPrincipal
             Next
             ' Built only from parsed integers, so the list holds digits and commas, e.g.
             ' "3,17,42".
-            Dim ids3 = String.Join(",", idsTexto.ToArray())
-            BorrarProductosDeBd(ids3)
+            Dim idsCsv = String.Join(",", idsTexto.ToArray())
+            BorrarProductosDeBd(idsCsv)
             ' The grids reload only after the delete succeeds. On failure the message is shown and
             ' the current rows stay as they were.
             CargarTodo()
