@@ -9,10 +9,10 @@ Partial Public Class frmPrincipal
     ''' Devuelve la DESCRIPCIÓN del producto elegido, o cadena vacía si se canceló.
     ''' </summary>
     Private Function ElegirProductoDialogo() As String
-        ' descs and ignorado are parallel lists: ignorado(i) is the provider of descs(i). They are
-        ' only appended together, so their indexes stay aligned and the filter relies on that.
+        ' descs and proveedorDe are parallel lists: proveedorDe(i) is the provider of descs(i). They
+        ' are only appended together, so their indexes stay aligned and the filter relies on that.
         Dim descs As New List(Of String)
-        Dim ignorado As New List(Of String)
+        Dim proveedorDe As New List(Of String)
         Dim proveedores As New List(Of String)
         ' If the query fails, the error is shown to the user and the dialog is not opened.
         Try
@@ -26,7 +26,7 @@ Partial Public Class frmPrincipal
                 If d <> "" Then
                     Dim prov As String = Convert.ToString(r("Proveedor")).Trim()
                     descs.Add(d)
-                    ignorado.Add(prov)
+                    proveedorDe.Add(prov)
                     If Not proveedores.Contains(prov) Then proveedores.Add(prov)
                 End If
             Next
@@ -89,7 +89,7 @@ Partial Public Class frmPrincipal
                 .IntegralHeight = False
             }
 
-            Dim fidx As Action =
+            Dim filtrar As Action =
                 Sub()
                     lst.BeginUpdate()
                     lst.Items.Clear()
@@ -99,7 +99,7 @@ Partial Public Class frmPrincipal
                     Dim pSel As String = If(cboProv.SelectedIndex > 0, CStr(cboProv.SelectedItem), "")
                     For i As Integer = 0 To descs.Count - 1
                         ' filtro por proveedor
-                        If pSel <> "" AndAlso ignorado(i) <> pSel Then Continue For
+                        If pSel <> "" AndAlso proveedorDe(i) <> pSel Then Continue For
                         ' filtro por texto
                         If f <> "" AndAlso descs(i).IndexOf(f, StringComparison.OrdinalIgnoreCase) < 0 Then
                             Continue For
@@ -113,9 +113,9 @@ Partial Public Class frmPrincipal
                 End Sub
             ' The list is filled once before the handlers are attached, so the dialog opens
             ' already populated.
-            fidx()
-            AddHandler txtB.TextChanged, Sub() fidx()
-            AddHandler cboProv.SelectedIndexChanged, Sub() fidx()
+            filtrar()
+            AddHandler txtB.TextChanged, Sub() filtrar()
+            AddHandler cboProv.SelectedIndexChanged, Sub() filtrar()
 
             Dim pnlBot As New Panel() With {.Dock = DockStyle.Bottom, .Height = 52, .Padding = New Padding(8)}
             Dim btnOk As New Button() With {
@@ -240,10 +240,10 @@ Partial Public Class frmPrincipal
         Dim whereExtra As String = ""
 
         If chkInformeFecha.Checked Then
-            Dim d As Object = dtpInformeDesde.Value.Date
+            Dim d As Date = dtpInformeDesde.Value.Date
             ' The end date is extended to the last second of its day so that BETWEEN includes that
             ' whole day. A chosen day D becomes D 23:59:59.
-            Dim h As Object = dtpInformeHasta.Value.Date.AddDays(1).AddSeconds(-1)
+            Dim h As Date = dtpInformeHasta.Value.Date.AddDays(1).AddSeconds(-1)
             whereExtra = " AND i.Fecha BETWEEN @Desde AND @Hasta"
             parametros.Add(BaseDatos.Param("@Desde", d))
             parametros.Add(BaseDatos.Param("@Hasta", h))
