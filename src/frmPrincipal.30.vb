@@ -8,7 +8,7 @@ Partial Public Class frmPrincipal
         If Not grillas.ContainsKey("Informes") Then Exit Sub
         ' An empty selection falls back to "Ventas". The permission check and _tipoInformeCargado
         ' both use the resolved type.
-        Dim tipoReq As Object = Convert.ToString(cboInformeTipo.SelectedValue)
+        Dim tipoReq As String = Convert.ToString(cboInformeTipo.SelectedValue)
         If String.IsNullOrEmpty(tipoReq) Then tipoReq = "Ventas"
         If Not Permisos.PuedeInforme(tipoReq) Then Exit Sub
         _tipoInformeCargado = tipoReq
@@ -16,7 +16,7 @@ Partial Public Class frmPrincipal
         Dim precioCol As String = "p.PrecioEfectivo AS [P. mostrador], "
         Dim param As New List(Of SQLiteParameter)
 
-        Dim f As Object = ""
+        Dim f As String = ""
         If chkInformeFecha.Checked Then
             Dim dDesde = dtpInformeDesde.Value.Date
             ' The end is 23:59:59 of the chosen day, so BETWEEN includes every sale made on the
@@ -33,14 +33,14 @@ Partial Public Class frmPrincipal
             param.Add(BaseDatos.Param("@ClienteId", Convert.ToInt32(cboInformeCliente.SelectedValue)))
         End If
 
-        Dim sucEsCasa As Boolean = False
+        Dim otraSucursal As Boolean = False
         If cboInformeSucursal.SelectedValue IsNot Nothing AndAlso cboInformeSucursal.SelectedValue IsNot DBNull.Value Then
             f &= " AND v.SucursalId=@SucursalId"
             param.Add(BaseDatos.Param("@SucursalId", Convert.ToInt32(cboInformeSucursal.SelectedValue)))
             ' True when the chosen branch is not the one SucursalCasaCentralId returns. The Dia,
             ' Mes and FormaPago reports then add "1=0" to their Gastos filter, so expenses drop
             ' out of those reports for that branch.
-            sucEsCasa = (Convert.ToInt32(cboInformeSucursal.SelectedValue) <> SucursalCasaCentralId())
+            otraSucursal = (Convert.ToInt32(cboInformeSucursal.SelectedValue) <> SucursalCasaCentralId())
         End If
         If cboInformePrecio.SelectedValue IsNot Nothing AndAlso cboInformePrecio.SelectedValue IsNot DBNull.Value Then
             f &= " AND v.FormaPago=@FormaPago"
@@ -91,7 +91,7 @@ Partial Public Class frmPrincipal
                       "LEFT JOIN (SELECT VentaId, COUNT(*) AS Items, SUM(Cantidad*CostoUnitario) AS Costo FROM DetalleVentas GROUP BY VentaId) d ON d.VentaId=v.Id " &
                       "WHERE v.Estado<>'Anulada'" & f & " ORDER BY v.Fecha DESC, v.Id DESC"
             Case "Producto"
-                Dim fRubro As Object = "" : Dim fProv As Object = ""
+                Dim fRubro As String = "" : Dim fProv As String = ""
                 If cboInformeRubro.SelectedValue IsNot Nothing AndAlso cboInformeRubro.SelectedValue IsNot DBNull.Value Then
                     fRubro = " AND p.CategoriaId=@CategoriaId"
                     param.Add(BaseDatos.Param("@CategoriaId", Convert.ToInt32(cboInformeRubro.SelectedValue)))
@@ -116,7 +116,7 @@ Partial Public Class frmPrincipal
                       " GROUP BY p.Codigo, d.Descripcion, c.Nombre, pr.Nombre" &
                       " ORDER BY SUM(" & aporteLinea & ") DESC"
             Case "Rubro"
-                Dim fProv As Object = ""
+                Dim fProv As String = ""
                 If cboInformeProveedor.SelectedValue IsNot Nothing AndAlso cboInformeProveedor.SelectedValue IsNot DBNull.Value Then
                     fProv = " AND p.ProveedorId=@ProveedorId"
                     param.Add(BaseDatos.Param("@ProveedorId", Convert.ToInt32(cboInformeProveedor.SelectedValue)))
@@ -139,7 +139,7 @@ Partial Public Class frmPrincipal
                       " GROUP BY " & expr &
                       " ORDER BY SUM(" & aporteLinea & ") DESC"
             Case "Proveedor"
-                Dim fRubro As Object = ""
+                Dim fRubro As String = ""
                 If cboInformeRubro.SelectedValue IsNot Nothing AndAlso cboInformeRubro.SelectedValue IsNot DBNull.Value Then
                     fRubro = " AND p.CategoriaId=@CategoriaId"
                     param.Add(BaseDatos.Param("@CategoriaId", Convert.ToInt32(cboInformeRubro.SelectedValue)))
@@ -196,7 +196,7 @@ Partial Public Class frmPrincipal
                 If cboInformePrecio.SelectedValue IsNot Nothing AndAlso cboInformePrecio.SelectedValue IsNot DBNull.Value Then
                     fG &= If(fG = "", " WHERE ", " AND ") & "FormaPago=@FormaPago"
                 End If
-                If sucEsCasa Then fG &= If(fG = "", " WHERE ", " AND ") & "1=0"
+                If otraSucursal Then fG &= If(fG = "", " WHERE ", " AND ") & "1=0"
                 ' per is the union of payment methods found in sales and in expenses, so a method
                 ' that has only expenses still gets a row. A null method is grouped as an empty
                 ' string. Expenses with a null Tipo count as "Gasto". Buzon amounts are reported
@@ -239,7 +239,7 @@ Partial Public Class frmPrincipal
                 ' non-Buzon expenses whose payment method is "Efectivo" or null, so a null method
                 ' counts as cash.
                 Dim fG As String = If(chkInformeFecha.Checked, " WHERE Fecha BETWEEN @Desde AND @Hasta", "")
-                If sucEsCasa Then fG &= If(fG = "", " WHERE ", " AND ") & "1=0"
+                If otraSucursal Then fG &= If(fG = "", " WHERE ", " AND ") & "1=0"
                 sql = "SELECT per.P AS [Día], " &
                       "ISNULL(vt.Ventas,0) AS Ventas, ISNULL(vt.NC,0) AS [N. crédito], " &
                       "ISNULL(vt.Total,0) AS [Total], " &
@@ -261,7 +261,7 @@ Partial Public Class frmPrincipal
             Case "Mes"
                 ' Same structure as the daily report, keyed by month.
                 Dim fG As String = If(chkInformeFecha.Checked, " WHERE Fecha BETWEEN @Desde AND @Hasta", "")
-                If sucEsCasa Then fG &= If(fG = "", " WHERE ", " AND ") & "1=0"
+                If otraSucursal Then fG &= If(fG = "", " WHERE ", " AND ") & "1=0"
                 sql = "SELECT per.P AS [Mes], " &
                       "ISNULL(vt.Ventas,0) AS Ventas, ISNULL(vt.NC,0) AS [N. crédito], " &
                       "ISNULL(vt.Total,0) AS [Total], " &
@@ -281,7 +281,7 @@ Partial Public Class frmPrincipal
                         "SUM(CASE WHEN ISNULL(Tipo,'Gasto')<>'Buzon' AND ISNULL(FormaPago,'Efectivo')='Efectivo' THEN Monto ELSE 0 END) AS GastosEf FROM Gastos" & fG & " GROUP BY CONVERT(char(7), Fecha, 120)) g ON g.P=per.P " &
                       "ORDER BY per.P DESC"
             Case Else
-                Dim fR1 As Object = "" : Dim fP1 As Object = ""
+                Dim fR1 As String = "" : Dim fP1 As String = ""
                 If cboInformeRubro.SelectedValue IsNot Nothing AndAlso cboInformeRubro.SelectedValue IsNot DBNull.Value Then
                     fR1 = " AND p.CategoriaId=@CategoriaId"
                     param.Add(BaseDatos.Param("@CategoriaId", Convert.ToInt32(cboInformeRubro.SelectedValue)))
