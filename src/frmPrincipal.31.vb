@@ -41,25 +41,25 @@ Partial Public Class frmPrincipal
                 Cond.Add("Todas las fechas")
             End If
             ' Helper local: agrega una condición si el combo tiene valor
-            Dim A = Sub(cbo As ComboBox, prefijo As String)
-                        ' A combo with no SelectedValue, or on its "Todos" row (DBNull), counts as
-                        ' no filter.
-                        If cbo IsNot Nothing AndAlso cbo.SelectedValue IsNot Nothing AndAlso Not IsDBNull(cbo.SelectedValue) Then
-                            Cond.Add(prefijo & ": " & cbo.Text)
-                        End If
-                    End Sub
+            Dim agregarCondicion = Sub(cbo As ComboBox, prefijo As String)
+                                       ' A combo with no SelectedValue, or on its "Todos" row (DBNull), counts as
+                                       ' no filter.
+                                       If cbo IsNot Nothing AndAlso cbo.SelectedValue IsNot Nothing AndAlso Not IsDBNull(cbo.SelectedValue) Then
+                                           Cond.Add(prefijo & ": " & cbo.Text)
+                                       End If
+                                   End Sub
             ' Sucursal: en todos los informes
-            A(cboInformeSucursal, "Sucursal")
+            agregarCondicion(cboInformeSucursal, "Sucursal")
             If tipo = "KilosCompras" Then
-                A(cboInformeProveedor, "Proveedor")
+                agregarCondicion(cboInformeProveedor, "Proveedor")
             Else
-                A(cboInformeCliente, "Cliente")
+                agregarCondicion(cboInformeCliente, "Cliente")
                 ' Rubro: en Items, Producto y Proveedor
-                If tipo = "Items" OrElse tipo = "Producto" OrElse tipo = "Proveedor" Then A(cboInformeRubro, "Rubro")
+                If tipo = "Items" OrElse tipo = "Producto" OrElse tipo = "Proveedor" Then agregarCondicion(cboInformeRubro, "Rubro")
                 ' Proveedor: en Items, Producto y Rubro
-                If tipo = "Items" OrElse tipo = "Producto" OrElse tipo = "Rubro" Then A(cboInformeProveedor, "Proveedor")
-                A(cboInformePrecio, "Forma de pago")
-                A(cboInformeTipoServ, "Tipo de servicio")
+                If tipo = "Items" OrElse tipo = "Producto" OrElse tipo = "Rubro" Then agregarCondicion(cboInformeProveedor, "Proveedor")
+                agregarCondicion(cboInformePrecio, "Forma de pago")
+                agregarCondicion(cboInformeTipoServ, "Tipo de servicio")
                 Dim prodTxt As String = If(txtInformeProducto Is Nothing, "", txtInformeProducto.Text.Trim())
                 If prodTxt <> "" Then Cond.Add("Producto: """ & prodTxt & """")
             End If
@@ -241,11 +241,11 @@ Partial Public Class frmPrincipal
             For Each p In prms : prmsList.Add(BaseDatos.Param(p.ParameterName, p.Value)) : Next
             Dim dt As DataTable = BaseDatos.ObtenerTabla(finalSql, prmsList.ToArray())
             If dt.Rows.Count = 0 Then Return False
-            Dim vnt = DecKpi(dt.Rows(0)("K0"))
+            Dim ventas = DecKpi(dt.Rows(0)("K0"))
             Dim tot = DecKpi(dt.Rows(0)("K1"))
             Dim cost = DecKpi(dt.Rows(0)("K2")) : Dim gan = DecKpi(dt.Rows(0)("K3"))
             ' actualizamos valores del KPI
-            lblKpiVentas.Text = vnt.ToString("N0")
+            lblKpiVentas.Text = ventas.ToString("N0")
             lblKpiTotal.Text = "$ " & tot.ToString("N2")
             ' Costo y ganancia se ocultan si no se muestran costos en el resumen
             lblKpiCosto.Text = "$ " & cost.ToString("N2")
