@@ -54,8 +54,8 @@ Partial Public Class frmPrincipal
         Dim fSeccion As New Font("Segoe UI Semibold", 11.5F, FontStyle.Bold)
         Dim fTexto As New Font("Segoe UI", 10.5F)
         Dim cAzul As Color = Color.FromArgb(8, 37, 67)
-        Dim cGris As Color = Color.FromArgb(0, 105, 160)
-        Dim cMarron As Color = Color.FromArgb(30, 41, 59)
+        Dim cSeccion As Color = Color.FromArgb(0, 105, 160)
+        Dim cTexto As Color = Color.FromArgb(30, 41, 59)
         Dim Escribir As Action(Of String, Font, Color) =
             Sub(s As String, f As Font, c As Color)
                 ' The caret is moved to the end with zero length before setting font and color, so
@@ -67,8 +67,8 @@ Partial Public Class frmPrincipal
                 txt.SelectionColor = c
                 txt.AppendText(s)
             End Sub
-        Dim Seccion As Action(Of String) = Sub(s As String) Escribir(s & vbCrLf, fSeccion, cGris)
-        Dim Entrada As Action(Of String) = Sub(s As String) Escribir("• " & s & vbCrLf, fTexto, cMarron)
+        Dim Seccion As Action(Of String) = Sub(s As String) Escribir(s & vbCrLf, fSeccion, cSeccion)
+        Dim Entrada As Action(Of String) = Sub(s As String) Escribir("• " & s & vbCrLf, fTexto, cTexto)
 
         Escribir(etiqueta & vbLf, fEtiqueta, cAzul)
 
@@ -272,7 +272,7 @@ Partial Public Class frmPrincipal
             ' Each filter appends its own " AND …" after the fixed WHERE, so the order of the
             ' blocks does not matter. User values always go in as parameters; only fixed SQL text
             ' is concatenated.
-            Dim filtro As Object = ""
+            Dim filtro As String = ""
             If chkInformeFecha.Checked Then
                 filtro = " AND v.Fecha BETWEEN @Desde AND @Hasta"
                 ps.Add(BaseDatos.Param("@Desde", dtpInformeDesde.Value.Date))
@@ -311,7 +311,7 @@ Partial Public Class frmPrincipal
             ' Ventas, Total y Costo del período. Ventas cuenta todo lo que no es
             ' nota de crédito; el costo sale de los detalles de cada venta
             ' (cantidad × costo unitario). Las ventas anuladas quedan afuera.
-            Dim kpi As Object = BaseDatos.ObtenerTabla("SELECT ISNULL(SUM(CASE WHEN v.Estado='Devolución' THEN 0 ELSE 1 END),0) AS Ventas, ISNULL(SUM(v.Total),0) AS Total, ISNULL(SUM(d.Costo),0) AS Costo " &
+            Dim kpi As DataTable = BaseDatos.ObtenerTabla("SELECT ISNULL(SUM(CASE WHEN v.Estado='Devolución' THEN 0 ELSE 1 END),0) AS Ventas, ISNULL(SUM(v.Total),0) AS Total, ISNULL(SUM(d.Costo),0) AS Costo " &
                                              "FROM Ventas v " &
                                              "LEFT JOIN (SELECT VentaId, SUM(Cantidad*CostoUnitario) AS Costo FROM DetalleVentas GROUP BY VentaId) d ON d.VentaId=v.Id " &
                                              "WHERE v.Estado<>'Anulada'" & filtro, ps.ToArray())
