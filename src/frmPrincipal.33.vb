@@ -60,16 +60,16 @@ Partial Public Class frmPrincipal
         $"Margen bruto: ${(totalNeto - sumCosto):N2}"
                     End If
                 Case "Producto"
-                    Dim cantVentas As Object = dt.Rows.Count
+                    Dim cantProductos As Integer = dt.Rows.Count
                     Dim sumTotal As Decimal = 0
                     Dim sumMargen As Decimal = 0
                     For Each row As DataRow In dt.Rows
                         If Not IsDBNull(row("Total vendido")) Then sumTotal += Convert.ToDecimal(row("Total vendido"))
                         If Not IsDBNull(row("Margen")) Then sumMargen += Convert.ToDecimal(row("Margen"))
                     Next
-                    lblInformeTotales.Text = $"  {cantVentas} productos     |     Total vendido: ${sumTotal:N2}     |     Margen bruto: ${sumMargen:N2}"
+                    lblInformeTotales.Text = $"  {cantProductos} productos     |     Total vendido: ${sumTotal:N2}     |     Margen bruto: ${sumMargen:N2}"
                 Case "Rubro", "Proveedor", "TipoServicio"
-                    Dim numFilas As Object = dt.Rows.Count
+                    Dim numFilas As Integer = dt.Rows.Count
                     Dim sumTotal As Decimal = 0
                     Dim sumMargen As Decimal = 0
                     For Each row As DataRow In dt.Rows
@@ -79,14 +79,14 @@ Partial Public Class frmPrincipal
                     Dim plural As String = If(tipo = "Proveedor", "proveedores", If(tipo = "TipoServicio", "tipos de servicio", "rubros"))
                     lblInformeTotales.Text = $"  {numFilas} {plural}     |     Total vendido: ${sumTotal:N2}     |     Margen bruto: ${sumMargen:N2}"
                 Case "Cliente"
-                    Dim numFilas As Object = dt.Rows.Count
+                    Dim numFilas As Integer = dt.Rows.Count
                     Dim sumTotal As Decimal = 0
                     For Each row As DataRow In dt.Rows
                         If Not IsDBNull(row("Total comprado")) Then sumTotal += Convert.ToDecimal(row("Total comprado"))
                     Next
                     lblInformeTotales.Text = $"  {numFilas} clientes     |     Total comprado: ${sumTotal:N2}"
                 Case "FormaPago", "Vendedor", "Dia", "Mes"
-                    Dim numEntradas As Object = dt.Rows.Count
+                    Dim numEntradas As Integer = dt.Rows.Count
                     Dim sumTotal As Decimal = 0
                     Dim sumMargen As Decimal = 0
                     For Each row As DataRow In dt.Rows
@@ -129,7 +129,7 @@ Partial Public Class frmPrincipal
 
                     ' These are line-level rows, and the sale count comes from distinct VentaId
                     ' values. For example, 5 lines from 2 sales show "5 lineas / 2 ventas".
-                    Dim numLineas As Object = dt.Rows.Count
+                    Dim numLineas As Integer = dt.Rows.Count
 
                     Dim ventasUnicas As New HashSet(Of Object)
                     Dim sumItems As Decimal = 0
