@@ -329,7 +329,7 @@ Partial Public Class frmPrincipal
         If grillas.ContainsKey(nombre) Then
             Dim grilla = grillas(nombre)
             Dim t As String = texto.Trim()
-            Dim calEnRowItem As Boolean = panelCalendarioRecordatorios.ContainsKey(nombre)
+            Dim tieneCalendario As Boolean = panelCalendarioRecordatorios.ContainsKey(nombre)
 
             Dim dv As DataView = TryCast(grilla.DataSource, DataView)
             ' A DataTable source is rebound to its DefaultView so a RowFilter can be applied.
@@ -347,11 +347,11 @@ Partial Public Class frmPrincipal
             ' and CargarTabSiPendiente find it by that name.
             If t = "" Then
                 If dv IsNot Nothing Then dv.RowFilter = ""
-                If calEnRowItem Then panelCalendarioRecordatorios(nombre).Visible = True
+                If tieneCalendario Then panelCalendarioRecordatorios(nombre).Visible = True
                 grilla.Visible = False
             Else
                 If dv IsNot Nothing Then
-                    If calEnRowItem Then panelCalendarioRecordatorios(nombre).Visible = False
+                    If tieneCalendario Then panelCalendarioRecordatorios(nombre).Visible = False
                     grilla.Visible = True
 
                     Dim esc As String = t.Replace("'", "''")
@@ -378,7 +378,7 @@ Partial Public Class frmPrincipal
         If grillas.ContainsKey(nombre) Then
             Dim grilla = grillas(nombre)
             Dim t As String = texto.Trim()
-            Dim calEnRowItem As Boolean = panelCalendarioPedidos.ContainsKey(nombre)
+            Dim tieneCalendario As Boolean = panelCalendarioPedidos.ContainsKey(nombre)
 
             Dim dv As DataView = TryCast(grilla.DataSource, DataView)
             ' Same rebinding as for reminders, so the filter has a DataView to work on.
@@ -394,11 +394,11 @@ Partial Public Class frmPrincipal
             ' the tab keeps its caption.
             If t = "" Then
                 If dv IsNot Nothing Then dv.RowFilter = ""
-                If calEnRowItem Then panelCalendarioPedidos(nombre).Visible = True
+                If tieneCalendario Then panelCalendarioPedidos(nombre).Visible = True
                 grilla.Visible = False
             Else
                 If dv IsNot Nothing Then
-                    If calEnRowItem Then panelCalendarioPedidos(nombre).Visible = False
+                    If tieneCalendario Then panelCalendarioPedidos(nombre).Visible = False
                     grilla.Visible = True
                     ' While the grid is shown, its row is the pedido Editar and Eliminar act on.
                     pedidoSeleccionadoId = 0
