@@ -140,7 +140,7 @@ Partial Public Class frmPrincipal
         If Not grillas.ContainsKey(nombre) Then Exit Sub
         Dim grilla = grillas(nombre)
         Dim textoBusq As String = texto.Trim()
-        Dim hastaAgenda = panelCalendarioAgenda.ContainsKey(nombre)
+        Dim tieneCalendario = panelCalendarioAgenda.ContainsKey(nombre)
 
         ' A grid bound straight to a DataTable is rebound to its DefaultView, so later searches
         ' find a DataView directly and the filter always acts on the bound view.
@@ -157,7 +157,7 @@ Partial Public Class frmPrincipal
         ' this tab has one.
         If textoBusq = "" Then
             If dv IsNot Nothing Then dv.RowFilter = ""
-            If hastaAgenda Then panelCalendarioAgenda(nombre).Visible = True
+            If tieneCalendario Then panelCalendarioAgenda(nombre).Visible = True
             grilla.Visible = False
             Return
         End If
@@ -166,7 +166,7 @@ Partial Public Class frmPrincipal
         ' the grid and calendar is left unchanged.
         If dv Is Nothing Then Exit Sub
 
-        If hastaAgenda Then panelCalendarioAgenda(nombre).Visible = False
+        If tieneCalendario Then panelCalendarioAgenda(nombre).Visible = False
         grilla.Visible = True
         ' While the grid is shown, its row is the turno Editar acts on (VerDetalleGenerico).
         turnoSeleccionadoId = 0
