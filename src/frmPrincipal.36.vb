@@ -78,7 +78,7 @@ Partial Public Class frmPrincipal
 
         Dim anchos As New List(Of Integer)()
         For Each c In columnas
-            anchos.Add(CInt((Math.Max(1.0F, CSng(c.FillWeight)) / pesoTotal) * anchoTotal))
+            anchos.Add(CInt((Math.Max(1.0F, c.FillWeight) / pesoTotal) * anchoTotal))
         Next
         Return anchos
     End Function
