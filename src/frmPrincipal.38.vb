@@ -47,7 +47,7 @@ Partial Public Class frmPrincipal
         ' Invariant culture keeps "/" as the separator whatever the machine's regional settings
         ' are.
         Dim limiteLic = Convert.ToDateTime(LicenciaService.ObtenerEstado().FechaLimite).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
-        lblResumen.Text = $"Turnos: {turnos}   Stock: {stockBajo}   Recordatorios: {recordatorios}   Ventas: $ {Convert.ToDecimal(ventasHoy):N2}   Lic: {limiteLic}"
+        lblResumen.Text = $"Turnos: {turnos}   Stock: {stockBajo}   Recordatorios: {recordatorios}   Ventas: $ {ventasHoy:N2}   Lic: {limiteLic}"
         lblAlertas.Text = $"Stock a revisar: {stockBajo}   Productos por vencer (30 días): {vencProd}   Turnos activos: {turnosActivos}   Recordatorios próximos: {recordatorios}"
         ' The expiry grid may not exist yet, so its reload is skipped until it does.
         If dgvVenc IsNot Nothing Then CargarVencimientos()
@@ -56,11 +56,11 @@ Partial Public Class frmPrincipal
         lblHomeTurnos.Text = String.Format("{0:N0}", turnos)
         lblHomeStock.Text = String.Format("{0:N0}", stockBajo)
         lblHomeRecordatorios.Text = String.Format("{0:N0}", recordatorios)
-        lblHomeVentas.Text = String.Format("$ {0:N2}", Convert.ToDecimal(ventasHoy))
+        lblHomeVentas.Text = String.Format("$ {0:N2}", ventasHoy)
         lblHeaderTurnos.Text = String.Format("{0:N0}", turnos)
         lblHeaderStock.Text = String.Format("{0:N0}", stockBajo)
         lblHeaderRecordatorios.Text = String.Format("{0:N0}", recordatorios)
-        lblHeaderVentas.Text = String.Format("$ {0:N2}", Convert.ToDecimal(ventasHoy))
+        lblHeaderVentas.Text = String.Format("$ {0:N2}", ventasHoy)
     End Sub
     Private Sub ActualizarFecha()
         lblFecha.Text = Date.Now.ToString("dd/MM/yyyy HH:mm")
@@ -197,10 +197,10 @@ Partial Public Class frmPrincipal
         ' Any failed lookup is swallowed: the name stays empty and, if the count failed, the plain
         ' confirmation is shown.
         Try
-            Dim okNom As Object = BaseDatos.ObtenerValor("SELECT Nombre FROM Categorias WHERE Id=@Id", BaseDatos.Param("@Id", rubroId))
-            If okNom IsNot Nothing AndAlso Not IsDBNull(okNom) Then nombre = Convert.ToString(okNom)
-            Dim tieneEnc As Object = BaseDatos.ObtenerValor("SELECT COUNT(*) FROM Productos WHERE CategoriaId=@Id AND Activo=1", BaseDatos.Param("@Id", rubroId))
-            If tieneEnc IsNot Nothing AndAlso Not IsDBNull(tieneEnc) Then tienen = Convert.ToInt32(tieneEnc)
+            Dim nombreObj As Object = BaseDatos.ObtenerValor("SELECT Nombre FROM Categorias WHERE Id=@Id", BaseDatos.Param("@Id", rubroId))
+            If nombreObj IsNot Nothing AndAlso Not IsDBNull(nombreObj) Then nombre = Convert.ToString(nombreObj)
+            Dim cantidadObj As Object = BaseDatos.ObtenerValor("SELECT COUNT(*) FROM Productos WHERE CategoriaId=@Id AND Activo=1", BaseDatos.Param("@Id", rubroId))
+            If cantidadObj IsNot Nothing AndAlso Not IsDBNull(cantidadObj) Then tienen = Convert.ToInt32(cantidadObj)
             If tienen > 0 Then
                 Dim tabla As DataTable = BaseDatos.ObtenerTabla("SELECT TOP 10 Descripcion FROM Productos WHERE CategoriaId=@Id AND Activo=1 ORDER BY Descripcion", BaseDatos.Param("@Id", rubroId))
                 For Each fila As DataRow In tabla.Rows : ejemplos.Add("   • " & Convert.ToString(fila("Descripcion"))) : Next
