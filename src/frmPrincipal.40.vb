@@ -65,7 +65,7 @@ Partial Public Class frmPrincipal
     Private Sub EjecutarEdicion(titulo As String, tabla As String, id As Integer?, campos As List(Of CampoFormulario), columnasCsv As String, Optional extras As Dictionary(Of String, Object) = Nothing, Optional normalizarValores As Func(Of Dictionary(Of String, Object), Boolean) = Nothing, Optional valoresIniciales As Dictionary(Of String, Object) = Nothing, Optional permiteEliminar As Boolean = False, Optional mostrarAplicarFormula As Boolean = False)
         ' Values are applied in order: the stored or default values first, then valoresIniciales
         ' overwrite them, then extras fill only the keys still missing.
-        Dim valores As Object = If(id.HasValue, CargarRegistro(tabla, id.Value), ValoresDefault(campos))
+        Dim valores As Dictionary(Of String, Object) = If(id.HasValue, CargarRegistro(tabla, id.Value), ValoresDefault(campos))
         If valoresIniciales IsNot Nothing Then
             For Each kv In valoresIniciales
                 valores(kv.Key) = kv.Value
