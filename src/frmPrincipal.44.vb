@@ -624,7 +624,7 @@ Partial Public Class frmPrincipal
             Next
 
             ' Mostrar resultado
-            Dim totalProductos As Object = dgvResultados.Rows.Count
+            Dim totalProductos As Integer = dgvResultados.Rows.Count
             ' Only exactly 1 uses the singular, e.g. "0 productos" and "1 producto".
             lblInfo.Text = totalProductos & If(totalProductos = 1, " producto", " productos")
         End Sub
