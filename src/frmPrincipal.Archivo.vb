@@ -24,11 +24,11 @@ Partial Public Class frmPrincipal
         If Not activo Then
             ' This count includes inactive products, because deleting the supplier would leave
             ' them pointing at a missing supplier.
-            Dim cntProductosObj = BaseDatos.ObtenerTabla("SELECT COUNT(*) AS Total FROM Productos WHERE ProveedorId=@Id", BaseDatos.Param("@Id", proveedorId))
+            Dim dtProductos = BaseDatos.ObtenerTabla("SELECT COUNT(*) AS Total FROM Productos WHERE ProveedorId=@Id", BaseDatos.Param("@Id", proveedorId))
             Dim cntProductos As Integer = 0
 
-            If cntProductosObj.Rows.Count > 0 Then
-                cntProductos = Convert.ToInt32(cntProductosObj.Rows(0)("Total"))
+            If dtProductos.Rows.Count > 0 Then
+                cntProductos = Convert.ToInt32(dtProductos.Rows(0)("Total"))
             End If
 
             If cntProductos > 0 Then
@@ -69,12 +69,12 @@ Partial Public Class frmPrincipal
         End If
 
         ' Proveedor activo con productos sin stock o sin productos activos: baja en cascada
-        Dim cntTotalObj = BaseDatos.ObtenerTabla("SELECT COUNT(*) AS Total FROM Productos WHERE ProveedorId=@Id AND Activo=1", BaseDatos.Param("@Id", proveedorId))
+        Dim dtTotal = BaseDatos.ObtenerTabla("SELECT COUNT(*) AS Total FROM Productos WHERE ProveedorId=@Id AND Activo=1", BaseDatos.Param("@Id", proveedorId))
         ' Reaching here, no active product has positive stock, so this counts the products that
         ' would be deactivated along with the supplier.
         Dim cntTotal As Integer = 0
-        If cntTotalObj.Rows.Count > 0 Then
-            cntTotal = Convert.ToInt32(cntTotalObj.Rows(0)("Total"))
+        If dtTotal.Rows.Count > 0 Then
+            cntTotal = Convert.ToInt32(dtTotal.Rows(0)("Total"))
         End If
         If cntTotal > 0 Then
             Return MessageBox.Show("Este proveedor tiene " & cntTotal & " producto(s) con stock en 0." & vbCrLf & vbCrLf & "Al darlo de baja, esos productos también se darán de baja automáticamente." & vbCrLf & vbCrLf & "¿Confirmás?",
