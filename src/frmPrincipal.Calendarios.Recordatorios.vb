@@ -7,7 +7,7 @@ Partial Public Class frmPrincipal
 
     Private Function CrearCalendarioRecordatorios(nombre As String) As Control
         Dim azulBrand = Color.FromArgb(59, 130, 246)
-        Dim pnlForms As New Panel() With {
+        Dim contenedor As New Panel() With {
             .Dock = DockStyle.Fill,
             .BackColor = Color.White
         }
@@ -103,10 +103,10 @@ Partial Public Class frmPrincipal
         pnlChips.Tag = lblSel
 
         ' The Fill area is added before the Top header for the same docking reason.
-        pnlForms.Controls.Add(splitMain)
-        pnlForms.Controls.Add(header)
+        contenedor.Controls.Add(splitMain)
+        contenedor.Controls.Add(header)
 
-        Return pnlForms
+        Return contenedor
     End Function
 
     Private Sub RenderizarCalendarioRecordatorios(nombre As String, datos As DataTable)
@@ -220,12 +220,12 @@ Partial Public Class frmPrincipal
         ' shows "Sin recordatorios".
         If datos Is Nothing OrElse Not datos.Columns.Contains("FechaProgramada") Then Return lst
         For Each row As DataRow In datos.Rows
-            Dim fechaTurno As Date
+            Dim fechaProg As Date
             ' The value is parsed as text with the current culture. Rows that fail to parse never
             ' appear.
             If Not IsDBNull(row("FechaProgramada")) AndAlso
-               Date.TryParse(Convert.ToString(row("FechaProgramada")), fechaTurno) AndAlso
-               fechaTurno.Date = fechaDia.Date Then
+               Date.TryParse(Convert.ToString(row("FechaProgramada")), fechaProg) AndAlso
+               fechaProg.Date = fechaDia.Date Then
                 lst.Add(row)
             End If
         Next
