@@ -117,9 +117,8 @@ Partial Public Class frmPrincipal
 
         ' ── Helper: fila flow ──────────────────────────────────────
         Dim nuevaFila = Function() As TableLayoutPanel
-                            Dim r As New TableLayoutPanel With {
+                            Return New TableLayoutPanel With {
                                 .Dock = DockStyle.Fill, .RowCount = 1, .BackColor = cPanel}
-                            Return r
                         End Function
         ' Celda lista
         Dim agregarCelda = Sub(fi As TableLayoutPanel, ct As Control, ml As Integer)
