@@ -188,13 +188,13 @@ Public Class CalculadoraFormulaProveedor
             ' operation. Example: 100 with "* 1.24 -13% -4%" prices from 107.88, giving 156.43.
             If ultima.EsPorcentaje AndAlso NormalizarOperador(ultima.Operador) = "-" Then
                 TryCalcularCostoPorFormula(OperacionRegex.Replace(formula, "", 1, ultima.CoincidenciaIndex), costoSinIva, costoConIva, mensajeError)
-                ' 1.45 is a 45% markup on cost.
-                precioVenta = Math.Round(costoConIva * 1.45D, 2, MidpointRounding.AwayFromZero)
+                ' The sale price carries the MargenPrecioVentaPorcentaje markup on cost.
+                precioVenta = Math.Round(costoConIva * (1D + MargenPrecioVentaPorcentaje / 100D), 2, MidpointRounding.AwayFromZero)
                 Return True
             End If
         End If
 
-        precioVenta = Math.Round(costoConIva * 1.45D, 2, MidpointRounding.AwayFromZero)
+        precioVenta = Math.Round(costoConIva * (1D + MargenPrecioVentaPorcentaje / 100D), 2, MidpointRounding.AwayFromZero)
         Return True
     End Function
 
