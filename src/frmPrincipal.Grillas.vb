@@ -747,7 +747,7 @@ Partial Public Class frmPrincipal
 
     ' "% por rubro / proveedor": se escribe un % nuevo por rubro, proveedor, ambos o producto, se ve
     ' el precio que resulta y se graba en la lista (sucursal) elegida. El estado y los manejadores
-    ' están en VentanaAjustePorcentajes / ContextoAjustePorcentajes / EstadoAjustePorcentajes (frmPrincipal.45.vb).
+    ' están en VentanaAjustePorcentajes / ContextoAjustePorcentajes / EstadoAjustePorcentajes (frmPrincipal.Precios.AjusteMasivo.vb).
     Private Sub AbrirAjusteMasivoProductos(nombreGrilla As String)
         Using dlg As New Form() With {.Text = "% por rubro / proveedor", .ShowIcon = False, .StartPosition = FormStartPosition.CenterParent, .Size = New Size(1000, 620), .MinimizeBox = False, .MaximizeBox = False, .FormBorderStyle = FormBorderStyle.Sizable, .BackColor = Color.White}
             Controles.AdaptarPantalla(dlg)
