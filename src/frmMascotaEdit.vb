@@ -232,7 +232,6 @@ Public Class frmMascotaEdit
         Dim vRaza As Object = If(cboRaza.SelectedValue Is Nothing OrElse cboRaza.SelectedValue Is DBNull.Value, DBNull.Value, cboRaza.SelectedValue)
         ' The blank first item in cboSexo maps to NULL rather than an empty string.
         Dim vSexo As Object = If(cboSexo.Text <> "", CObj(cboSexo.Text), DBNull.Value)
-        Dim vFoto As Object = If(_foto IsNot Nothing, CObj(_foto), DBNull.Value)
         Try
             If _id.HasValue Then
                 ' The update also rewrites ClienteId with the client passed to the constructor.

@@ -284,7 +284,6 @@ Partial Public Class frmPrincipal
             .ForeColor = colorAzulOsc, .Text = resumen & "    "}
         banda.Controls.Add(lblRes)
 
-        Dim ResumenAjustado As Boolean = False
         ' This handler is attached before DataSource so it also runs on the first bind. The style
         ' and the hidden cost columns are applied here because the columns exist only after
         ' binding, and Mono binds again when the grid joins the dialog.
@@ -302,7 +301,6 @@ Partial Public Class frmPrincipal
                 altoTxt = CInt(Math.Ceiling(g.MeasureString(resumen, lblRes.Font).Height)) + 12
             End Using
             banda.Height = Math.Max(28, Math.Min(altoTxt, Math.Max(28, dlg.ClientSize.Height \ 4)))
-            ResumenAjustado = True
         End Sub
         ' A grid not yet placed on a form has no BindingContext. Giving it one lets it build
         ' columns and raise DataBindingComplete as soon as DataSource is set.

@@ -1106,7 +1106,6 @@ Public Class frmProducto
             ' el Ingreso de mercadería y el ajuste de stock, que ya actualizan las
             ' tablas por su cuenta. Acá solo se guardan precio y mínimo/crítico;
             ' el total escalar de Productos se suma aparte.
-            Dim stkLocked As Integer = LeerEnteroCelda(row, "Stock")
             Dim minV As Integer = LeerEnteroCelda(row, "Mínimo")
             Dim criV As Integer = LeerEnteroCelda(row, "Crítico")
             ' A non-zero % recomputes the price from the current Costo Bien, while a zero % keeps
@@ -1116,8 +1115,6 @@ Public Class frmProducto
             ' El precio de venta (calculado) se recalcula; el "%" es lo que se edita.
             Dim precioV As Decimal = If(pctV <> 0D, Math.Round(_costoBien * (1D + pctV / 100D), 2), LeerDecimalCelda(row, "Precio"))
 
-            Dim prevStk As Integer = If(Not IsDBNull(row.Cells("Prev").Value) AndAlso row.Cells("Prev").Value IsNot Nothing,
-                                        Convert.ToInt32(row.Cells("Prev").Value), stkLocked)
             ' Upsert de la fila de stock por sucursal (stock NO se pisa: lo manejan
             ' el ingreso y el ajuste). Sí se actualizan precio y mínimo/crítico.
             BaseDatos.EjecutarSQL("IF NOT EXISTS (SELECT 1 FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S) INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico) VALUES (@P,@S,0,0,0)",
