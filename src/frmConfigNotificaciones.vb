@@ -225,7 +225,7 @@ Public Class frmConfigNotificaciones
         If chkSuspender IsNot Nothing Then
             chkSuspender.Checked = ConfigNotificaciones.EstanSuspendidas()
         End If
-        ' Setting Checked at 205 only raises CheckedChanged when the value changes. Loading
+        ' Setting Checked above only raises CheckedChanged when the value changes. Loading
         ' False over False raises nothing, so this explicit call applies the enabled state
         ' anyway.
         ActualizarHabilitados()

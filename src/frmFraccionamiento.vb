@@ -203,7 +203,7 @@ Public Class frmFraccionamiento
                                               ' The price is suggested only while it is still 0,
                                               ' so a typed price is never replaced. Example: bag
                                               ' price 4500, bag 15 kg, 1 kg fraction gives 300.00.
-                                              ' Because the weight is set at 185 before this runs,
+                                              ' Because the weight is set above before this runs,
                                               ' the suggestion uses the selected product's Peso.
                                               If precBolsa > 0 AndAlso nPeso.Value > 0 AndAlso nPrecio.Value = 0 Then
                                                   nPrecio.Value = Math.Min(nPrecio.Maximum, Math.Round(precBolsa * nFrac.Value / nPeso.Value, 2))

@@ -143,7 +143,7 @@ Partial Public Class frmVentaPos
             grid.RowTemplate.Height = 26
             ' The grid is bound to the DefaultView, so the sort buttons reorder it by changing
             ' the view's Sort without rebinding. The initial sort matches the button
-            ' highlighted at 231.
+            ' highlighted below.
             tabla.DefaultView.Sort = "Cantidad DESC"
             grid.DataSource = tabla.DefaultView
             ' Mono builds the columns again when the dialog is shown, so their set-up runs after
