@@ -201,8 +201,7 @@ Partial Public Class frmPrincipal
         ' Suspending layout avoids a relayout for each of the 49 controls added below;
         ' ResumeLayout must run at the end.
         layout.SuspendLayout()
-        LiberarControles(layout)
-        layout.Controls.Clear()
+        VaciarControles(layout)
         ' es-AR month names are lowercase, so the whole header is upper-cased.
         If lblMesPedidos.ContainsKey(nombre) Then lblMesPedidos(nombre).Text = fechaCalendarioPedidos.ToString("MMMM yyyy", CultureInfo.GetCultureInfo("es-AR")).ToUpperInvariant()
 
@@ -320,8 +319,7 @@ Partial Public Class frmPrincipal
             titulo.Text = "  " & texto
         End If
 
-        LiberarControles(detalle)
-        detalle.Controls.Clear()
+        VaciarControles(detalle)
         Dim nuevoPedido As New Button() With {
         .Text = "+ Nuevo pedido",
         .Dock = DockStyle.Top,
@@ -358,17 +356,6 @@ Partial Public Class frmPrincipal
         ' Added last so it docks to the top first and sits above the cards or the empty-day label.
         detalle.Controls.Add(nuevoPedido)
 
-    End Sub
-
-    Private Sub LiberarControles(contenedor As Control)
-        For i As Integer = contenedor.Controls.Count - 1 To 0 Step -1
-            Dim c = contenedor.Controls(i)
-            LiberarControles(c)
-            Dim f = c.Font
-            Dim propia = f IsNot contenedor.Font
-            c.Dispose()
-            If propia Then f.Dispose()
-        Next
     End Sub
 
 End Class
