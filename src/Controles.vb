@@ -78,6 +78,26 @@ Public Module Controles
         Return valor.ToString()
     End Function
 
+    ''' <summary>Quita los controles del contenedor y libera esos controles y las fuentes
+    ''' propias de ellos y de sus hijos.</summary>
+    Public Sub VaciarControles(contenedor As Control)
+        Dim fuentes As New List(Of Font)()
+        ReunirFuentes(contenedor, fuentes)
+        Dim anteriores(contenedor.Controls.Count - 1) As Control
+        contenedor.Controls.CopyTo(anteriores, 0)
+        contenedor.Controls.Clear()
+        For Each anterior As Control In anteriores : anterior.Dispose() : Next
+        For Each fuente As Font In fuentes : fuente.Dispose() : Next
+    End Sub
+
+    Private Sub ReunirFuentes(contenedor As Control, fuentes As List(Of Font))
+        For Each hijo As Control In contenedor.Controls
+            ' An inherited font is the parent's own instance and is not collected.
+            If hijo.Font IsNot contenedor.Font Then fuentes.Add(hijo.Font)
+            ReunirFuentes(hijo, fuentes)
+        Next
+    End Sub
+
 End Module
 
 ''' <summary>Autocompletado en línea por palabras para cuadros de búsqueda:

@@ -28,24 +28,6 @@ Partial Public Class frmPrincipal
         calendario.ResumeLayout()
     End Sub
 
-    Private Shared Sub VaciarControles(contenedor As Control)
-        Dim fuentes As New List(Of Font)()
-        ReunirFuentes(contenedor, fuentes)
-        Dim anteriores(contenedor.Controls.Count - 1) As Control
-        contenedor.Controls.CopyTo(anteriores, 0)
-        contenedor.Controls.Clear()
-        For Each anterior As Control In anteriores : anterior.Dispose() : Next
-        For Each fuente As Font In fuentes : fuente.Dispose() : Next
-    End Sub
-
-    Private Shared Sub ReunirFuentes(contenedor As Control, fuentes As List(Of Font))
-        For Each hijo As Control In contenedor.Controls
-            ' An inherited font is the parent's own instance and is not collected.
-            If hijo.Font IsNot contenedor.Font Then fuentes.Add(hijo.Font)
-            ReunirFuentes(hijo, fuentes)
-        Next
-    End Sub
-
     Private Function CrearDiaCalendarioAgenda(fechaDia As Date, datos As DataTable, nombre As String) As Control
         ' Today's colour wins over the in-month and out-of-month colours.
         Dim colorFondo = If(fechaDia.Date = Date.Today, Color.FromArgb(232, 248, 255), If(fechaDia.Month = fechaCalendarioAgenda.Month, Color.White, Color.FromArgb(245, 247, 249)))

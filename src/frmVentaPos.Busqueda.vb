@@ -86,20 +86,8 @@ Partial Public Class frmVentaPos
         ' This always runs last, with the trimmed text, whatever happened to the group above.
         FiltrarLista(q)
     End Sub
-    Private Sub LiberarAccesos()
-        Dim quitados As Control() = pnlAccesos.Controls.Cast(Of Control)().ToArray()
-        Dim fuentes As New List(Of Font)
-        For Each c In quitados
-            For Each h As Control In c.Controls
-                If h.Font IsNot c.Font Then fuentes.Add(h.Font)
-            Next
-        Next
-        pnlAccesos.Controls.Clear()
-        For Each c In quitados : c.Dispose() : Next
-        For Each fnt In fuentes : fnt.Dispose() : Next
-    End Sub
     Private Sub MostrarItemsGrupo()
-        LiberarAccesos()
+        VaciarControles(pnlAccesos)
         Dim lista As IEnumerable(Of ProdPos)
         ' The toy section does not filter out services.
         If _grupoActivo = "Juguetes" Then
