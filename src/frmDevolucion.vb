@@ -652,7 +652,8 @@ Public Class frmDevolucion
         Return ParsearPrecio(Convert.ToString(v))
     End Function
 
-    ' "$ 1.500,00" → 1500,00 → 1500.00 (el último separador es el decimal).
+    ' "$ 1.500,00" → 1500,00 → 1500.00 (el último separador es el decimal, salvo un punto
+    ' seguido de tres cifras sin coma: "1.500" es 1500).
     Private Shared Function ParsearPrecio(s As String) As Decimal
         If s Is Nothing Then Return 0D
         s = s.Trim()
@@ -665,6 +666,7 @@ Public Class frmDevolucion
         Dim t = sb.ToString()
         If t = "" Then Return 0D
         Dim lastSep As Integer = Math.Max(t.LastIndexOf("."c), t.LastIndexOf(","c))
+        If lastSep >= 0 AndAlso t(lastSep) = "."c AndAlso t.IndexOf(","c) < 0 AndAlso t.Length - lastSep = 4 Then lastSep = -1
         Dim intPart As String, decPart As String
         If lastSep < 0 Then
             intPart = t : decPart = ""

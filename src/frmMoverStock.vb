@@ -189,31 +189,34 @@ Public Class frmMoverStock
             AsegurarFila(origen.Id, sucursalId)
             AsegurarFila(destino.Id, sucursalId)
 
-            ' salida del producto origen
-            BaseDatos.EjecutarSQL(
-                "INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId) " &
-                "SELECT @P,@S,'Salida',@C,StockActual,StockActual-@C,@M,@U FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S",
-                BaseDatos.Param("@P", origen.Id), BaseDatos.Param("@S", sucursalId),
-                BaseDatos.Param("@C", cantidad), BaseDatos.Param("@M", If(motivo = "", "Movimiento a otro producto", motivo & " (mov.)")),
-                BaseDatos.Param("@U", Sesion.UsuarioId))
-            BaseDatos.EjecutarSQL("UPDATE ProductoStockSucursal SET StockActual=StockActual-@C WHERE ProductoId=@P AND SucursalId=@S",
-                BaseDatos.Param("@C", cantidad), BaseDatos.Param("@P", origen.Id), BaseDatos.Param("@S", sucursalId))
-            ' The global stock is rebuilt as the sum over all branches; if the product has no
-            ' branch rows SUM is NULL and ISNULL keeps the current value.
-            BaseDatos.EjecutarSQL("UPDATE Productos SET StockActual=ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@P), StockActual) WHERE Id=@P",
-                BaseDatos.Param("@P", origen.Id))
+            ' The origin's exit and the destination's entry are written together or not at all.
+            BaseDatos.EnTransaccion(Sub(conn, tx)
+                ' salida del producto origen
+                BaseDatos.EjecutarSQLTx(conn, tx,
+                    "INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId) " &
+                    "SELECT @P,@S,'Salida',@C,StockActual,StockActual-@C,@M,@U FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S",
+                    BaseDatos.Param("@P", origen.Id), BaseDatos.Param("@S", sucursalId),
+                    BaseDatos.Param("@C", cantidad), BaseDatos.Param("@M", If(motivo = "", "Movimiento a otro producto", motivo & " (mov.)")),
+                    BaseDatos.Param("@U", Sesion.UsuarioId))
+                BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE ProductoStockSucursal SET StockActual=StockActual-@C WHERE ProductoId=@P AND SucursalId=@S",
+                    BaseDatos.Param("@C", cantidad), BaseDatos.Param("@P", origen.Id), BaseDatos.Param("@S", sucursalId))
+                ' The global stock is rebuilt as the sum over all branches; if the product has no
+                ' branch rows SUM is NULL and ISNULL keeps the current value.
+                BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE Productos SET StockActual=ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@P), StockActual) WHERE Id=@P",
+                    BaseDatos.Param("@P", origen.Id))
 
-            ' entrada del producto destino
-            BaseDatos.EjecutarSQL(
-                "INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId) " &
-                "SELECT @P,@S,'Entrada',@C,StockActual,StockActual+@C,@M,@U FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S",
-                BaseDatos.Param("@P", destino.Id), BaseDatos.Param("@S", sucursalId),
-                BaseDatos.Param("@C", cantidad), BaseDatos.Param("@M", If(motivo = "", "Movimiento desde otro producto", motivo & " (mov.)")),
-                BaseDatos.Param("@U", Sesion.UsuarioId))
-            BaseDatos.EjecutarSQL("UPDATE ProductoStockSucursal SET StockActual=StockActual+@C WHERE ProductoId=@P AND SucursalId=@S",
-                BaseDatos.Param("@C", cantidad), BaseDatos.Param("@P", destino.Id), BaseDatos.Param("@S", sucursalId))
-            BaseDatos.EjecutarSQL("UPDATE Productos SET StockActual=ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@P), StockActual) WHERE Id=@P",
-                BaseDatos.Param("@P", destino.Id))
+                ' entrada del producto destino
+                BaseDatos.EjecutarSQLTx(conn, tx,
+                    "INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId) " &
+                    "SELECT @P,@S,'Entrada',@C,StockActual,StockActual+@C,@M,@U FROM ProductoStockSucursal WHERE ProductoId=@P AND SucursalId=@S",
+                    BaseDatos.Param("@P", destino.Id), BaseDatos.Param("@S", sucursalId),
+                    BaseDatos.Param("@C", cantidad), BaseDatos.Param("@M", If(motivo = "", "Movimiento desde otro producto", motivo & " (mov.)")),
+                    BaseDatos.Param("@U", Sesion.UsuarioId))
+                BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE ProductoStockSucursal SET StockActual=StockActual+@C WHERE ProductoId=@P AND SucursalId=@S",
+                    BaseDatos.Param("@C", cantidad), BaseDatos.Param("@P", destino.Id), BaseDatos.Param("@S", sucursalId))
+                BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE Productos SET StockActual=ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@P), StockActual) WHERE Id=@P",
+                    BaseDatos.Param("@P", destino.Id))
+            End Sub)
 
             MessageBox.Show("Stock movido correctamente.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             ' On success the dialog returns OK; on any error it stays open so the user can retry.

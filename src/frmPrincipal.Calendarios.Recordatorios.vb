@@ -116,7 +116,7 @@ Partial Public Class frmPrincipal
         ' passed data.
         datosCalendarioRecordatorios = datos
         Dim tlp = calendariosRecordatorios(nombre)
-        tlp.SuspendLayout() : tlp.Controls.Clear()
+        tlp.SuspendLayout() : VaciarControles(tlp)
 
         If lblMesRecordatorios.ContainsKey(nombre) Then
             ' es-AR month names are lower case, so the whole heading is upper-cased.
@@ -295,7 +295,7 @@ Partial Public Class frmPrincipal
             lblSel.Text = "  " & txt
         End If
 
-        pnlChips.Controls.Clear()
+        VaciarControles(pnlChips)
 
         Dim btnNuevo As New Button() With {
             .Text = "+ Nuevo recordatorio",

@@ -3,6 +3,10 @@ Imports System.Drawing.Printing
 Partial Public Class frmPrincipal
     Inherits System.Windows.Forms.Form
 
+    ' The first detail line of the next invoice page. Each page repeats the header, and the last
+    ' one puts it back to 0 for the next invoice.
+    Private comprobanteFilaSiguiente As Integer
+
     Private Sub ImprimirFacturaVenta(sender As Object, e As PrintPageEventArgs)
         ' The customer name falls back from the linked client to ClienteManual, then to
         ' "Consumidor final".
@@ -20,8 +24,9 @@ Partial Public Class frmPrincipal
         Dim detalle = BaseDatos.ObtenerTabla("SELECT Descripcion, Cantidad, PrecioUnitario, Subtotal FROM DetalleVentas WHERE VentaId=@Id ORDER BY Id", BaseDatos.Param("@Id", comprobanteVentaId))
         Dim g = e.Graphics, area = e.MarginBounds, x = area.Left, y = area.Top, w = area.Width
         ' Points scaled to 1/100 inch, and the fonts scaled back: Mono's printer puts text drawn
-        ' in Display units out of place.
-        g.PageUnit = GraphicsUnit.Point : g.ScaleTransform(0.72F, 0.72F)
+        ' in Display units out of place. Mono hands the next page the same Graphics, so its scale
+        ' is reset first.
+        g.PageUnit = GraphicsUnit.Point : g.ResetTransform() : g.ScaleTransform(0.72F, 0.72F)
         Dim azul = Color.FromArgb(8, 37, 67)
         Dim fTitulo As New Font("Segoe UI Semibold", 16 / 0.72F, FontStyle.Bold)
         Dim fTexto As New Font("Segoe UI", 9 / 0.72F)
@@ -99,34 +104,39 @@ Partial Public Class frmPrincipal
             DibujarFilaFactura(g, "Venta", 1, DecimalFila(venta, "Subtotal"), DecimalFila(venta, "Subtotal"), x, y, colD, colC, colP, colS, ln, fBody)
             y += 25
         Else
-            For Each d As DataRow In detalle.Rows
+            ' Lines stop where the next one would reach the footer.
+            While comprobanteFilaSiguiente < detalle.Rows.Count AndAlso y + 25 <= area.Bottom - 24
+                Dim d = detalle.Rows(comprobanteFilaSiguiente)
                 DibujarFilaFactura(g, ValorFila(d, "Descripcion", ""), DecimalFila(d, "Cantidad"), DecimalFila(d, "PrecioUnitario"), DecimalFila(d, "Subtotal"), x, y, colD, colC, colP, colS, ln, fBody)
-                y += 25
-            Next
+                y += 25 : comprobanteFilaSiguiente += 1
+            End While
         End If
-        y += 16
-        Dim right = x + w - 260
-        ' Subtotal, discount and total come from the sale row and are not recomputed from the item
-        ' lines.
-        g.DrawString("Subtotal:", fChico, Brushes.Black, right, y)
-        g.DrawString("$ " & DecimalFila(venta, "Subtotal").ToString("N2"), fBody, Brushes.Black, right + 120, y)
-        y += 24
-        g.DrawString("Descuento:", fChico, Brushes.Black, right, y)
-        g.DrawString("$ " & DecimalFila(venta, "Descuento").ToString("N2"), fBody, Brushes.Black, right + 120, y)
-        y += 30
-        g.DrawString("TOTAL:", fTotal, brush, right, y)
-        g.DrawString("$ " & DecimalFila(venta, "Total").ToString("N2"), fTotal, brush, right + 120, y)
-        y += 54
+        ' Lines left over, or totals that would not fit above the footer, go to the next page.
+        e.HasMorePages = comprobanteFilaSiguiente < detalle.Rows.Count OrElse y + 124 > area.Bottom - 24
+        If Not e.HasMorePages Then
+            y += 16
+            Dim right = x + w - 260
+            ' Subtotal, discount and total come from the sale row and are not recomputed from the
+            ' item lines.
+            g.DrawString("Subtotal:", fChico, Brushes.Black, right, y)
+            g.DrawString("$ " & DecimalFila(venta, "Subtotal").ToString("N2"), fBody, Brushes.Black, right + 120, y)
+            y += 24
+            g.DrawString("Descuento:", fChico, Brushes.Black, right, y)
+            g.DrawString("$ " & DecimalFila(venta, "Descuento").ToString("N2"), fBody, Brushes.Black, right + 120, y)
+            y += 30
+            g.DrawString("TOTAL:", fTotal, brush, right, y)
+            g.DrawString("$ " & DecimalFila(venta, "Total").ToString("N2"), fTotal, brush, right + 120, y)
+            y += 54
 
-        Dim obs = ValorFila(venta, "Observaciones", "")
-        If obs <> "" Then
-            g.DrawString("Observaciones: " & obs, fBody, Brushes.Black, x, y)
+            Dim obs = ValorFila(venta, "Observaciones", "")
+            If obs <> "" Then
+                g.DrawString("Observaciones: " & obs, fBody, Brushes.Black, x, y)
+            End If
+            comprobanteFilaSiguiente = 0
         End If
 
         ' The footer sits at the bottom margin no matter how far the content above reaches.
         g.DrawString("Documento generado desde JalnoLin.", fTexto, Brushes.Gray, x, area.Bottom - 24)
-        ' The whole invoice is always printed on this single page.
-        e.HasMorePages = False
         fTitulo.Dispose() : fTexto.Dispose() : fChico.Dispose() : fBody.Dispose() : fTotal.Dispose()
         ln.Dispose() : brush.Dispose()
     End Sub

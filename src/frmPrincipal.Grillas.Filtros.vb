@@ -300,7 +300,8 @@ Partial Public Class frmPrincipal
                 Return
             End If
 
-            Dim esc As String = texto.Replace("'", "''")
+            ' Brackets go first, so [, % and * each match themselves in the LIKE pattern.
+            Dim esc As String = texto.Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
             Dim exprs As New List(Of String)()
             For Each col As DataColumn In dv.Table.Columns
                 If col.DataType Is GetType(String) Then
@@ -354,7 +355,8 @@ Partial Public Class frmPrincipal
                     If tieneCalendario Then panelCalendarioRecordatorios(nombre).Visible = False
                     grilla.Visible = True
 
-                    Dim esc As String = t.Replace("'", "''")
+                    ' Brackets go first, so [, % and * each match themselves in the LIKE pattern.
+                    Dim esc As String = t.Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
                     Dim exprs As New List(Of String)()
                     ' A campo that exists in the table limits the search to that column. Otherwise
                     ' the fixed column list is searched, skipping absent columns. If no column
@@ -403,7 +405,8 @@ Partial Public Class frmPrincipal
                     ' While the grid is shown, its row is the pedido Editar and Eliminar act on.
                     pedidoSeleccionadoId = 0
 
-                    Dim esc As String = t.Replace("'", "''")
+                    ' Brackets go first, so [, % and * each match themselves in the LIKE pattern.
+                    Dim esc As String = t.Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
                     Dim exprs As New List(Of String)()
                     ' A campo that exists in the table restricts the search to it. Otherwise the
                     ' listed columns that are present are searched.

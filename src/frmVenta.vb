@@ -744,26 +744,30 @@ Public Class frmVenta
             ' Totals are rebuilt before ParametrosVenta reads the grid and controls.
             Recalcular()
             Dim ventaId As Integer
-            If _id IsNot Nothing Then
-                ventaId = _id.Value
-                Dim params As New List(Of SQLiteParameter)(ParametrosVenta())
-                params.Add(BaseDatos.Param("@Id", ventaId))
-                BaseDatos.EjecutarSQLArray("UPDATE Ventas SET ClienteId=@ClienteId, ClienteManual=@ClienteManual, MascotaId=@MascotaId, UsuarioId=@UsuarioId, SucursalId=@SucursalId, FormaPago=@FormaPago, Subtotal=@Subtotal, Descuento=@Descuento, Impuesto=@Impuesto, IIBB=@IIBB, Total=@Total, Estado=@Estado, Observaciones=@Observaciones, Fecha=@Fecha WHERE Id=@Id", params.ToArray())
-                BaseDatos.EjecutarSQL("DELETE FROM DetalleVentas WHERE VentaId=@Id", BaseDatos.Param("@Id", ventaId))
-            Else
-                ' The new sale's Id comes back from the same command as the insert.
-                Dim resultado = BaseDatos.ObtenerValor(
-                    "INSERT INTO Ventas (ClienteId,ClienteManual,MascotaId,UsuarioId,SucursalId,FormaPago,Subtotal,Descuento,Impuesto,IIBB,Total,Estado,Observaciones,Fecha) VALUES (@ClienteId,@ClienteManual,@MascotaId,@UsuarioId,@SucursalId,@FormaPago,@Subtotal,@Descuento,@Impuesto,@IIBB,@Total,@Estado,@Observaciones,@Fecha); SELECT CAST(SCOPE_IDENTITY() AS INT)",
-                    ParametrosVenta())
-                ' A missing Id aborts the save before any detail row is written. The Catch
-                ' below shows the message and the form stays open.
-                If resultado Is Nothing OrElse resultado Is DBNull.Value Then
-                    Throw New Exception("No se pudo obtener el Id de la venta creada. Verificá la conexión a la base de datos.")
+            ' The sale, its lines and the stock are written together or not at all, so a
+            ' failed save leaves nothing behind for Guardar to duplicate.
+            BaseDatos.EnTransaccion(Sub(conn, tx)
+                If _id IsNot Nothing Then
+                    ventaId = _id.Value
+                    Dim params As New List(Of SQLiteParameter)(ParametrosVenta())
+                    params.Add(BaseDatos.Param("@Id", ventaId))
+                    BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE Ventas SET ClienteId=@ClienteId, ClienteManual=@ClienteManual, MascotaId=@MascotaId, UsuarioId=@UsuarioId, SucursalId=@SucursalId, FormaPago=@FormaPago, Subtotal=@Subtotal, Descuento=@Descuento, Impuesto=@Impuesto, IIBB=@IIBB, Total=@Total, Estado=@Estado, Observaciones=@Observaciones, Fecha=@Fecha WHERE Id=@Id", params.ToArray())
+                    BaseDatos.EjecutarSQLTx(conn, tx, "DELETE FROM DetalleVentas WHERE VentaId=@Id", BaseDatos.Param("@Id", ventaId))
+                Else
+                    ' The new sale's Id comes back from the same command as the insert.
+                    Dim resultado = BaseDatos.ObtenerValorTx(conn, tx,
+                        "INSERT INTO Ventas (ClienteId,ClienteManual,MascotaId,UsuarioId,SucursalId,FormaPago,Subtotal,Descuento,Impuesto,IIBB,Total,Estado,Observaciones,Fecha) VALUES (@ClienteId,@ClienteManual,@MascotaId,@UsuarioId,@SucursalId,@FormaPago,@Subtotal,@Descuento,@Impuesto,@IIBB,@Total,@Estado,@Observaciones,@Fecha); SELECT CAST(SCOPE_IDENTITY() AS INT)",
+                        ParametrosVenta())
+                    ' A missing Id aborts the save before any detail row is written. The Catch
+                    ' below shows the message and the form stays open.
+                    If resultado Is Nothing OrElse resultado Is DBNull.Value Then
+                        Throw New Exception("No se pudo obtener el Id de la venta creada. Verificá la conexión a la base de datos.")
+                    End If
+                    ventaId = Convert.ToInt32(resultado)
                 End If
-                ventaId = Convert.ToInt32(resultado)
-            End If
-            ' Stock is deducted only when a new sale is created (Not _id.HasValue).
-            GuardarDetalle(ventaId, Not _id.HasValue)
+                ' Stock is deducted only when a new sale is created (Not _id.HasValue).
+                GuardarDetalle(conn, tx, ventaId, Not _id.HasValue)
+            End Sub)
             DialogResult = DialogResult.OK
             Close()
         Catch ex As Exception
@@ -835,7 +839,7 @@ Public Class frmVenta
             BaseDatos.Param("@Fecha", dtpFecha.Value)}
     End Function
 
-    Private Sub GuardarDetalle(ventaId As Integer, descontarStock As Boolean)
+    Private Sub GuardarDetalle(conn As SQLiteConnection, tx As SQLiteTransaction, ventaId As Integer, descontarStock As Boolean)
         ' Read once. Every stock change in this save uses the same branch.
         Dim sucursalId As Object = ValorCombo(cboSucursal)
         ' Each grid row becomes one detail row. Only product rows on a new sale change stock.
@@ -845,7 +849,7 @@ Public Class frmVenta
             Dim costo = ValorDecimal(row.Cells("CostoUnitario").Value)
             ' Null for service rows, which skip the stock block below.
             Dim productoId As Object = ValorNullable(row.Cells("ProductoId").Value)
-            BaseDatos.EjecutarSQL("INSERT INTO DetalleVentas (VentaId, ProductoId, ServicioId, ProveedorId, Descripcion, Cantidad, PrecioUnitario, CostoUnitario, Subtotal) VALUES (@VentaId,@ProductoId,@ServicioId,@ProveedorId,@Descripcion,@Cantidad,@PrecioUnitario,@CostoUnitario,@Subtotal)",
+            BaseDatos.EjecutarSQLTx(conn, tx, "INSERT INTO DetalleVentas (VentaId, ProductoId, ServicioId, ProveedorId, Descripcion, Cantidad, PrecioUnitario, CostoUnitario, Subtotal) VALUES (@VentaId,@ProductoId,@ServicioId,@ProveedorId,@Descripcion,@Cantidad,@PrecioUnitario,@CostoUnitario,@Subtotal)",
                                   BaseDatos.Param("@VentaId", ventaId),
                                   BaseDatos.Param("@ProductoId", productoId),
                                   BaseDatos.Param("@ServicioId", ValorNullable(row.Cells("ServicioId").Value)),
@@ -863,7 +867,7 @@ Public Class frmVenta
                 ' The first sale of a product in a branch creates its branch row with the part
                 ' of the product's global StockActual not held by other branches, and its
                 ' StockMinimo and StockCritico.
-                BaseDatos.EjecutarSQL("IF NOT EXISTS (SELECT 1 FROM ProductoStockSucursal WHERE ProductoId=@ProductoId AND SucursalId=@SucursalId) " &
+                BaseDatos.EjecutarSQLTx(conn, tx, "IF NOT EXISTS (SELECT 1 FROM ProductoStockSucursal WHERE ProductoId=@ProductoId AND SucursalId=@SucursalId) " &
                                       "INSERT INTO ProductoStockSucursal (ProductoId,SucursalId,StockActual,StockMinimo,StockCritico) " &
                                       "SELECT Id,@SucursalId,StockActual-ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@ProductoId),0),StockMinimo,StockCritico FROM Productos WHERE Id=@ProductoId",
                                       BaseDatos.Param("@ProductoId", productoId),
@@ -873,18 +877,18 @@ Public Class frmVenta
                 ' deducted. The movement insert below reads StockActual after this update and
                 ' rebuilds StockAnterior as StockActual plus the quantity, so it also has to
                 ' run after it.
-                BaseDatos.EjecutarSQL("UPDATE ProductoStockSucursal SET StockActual=StockActual-@Cantidad, FechaActualizacion=GETDATE() WHERE ProductoId=@ProductoId AND SucursalId=@SucursalId",
+                BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE ProductoStockSucursal SET StockActual=StockActual-@Cantidad, FechaActualizacion=GETDATE() WHERE ProductoId=@ProductoId AND SucursalId=@SucursalId",
                                       BaseDatos.Param("@Cantidad", cantidadStock),
                                       BaseDatos.Param("@ProductoId", productoId),
                                       BaseDatos.Param("@SucursalId", sucursalId))
                 ' The product's global stock becomes the sum of all its branch rows. It falls
                 ' back to its own value only when the sum is NULL, which happens when no
                 ' branch row exists.
-                BaseDatos.EjecutarSQL("UPDATE Productos SET StockActual=ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@ProductoId), StockActual) WHERE Id=@ProductoId",
+                BaseDatos.EjecutarSQLTx(conn, tx, "UPDATE Productos SET StockActual=ISNULL((SELECT SUM(StockActual) FROM ProductoStockSucursal WHERE ProductoId=@ProductoId), StockActual) WHERE Id=@ProductoId",
                                       BaseDatos.Param("@ProductoId", productoId))
                 ' El historial replica el panel de Stock: motivo, stock anterior/nuevo,
                 ' operador y el remito de la venta para mantener el rastro del cambio.
-                BaseDatos.EjecutarSQL("INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId,VentaId) " &
+                BaseDatos.EjecutarSQLTx(conn, tx, "INSERT INTO MovimientosStock (ProductoId,SucursalId,Tipo,Cantidad,StockAnterior,StockNuevo,Motivo,UsuarioId,VentaId) " &
                                       "SELECT @ProductoId,@SucursalId,'Salida',@Cantidad,StockActual+@Cantidad,StockActual,'Venta',@UsuarioId,@VentaId " &
                                       "FROM ProductoStockSucursal WHERE ProductoId=@ProductoId AND SucursalId=@SucursalId",
                                       BaseDatos.Param("@ProductoId", productoId),

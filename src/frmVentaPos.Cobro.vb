@@ -279,8 +279,9 @@ Partial Public Class frmVentaPos
                     Sub(s, e)
                         ' All coordinates on the ticket are in millimetres, so lines run from 2 to
                         ' 78 mm. Points scaled to millimetres (and the fonts scaled back): Mono's
-                        ' printer places text drawn in Millimeter units as if they were points.
-                        e.Graphics.PageUnit = Drawing.GraphicsUnit.Point : e.Graphics.ScaleTransform(72 / 25.4F, 72 / 25.4F)
+                        ' printer places text drawn in Millimeter units as if they were points. It also
+                        ' hands the next page the same Graphics, so its scale is reset first.
+                        e.Graphics.PageUnit = Drawing.GraphicsUnit.Point : e.Graphics.ResetTransform() : e.Graphics.ScaleTransform(72 / 25.4F, 72 / 25.4F)
                         Dim fTit As New Drawing.Font("Segoe UI", 7 * 25.4F / 72, Drawing.FontStyle.Bold)
                         Dim fBase As New Drawing.Font("Segoe UI", 6 * 25.4F / 72)
                         Dim bN = Brushes.Black, g = e.Graphics
@@ -307,7 +308,8 @@ Partial Public Class frmVentaPos
                             g.DrawString("Artículo", fBase, bN, xI, y) : g.DrawString("Cant.", fBase, bN, xP, y) : DibujarDerecha(g, "Importe", fBase, bN, xIm, CInt(y)) : y += 3.5F
                             g.DrawLine(Pens.Black, ml, y, mr, y) : y += 1
                         End If
-                        Dim margenInf = e.MarginBounds.Bottom - 5
+                        ' MarginBounds is in hundredths of an inch; y is in millimetres.
+                        Dim margenInf = e.MarginBounds.Bottom * 25.4F / 100 - 5
                         While paginaIndex < items.Count
                             Dim item = items(paginaIndex)
                             ' When the next row does not fit 5 units above the bottom margin, the

@@ -49,10 +49,19 @@ Public Class CalendariosTests
         Using f As New frmPrincipal()
             Invocar(f, "RecargarDiaRecordatorios", "Recordatorios", Date.Today)
             Dim dia As Panel = Campo(f, "panelDiaRecordatorios")("Recordatorios")
+            Dim tarjeta = dia.Controls(0)
             Pulsar(dia, "Hecho")
             Assert.Equal("Enviado", Estado("Recordatorios", id))
             CerrandoDialogos(Sub() Pulsar(dia, "Cancelar"), DialogResult.Yes)
             Assert.Equal("Cancelado", Estado("Recordatorios", id))
+            ' Redrawing the day list and the month releases what they showed before.
+            Invocar(f, "RecargarDiaRecordatorios", "Recordatorios", Date.Today)
+            Assert.True(tarjeta.IsDisposed)
+            Dim mes As Control = Campo(f, "calendariosRecordatorios")("Recordatorios")
+            Invocar(f, "RenderizarCalendarioRecordatorios", "Recordatorios", Invocar(f, "TablaDeGrilla", "Recordatorios"))
+            Dim celda = mes.Controls(0)
+            Invocar(f, "RenderizarCalendarioRecordatorios", "Recordatorios", Invocar(f, "TablaDeGrilla", "Recordatorios"))
+            Assert.True(celda.IsDisposed)
         End Using
     End Sub
 
@@ -84,6 +93,9 @@ Public Class CalendariosTests
             ' A search shows the grid: its current row is the pedido, not the card clicked before.
             Invocar(f, "BuscarHistorialPedidos", "Pedidos", "Prueba", "")
             Assert.Equal(pedido, CInt(Invocar(f, "IdSeleccionado", "Pedidos")))
+            ' [, % and * in a search are plain characters.
+            Invocar(f, "BuscarHistorialPedidos", "Pedidos", "Prueba [50%*", "")
+            Assert.Equal(0, DirectCast(Campo(f, "grillas")("Pedidos").DataSource, DataView).Count)
         End Using
     End Sub
 
@@ -97,6 +109,8 @@ Public Class CalendariosTests
             Dim segunda As DataRow = DirectCast(Invocar(f, "TablaDeGrilla", "Recordatorios"), DataTable).Rows(1)
             Invocar(Invocar(f, "CrearChipRecordatorio", segunda, "Recordatorios"), "OnClick", EventArgs.Empty)
             Assert.Equal(CInt(segunda("Id")), CInt(Invocar(f, "IdSeleccionado", "Recordatorios")))
+            Invocar(f, "BuscarHistorialRecordatorios", "Recordatorios", "Prueba [50%*", "")
+            Assert.Equal(0, DirectCast(Campo(f, "grillas")("Recordatorios").DataSource, DataView).Count)
         End Using
     End Sub
 

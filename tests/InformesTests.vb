@@ -53,6 +53,10 @@ Public Class InformesTests
             Assert.Equal(50D, totales("Varios (carga manual)"))
             Assert.Equal("4", Campo(f, "lblKpiVentas").Text)
             Assert.Equal("$ " & 550D.ToString("N2"), Campo(f, "lblKpiTotal").Text)
+            ' The search box takes [, % and * as plain characters.
+            Campo(f, "txtInformeBuscar").Text = "[Varios*"
+            Invocar(f, "FiltrarGrillaInformes")
+            Assert.Equal(0, DirectCast(Campo(f, "grillas")("Informes").DataSource, DataView).Count)
         End Using
     End Sub
 

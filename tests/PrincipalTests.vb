@@ -143,4 +143,25 @@ Public Class PrincipalTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LaFacturaDeMuchasLineasSigueEnOtraHojaConLosTotales()
+        BaseDePrueba.Preparar()
+        BaseDatos.EjecutarSQL("INSERT INTO Ventas (Id, UsuarioId, SucursalId, Subtotal, Total, Fecha) VALUES (7, 1, 1, 400, 400, @F)", BaseDatos.Param("@F", Date.Now))
+        For i = 1 To 40
+            BaseDatos.EjecutarSQL("INSERT INTO DetalleVentas (VentaId, Descripcion, Cantidad, PrecioUnitario, Subtotal) VALUES (7, @D, 1, 10, 10)", BaseDatos.Param("@D", "Línea " & i))
+        Next
+        Using f As New frmPrincipal(), hoja As New Bitmap(850, 1100)
+            f.GetType().GetField("comprobanteVentaId", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, 7)
+            Dim paginas As New List(Of Boolean)
+            For Each i In {1, 2}
+                Using g = Graphics.FromImage(hoja)
+                    Dim e As New Printing.PrintPageEventArgs(g, New Rectangle(100, 100, 650, 900), New Rectangle(0, 0, 850, 1100), Nothing)
+                    Invocar(f, "ImprimirFacturaVenta", Nothing, e)
+                    paginas.Add(e.HasMorePages)
+                End Using
+            Next
+            Assert.Equal({True, False}, paginas)
+        End Using
+    End Sub
+
 End Class

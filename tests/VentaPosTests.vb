@@ -119,6 +119,8 @@ Public Class VentaPosTests
         Assert.Equal(1000D, Convert.ToDecimal(Valor("SELECT SUM(MontoCtaCte) FROM Ventas WHERE ClienteId=301")))
         Assert.Equal(9L, Valor("SELECT StockActual FROM ProductoStockSucursal WHERE ProductoId=101"))
         Assert.Equal(9L, Valor("SELECT StockActual FROM Productos WHERE Id=101"))
+        ' A price typed with a thousands dot, as in consumer mode, keeps its size.
+        Assert.Equal(1500D, CDec(Invocar(GetType(frmDevolucion), "ParsearPrecio", "1.500")))
         ' La misma venta vuelta a elegir ofrece devolver solo lo que queda.
         Using d As New frmDevolucion(False)
             d.Show()
