@@ -3,8 +3,8 @@ Imports System.Drawing.Printing
 Partial Public Class frmPrincipal
     Inherits System.Windows.Forms.Form
 
-    ' The first detail line of the next invoice page. Each page repeats the header, and the last
-    ' one puts it back to 0 for the next invoice.
+    ' The first detail line of the next invoice page; each page repeats the header.
+    ' ImprimirFacturaSeleccionada starts every print at 0, also after one that was cancelled.
     Private comprobanteFilaSiguiente As Integer
 
     Private Sub ImprimirFacturaVenta(sender As Object, e As PrintPageEventArgs)
@@ -132,7 +132,6 @@ Partial Public Class frmPrincipal
             If obs <> "" Then
                 g.DrawString("Observaciones: " & obs, fBody, Brushes.Black, x, y)
             End If
-            comprobanteFilaSiguiente = 0
         End If
 
         ' The footer sits at the bottom margin no matter how far the content above reaches.

@@ -93,7 +93,7 @@ Partial Public Class frmPrincipal
 
             ' PrintPage handlers receive only the sender and the event args, so the invoice id
             ' reaches ImprimirFacturaVenta through this field and must be set before Print.
-            comprobanteVentaId = idFactura
+            comprobanteVentaId = idFactura : comprobanteFilaSiguiente = 0
             Using doc As New System.Drawing.Printing.PrintDocument()
                 doc.DocumentName = "Factura venta " & comprobanteVentaId.ToString()
                 ' The handler is attached to a document that is disposed at the end of this

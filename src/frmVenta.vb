@@ -701,6 +701,9 @@ Public Class frmVenta
         ' The saved discount is an absolute amount, so the mode is forced to "$" to show it as
         ' stored.
         cboDescuentoModo.Text = "$"
+        ' The point of sale stores an adjustment ("+Ajuste") as a negative discount, so the box
+        ' goes below 0 for it.
+        nudDescuento.Minimum = Math.Min(0D, ValorDecimal(r("Descuento")))
         nudDescuento.Value = ValorDecimal(r("Descuento"))
         ' Impuesto holds the card surcharge, which is shown back in the surcharge box.
         txtAdicionalTarjeta.Text = ValorDecimal(r("Impuesto")).ToString("N2")

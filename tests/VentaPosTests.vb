@@ -146,6 +146,19 @@ Public Class VentaPosTests
     End Sub
 
     <Fact>
+    Public Sub UnaVentaConAjusteSeAbreParaVer()
+        Agregar("Bozal")
+        DirectCast(Campo(_f, "cboTipoDescuento"), ComboBox).SelectedItem = "$"
+        DirectCast(Campo(_f, "numDescuento"), NumericUpDown).Value = -100
+        ElegirForma("Efectivo")
+        Cobrar()
+        Assert.Equal(600D, Convert.ToDecimal(Valor("SELECT Total FROM Ventas")))
+        Using v As New frmVenta(Convert.ToInt32(Valor("SELECT MAX(Id) FROM Ventas")))
+            Assert.Equal("$ " & 600D.ToString("N2"), DirectCast(Campo(v, "lblTotal"), Label).Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CambiarLaFormaDePagoConservaLasObservaciones()
         Agregar("Bozal")
         ElegirForma("Efectivo")
